@@ -160,6 +160,8 @@ Public Class BQOService
                         End If
                         accStrArray.TokenString = accStrArray.TokenString() + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                         accStrArray.StatusMessage = "Successful"
+                    Else
+                        accStrArray.StatusMessage = strMsg
                     End If
                 Else
                     'username or password is incorrect
