@@ -81,7 +81,7 @@ Public Module GlobalProc
     Public Function IsWebUser(ByVal pUserID As String, ByVal pProdCode As String, ByRef pMessage As String, ByVal cn As SqlConnection) As Boolean
         Dim dt As DataTable = GetEmployeeRow(pUserID, cn)
         If dt.Rows.Count = 0 Then
-            pMessage = "Invalid User ID or Password."
+            pMessage = "Invalid User ID."
             Return False
         End If
         Dim row As DataRow = dt.Rows(0)
@@ -102,7 +102,7 @@ Public Module GlobalProc
         If dt.Rows.Count > 0 AndAlso String.Equals(If(dt.Rows(0)("EmpPassword").ToString(), ""), If(pPassword, ""), StringComparison.Ordinal) Then
             Return True
         End If
-        pMessage = "Invalid User ID or Password."
+        pMessage = "Invalid Password."
         Return False
     End Function
 
