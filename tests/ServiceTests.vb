@@ -129,7 +129,7 @@ Public Class ServiceTests
         Dim t = Token()
         Exec("INSERT INTO SecurityTable (ModuleID, EmployeeID, Settings) VALUES (8,@p0,'|1|1|1|1|1|1|'), (10,@p0,'|0|0|0|0|0|0|')", E)
         Exec("INSERT INTO EmployeeControl (EmployeeID, ControlType, ControlID) VALUES (@p0,1,@p1), (@p0,2,@p2)", E, P1, A1)
-        Exec("UPDATE Settings SET SettingValue='-1' WHERE SettingID='SECURITY_ON' AND EmployeeID=''")
+        Exec("UPDATE Miscellaneous SET SecurityOn=-1")
         Try
             Dim acts = List("GetActivityList?pTokenID=" & t & "&pEmployeeID=" & E & "&pLastUpdated=&pWhereClause=" & Mine("ActivityID"))
             Assert.Equal({A1}, acts.ConvertAll(Function(a) CStr(a("ActID"))).ToArray())
@@ -138,7 +138,7 @@ Public Class ServiceTests
             Assert.Equal({"1", "0"}, projs.ConvertAll(Function(p) CStr(p("IsTEProj"))).ToArray())
             Assert.Equal({"0", "0"}, projs.ConvertAll(Function(p) CStr(p("IsELProj"))).ToArray())
         Finally
-            Exec("UPDATE Settings SET SettingValue='0' WHERE SettingID='SECURITY_ON' AND EmployeeID=''")
+            Exec("UPDATE Miscellaneous SET SecurityOn=0")
         End Try
     End Sub
 
@@ -228,7 +228,7 @@ Public Class ServiceTests
     Public Sub GetVersionAndGetGlobalSettings()
         Assert.Matches("^\d+\.\d+\.\d+\.\d+$", Svc("GetVersion"))
         Dim t = Token(), key = Unique("SVSET")
-        Exec("INSERT INTO Settings (SettingID, EmployeeID, SettingValue) VALUES (@p0,'','42'), (@p0,@p1,'7')", key, E)
+        Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0,'','42'), (@p0,@p1,'7')", key, E)
         Dim r = List("GetGlobalSettings?pTokenID=" & t & "&pParamID=" & key & "&pDefaultValue=9")
         Assert.Equal("42", r(0)("Message"))
         Assert.Equal(Guid.Empty.ToString(), r(0)("ID"))

@@ -63,7 +63,7 @@ Namespace BQTimeEntry
             ShowMemoOnInvoice = Not IsDBNull(r("ShowMemoOnInvoice")) AndAlso CInt(r("ShowMemoOnInvoice")) <> 0
             ShowMemoOnJournal = Not IsDBNull(r("ShowMemoOnJournal")) AndAlso CInt(r("ShowMemoOnJournal")) <> 0
             IncomeAccountID = r("IncomeAccountID").ToString() : ExpenseAccountID = r("ExpenseAccountID").ToString()
-            Tax1 = If(IsDBNull(r("Tax1_Rate")), 0.0, CDbl(r("Tax1_Rate"))) : Tax2 = If(IsDBNull(r("Tax2_Rate")), 0.0, CDbl(r("Tax2_Rate"))) : Tax3 = If(IsDBNull(r("Tax3_Rate")), 0.0, CDbl(r("Tax3_Rate")))
+            Tax1 = If(IsDBNull(r("Tax1")), 0.0, CDbl(r("Tax1"))) : Tax2 = If(IsDBNull(r("Tax2")), 0.0, CDbl(r("Tax2"))) : Tax3 = If(IsDBNull(r("Tax3")), 0.0, CDbl(r("Tax3")))
             Other1 = r("Other1").ToString() : Other2 = r("Other2").ToString() : Other3 = r("Other3").ToString()
             Return True
         End Function
@@ -80,7 +80,7 @@ Namespace BQTimeEntry
                 Other1 = a("Other1").ToString() : Other2 = a("Other2").ToString() : Other3 = a("Other3").ToString()
             End If
             Try
-                gf_Execute(cn, "INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDescription, TEHours, aHours, TEDate, TEBill, TEOT, ApprovalStatus, TEMemo, ShowMemoOnInvoice, ShowMemoOnJournal, IncomeAccountID, ExpenseAccountID, Tax1_Rate, Tax2_Rate, Tax3_Rate, Other1, Other2, Other3, TEBillRate, TECostRate, TEPosted, TEBillStatus, LastUpdated) " &
+                gf_Execute(cn, "INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDescription, TEHours, aHours, TEDate, TEBill, TEOT, ApprovalStatus, TEMemo, ShowMemoOnInvoice, ShowMemoOnJournal, IncomeAccountID, ExpenseAccountID, Tax1, Tax2, Tax3, Other1, Other2, Other3, TEBillRate, TECostRate, TEPosted, TEBillStatus, LastUpdated) " &
                     "VALUES (@TEID, @EmployeeID, @ProjectID, @ActivityID, @TEDescription, @TEHours, @aHours, @TEDate, @TEBill, @TEOT, @ApprovalStatus, @TEMemo, @ShowMemoOnInvoice, @ShowMemoOnJournal, @IncomeAccountID, @ExpenseAccountID, @Tax1, @Tax2, @Tax3, @Other1, @Other2, @Other3, @TEBillRate, @TECostRate, 0, '', @LastUpdated)", Values())
                 ReturnMessage = "Inserted Successfully"
                 Return True
@@ -96,7 +96,7 @@ Namespace BQTimeEntry
             Try
                 Dim rows As Integer = gf_Execute(cn, "UPDATE TimeEntry SET EmployeeID=@EmployeeID, ProjectID=@ProjectID, ActivityID=@ActivityID, TEDescription=@TEDescription, TEHours=@TEHours, aHours=@aHours, TEDate=@TEDate, TEBill=@TEBill, TEOT=@TEOT, " &
                     "ApprovalStatus=@ApprovalStatus, TEMemo=@TEMemo, ShowMemoOnInvoice=@ShowMemoOnInvoice, ShowMemoOnJournal=@ShowMemoOnJournal, IncomeAccountID=@IncomeAccountID, ExpenseAccountID=@ExpenseAccountID, " &
-                    "Tax1_Rate=@Tax1, Tax2_Rate=@Tax2, Tax3_Rate=@Tax3, Other1=@Other1, Other2=@Other2, Other3=@Other3, TEBillRate=@TEBillRate, TECostRate=@TECostRate, LastUpdated=@LastUpdated " &
+                    "Tax1=@Tax1, Tax2=@Tax2, Tax3=@Tax3, Other1=@Other1, Other2=@Other2, Other3=@Other3, TEBillRate=@TEBillRate, TECostRate=@TECostRate, LastUpdated=@LastUpdated " &
                     "WHERE TEID=@TEID AND COALESCE(TEBillStatus, '') <> 'P'", Values())
                 ReturnMessage = If(rows > 0, "Updated Successfully", "A billed time entry cannot be updated.")
                 Return rows > 0

@@ -43,9 +43,11 @@ Public Module GlobalProc
         Return ""
     End Function
 
-    ' Security is on when the global setting SECURITY_ON holds a flag other than 0 (-1).
+    ' Security is on when the data file's Miscellaneous.SecurityOn is set (-1).
     Public Function CheckIsSecurityOn(ByVal cn As SqlConnection) As Boolean
-        Return Val(GetSettings("SECURITY_ON", "0", cn)) <> 0
+        Dim cm As New SqlCommand("SELECT SecurityOn FROM Miscellaneous", cn)
+        Dim value As Object = cm.ExecuteScalar()
+        Return value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso CInt(value) <> 0
     End Function
 
     Public Function getTimeEntrySecurity(ByVal pEmployeeID As String, ByVal cn As SqlConnection) As String
@@ -219,9 +221,9 @@ Public Module GlobalProc
         Return cm.ExecuteNonQuery()
     End Function
 
-    ' A global setting of the data file (Settings row with EmployeeID ''), pDefaultValue when absent.
+    ' A global setting of the data file (Settings row with UserID ''), pDefaultValue when absent.
     Public Function GetSettings(ByVal pParamID As String, ByVal pDefaultValue As String, ByVal cn As SqlConnection) As String
-        Dim cm As New SqlCommand("SELECT SettingValue FROM Settings WHERE SettingID=@SettingID AND EmployeeID=''", cn)
+        Dim cm As New SqlCommand("SELECT SettingValue FROM Settings WHERE SettingID=@SettingID AND UserID=''", cn)
         cm.Parameters.AddWithValue("@SettingID", If(pParamID, ""))
         Dim value As Object = cm.ExecuteScalar()
         If value Is Nothing OrElse IsDBNull(value) Then Return pDefaultValue
