@@ -35,12 +35,17 @@ Public Class ServiceTests
         Return b.Send("/BQOWSWebService/BQOService.svc/" & path, Nothing, "application/json", Json.Serialize(body))
     End Function
 
+    ' The answer's JSON; Mono's JavaScriptSerializer reads WCF dates without their "+0000".
+    Private Shared Function Parse(Of T)(answer As String) As T
+        Return Json.Deserialize(Of T)(Text.RegularExpressions.Regex.Replace(answer, "(\\/Date\(-?\d+)[+-]\d{4}\)", "$1)"))
+    End Function
+
     Private Shared Function One(path As String) As Dictionary(Of String, Object)
-        Return Json.Deserialize(Of Dictionary(Of String, Object))(Svc(path))
+        Return Parse(Of Dictionary(Of String, Object))(Svc(path))
     End Function
 
     Private Shared Function List(path As String, Optional body As Object = Nothing) As List(Of Dictionary(Of String, Object))
-        Return Json.Deserialize(Of List(Of Dictionary(Of String, Object)))(Svc(path, body))
+        Return Parse(Of List(Of Dictionary(Of String, Object)))(Svc(path, body))
     End Function
 
     Private Shared Function Login(Optional user As String = Nothing, Optional password As String = Nothing) As Dictionary(Of String, Object)
@@ -113,7 +118,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub EmptyListsAndBadTokens()
         Dim t = Token()
-        Dim none = "&pLastUpdated=&pWhereClause=" & Uri.EscapeDataString("1=0")
+        Dim none = "&pLastUpdated=&pWhereClause=" & Uri.EscapeDataString("1 > 2")
         Assert.Equal("No Records found", List("GetActivityList?pTokenID=" & t & "&pEmployeeID=" & E & none)(0)("Message"))
         For Each op In {"GetExpenseList", "GetProjectList", "GetEmployeeList", "GetTimeEntry", "GetExpenseLog"}
             Assert.Equal("No Records Found", List(op & "?pTokenID=" & t & "&pEmployeeID=" & E & none)(0)("Message"))
@@ -207,7 +212,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub LinkedFilesAreListedAndDownloaded()
         Dim t = Token(), record = Guid.NewGuid(), file = Guid.NewGuid(), gone = Guid.NewGuid()
-        Dim path = IO.Path.Combine(Top, "run", "tmp", E & ".bin")
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), E & ".bin")
         Dim bytes = New Byte() {0, 1, 2, 255, 10, 13, 65}
         IO.File.WriteAllBytes(path, bytes)
         Exec("INSERT INTO LinkedFiles (LinkedFileID, LinkedRecordID, FileURL, Description, LastUpdated) VALUES (@p0,@p1,@p2,'scan',GETDATE()), (@p3,@p1,@p4,'lost',GETDATE())", file, record, path, gone, path & ".missing")

@@ -2,8 +2,8 @@ Imports System.Security.Cryptography
 Imports System.Text
 
 ' Encryption of the service's token parts (EncryptData/DecryptData) and of the INI file's secret values (BQDecrypt).
-' Both are AES-256-CBC with PKCS7 padding over the UTF-8 text, written as Base64 (which never holds "|]"), each
-' with its own key; an INI value can be made with
+' Both are AES-256-CBC with PKCS7 padding over the UTF-8 text, each with its own key. A token part is written in hex
+' (never "|]", nor the "=" and "&" that a query-string value may not hold); an INI value in Base64, made with
 '   printf '%s' 'secret' | openssl enc -aes-256-cbc -base64 -K <IniKey hex> -iv <IniIV hex>
 Public Module Encryption
 
@@ -15,23 +15,22 @@ Public Module Encryption
     Public Function EncryptData(ByVal pPlainText As String) As String
         Using aes As Aes = NewAes(TokenKey, TokenIV)
             Dim plain As Byte() = Encoding.UTF8.GetBytes(If(pPlainText, ""))
-            Return Convert.ToBase64String(aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length))
+            Return BitConverter.ToString(aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length)).Replace("-", "")
         End Using
     End Function
 
     Public Function DecryptData(ByVal pCipherText As String) As String
-        Return Decrypt(pCipherText, TokenKey, TokenIV)
+        Return Decrypt(HexBytes(pCipherText), TokenKey, TokenIV)
     End Function
 
     ' Decrypts a secret value of the INI file (PWD, ProdCode); an empty value stays empty.
     Public Function BQDecrypt(ByVal pCipherText As String) As String
         If String.IsNullOrEmpty(pCipherText) Then Return ""
-        Return Decrypt(pCipherText, IniKey, IniIV)
+        Return Decrypt(Convert.FromBase64String(pCipherText), IniKey, IniIV)
     End Function
 
-    Private Function Decrypt(ByVal pCipherText As String, ByVal pKey As Byte(), ByVal pIV As Byte()) As String
+    Private Function Decrypt(ByVal cipher As Byte(), ByVal pKey As Byte(), ByVal pIV As Byte()) As String
         Using aes As Aes = NewAes(pKey, pIV)
-            Dim cipher As Byte() = Convert.FromBase64String(pCipherText)
             Return Encoding.UTF8.GetString(aes.CreateDecryptor().TransformFinalBlock(cipher, 0, cipher.Length))
         End Using
     End Function
