@@ -170,6 +170,10 @@ Public Class ServiceTests
         Assert.Equal("memo", e1("TEMemo"))
         Assert.True(CBool(e1("TEBill")))
 
+        Exec("UPDATE TimeEntry SET TEMemo=@p1 WHERE TEID=@p0", a, "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0\fs20 Line one\par Caf\'e9 two\par}")
+        e1 = List("GetTimeEntry?pTokenID=" & t & "&pEmployeeID=" & E & "&pLastUpdated=").Find(Function(x) CStr(x("TEID")) = a.ToString())
+        Assert.Equal("Line one" & vbCrLf & "Café two", e1("TEMemo"))
+
         Exec("UPDATE TimeEntry SET TEBillStatus='P' WHERE TEID=@p0", a)
         Assert.Equal("A billed time entry cannot be updated.", List(save, {TimeEntry(a, 8D)})(0)("Message"))
         Assert.Equal(4D, CDec(Scalar("SELECT TEHours FROM TimeEntry WHERE TEID=@p0", a)))
