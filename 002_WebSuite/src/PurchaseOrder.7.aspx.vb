@@ -368,7 +368,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             lintCurPos = 9999
             lintI = 0
             Do
-                llLenOccur = InStr(1, lstrNoSpaces, lintI)
+                llLenOccur = InStr(1, lstrNoSpaces, CStr(lintI))
                 If llLenOccur < lintCurPos And llLenOccur <> 0 Then
                     lintCurPos = llLenOccur
                 End If

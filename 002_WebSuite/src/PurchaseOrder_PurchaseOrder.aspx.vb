@@ -286,7 +286,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' Failures are reported only through the False return value.
         Try
             lsSQL = "SELECT TermID, Name, GraceDays FROM TermsTable;"
-            ldar = New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
+            ldar = New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
             If Not (lobjdt Is Nothing) Then
                 lobjdt.Rows.Clear()
             End If
