@@ -152,7 +152,7 @@ Class PgDb
             tr.Columns.Clear()
             Maps.TryRemove(dbName, Nothing)
         End If
-        If Env("BQ_SQL_LOG", "") <> "" Then Console.Error.WriteLine(sql)
+        If Env("BQ_SQL_LOG", "") <> "" Then Console.Error.WriteLine(Left(sql, 400))
         If InTran Then Run("SAVEPOINT bq_stmt")
         Try
             Dim r = Query(sql, st)
