@@ -294,9 +294,10 @@ CREATE TABLE LinkedFiles (
     LastUpdated datetime NULL
 );
 
--- Miscellaneous: service getWebSuiteVersion (first two characters of VersionNum).
+-- Miscellaneous: service getWebSuiteVersion (first two characters of VersionNum), CheckIsSecurityOn and the login (SecurityOn).
 CREATE TABLE Miscellaneous (
-    VersionNum nvarchar(20) NOT NULL
+    VersionNum nvarchar(20) NOT NULL,
+    SecurityOn smallint NOT NULL
 );
 
 -- NotificationMembers: Allocate (who is told about an allocation; EntryType 0 = allocation).
@@ -393,13 +394,13 @@ CREATE TABLE SecurityTable (
     PRIMARY KEY (ModuleID, EmployeeID)
 );
 
--- Settings: the settings helpers (gf_GetSettings/gf_WriteSettings, service GetSettings/CheckIsSecurityOn);
--- EmployeeID '' holds the global value of a setting, an upper-cased EmployeeID that user's own.
+-- Settings: the settings helpers (gf_GetSettings/gf_WriteSettings, service GetSettings);
+-- UserID '' holds the global value of a setting, an upper-cased EmployeeID that user's own.
 CREATE TABLE Settings (
     SettingID nvarchar(100) NOT NULL,
-    EmployeeID nvarchar(50) NOT NULL,
+    UserID nvarchar(50) NOT NULL,
     SettingValue nvarchar(max) NULL,
-    PRIMARY KEY (SettingID, EmployeeID)
+    PRIMARY KEY (SettingID, UserID)
 );
 
 -- TermsTable: Purchase Order page (payment terms).
@@ -433,17 +434,15 @@ CREATE TABLE TimeEntry (
     ShowMemoOnJournal smallint NULL,
     IncomeAccountID nvarchar(50) NULL,
     ExpenseAccountID nvarchar(50) NULL,
-    Tax1_Rate float NULL,
-    Tax2_Rate float NULL,
-    Tax3_Rate float NULL,
+    Tax1 float NULL,
+    Tax2 float NULL,
+    Tax3 float NULL,
     Other1 nvarchar(255) NULL,
     Other2 nvarchar(255) NULL,
     Other3 nvarchar(255) NULL,
     LastUpdated datetime NULL
 );
 
--- Rows every data file holds.
--- The service reads the major version from the first two characters (13 and up: accounts, taxes, Other1-3).
-INSERT INTO Miscellaneous (VersionNum) VALUES ('13.0');
--- Security is off in a new data file ('-1' turns it on); CheckIsSecurityOn and the login read this row.
-INSERT INTO Settings (SettingID, EmployeeID, SettingValue) VALUES ('SECURITY_ON', '', '0');
+-- Rows every data file holds: the service reads the major version from the first two characters of VersionNum
+-- (13 and up: accounts, taxes, Other1-3); security is off in a new data file (SecurityOn -1 turns it on).
+INSERT INTO Miscellaneous (VersionNum, SecurityOn) VALUES ('13.0', 0);
