@@ -284,6 +284,17 @@ CREATE TABLE FeeScheduleExp (
     Status nvarchar(20) NULL
 );
 
+-- IDChangeHistory: WebSuite gp_ChangeIDHistoryAddRecord (record IDs changed or deleted; ChangeType 1 = delete).
+CREATE TABLE IDChangeHistory (
+    HistoryID uniqueidentifier NOT NULL PRIMARY KEY,
+    ChangeType smallint NOT NULL,
+    TableName nvarchar(100) NOT NULL,
+    OldID nvarchar(100) NULL,
+    NewID nvarchar(100) NULL,
+    ChangedBy nvarchar(50) NULL,
+    ChangedOn datetime NOT NULL
+);
+
 -- LinkedFiles: service (GetLinkedFiles, DownloadFile), WebSuite attachment counts (EntryType 8 = purchase order).
 CREATE TABLE LinkedFiles (
     LinkedFileID uniqueidentifier NOT NULL PRIMARY KEY,
@@ -292,6 +303,16 @@ CREATE TABLE LinkedFiles (
     FileURL nvarchar(500) NULL,
     Description nvarchar(255) NULL,
     LastUpdated datetime NULL
+);
+
+-- Messages: WebSuite gf_SendMessage (in-app messages between users).
+CREATE TABLE Messages (
+    MessageID uniqueidentifier NOT NULL PRIMARY KEY,
+    FromEmployeeID nvarchar(50) NOT NULL,
+    ToEmployeeID nvarchar(50) NOT NULL,
+    MessageText nvarchar(max) NOT NULL,
+    SentOn datetime NOT NULL,
+    IsRead smallint NOT NULL DEFAULT 0
 );
 
 -- Miscellaneous: service getWebSuiteVersion (first two characters of VersionNum), CheckIsSecurityOn and the login (SecurityOn).
@@ -440,6 +461,16 @@ CREATE TABLE TimeEntry (
     Other1 nvarchar(255) NULL,
     Other2 nvarchar(255) NULL,
     Other3 nvarchar(255) NULL,
+    LastUpdated datetime NULL
+);
+
+-- WorkFlow: WebSuite gf_DeleteFromWorkFlow (approval workflow rows of a record; EntityType 15 = purchase order).
+CREATE TABLE WorkFlow (
+    WorkFlowID uniqueidentifier NOT NULL PRIMARY KEY,
+    EntityType smallint NOT NULL,
+    EntityID nvarchar(50) NOT NULL,
+    EmployeeID nvarchar(50) NULL,
+    Status smallint NULL,
     LastUpdated datetime NULL
 );
 

@@ -5,7 +5,7 @@ Imports System.Globalization
 Namespace BQWS_EmployeeProjectData
 
     ' One allocation of an employee (or employee group) to a project item: a row of
-    ' EmployeeProjectData. The memo is kept in its Description column.
+    ' EmployeeProjectData.
     Public Class EmployeeProjectData
 
         Private ReadOnly mo_Connection As OleDbConnection
@@ -48,7 +48,7 @@ Namespace BQWS_EmployeeProjectData
             Dim ls_LineID As String = Guid.NewGuid().ToString()
             Dim la_Values As New List(Of Object)
             Dim ls_SQL As String = "INSERT INTO EmployeeProjectData (LineID, EmployeeID, ProjectID, ID, IsExpense, Units, StartDate, EndDate, IsEmployeeGroup, IsItemGroup, " & _
-                                   "Priority, Delay, PercentComplete, PredecessorTask, [Description], LastUpdated) VALUES (" & _
+                                   "Priority, Delay, PercentComplete, PredecessorTask, TextMemo, LastUpdated) VALUES (" & _
                                    ff_Value(la_Values, New Guid(ls_LineID)) & ", " & ff_Value(la_Values, EmployeeID) & ", " & ff_Value(la_Values, ProjectID) & ", " & _
                                    ff_Value(la_Values, ff_ItemID()) & ", " & ff_Value(la_Values, ff_IsExpense()) & ", " & ff_Value(la_Values, ControlUnits) & ", " & _
                                    ff_Value(la_Values, ff_Date(StartDate)) & ", " & ff_Value(la_Values, ff_Date(EndDate)) & ", " & _
@@ -73,7 +73,7 @@ Namespace BQWS_EmployeeProjectData
                       ", EndDate=" & ff_Value(la_Values, ff_Date(EndDate)) & ", IsEmployeeGroup=" & ff_Value(la_Values, ff_Flag(IsEmpGroup)) & _
                       ", Priority=" & ff_Value(la_Values, Priority) & ", Delay=" & ff_Value(la_Values, Delay) & _
                       ", PercentComplete=" & ff_Value(la_Values, PercentComplete) & ", PredecessorTask=" & ff_Value(la_Values, ff_Guid(PredecessorTask)) & _
-                      ", [Description]=" & ff_Value(la_Values, ff_Text(AllocateMemo)) & ", LastUpdated=" & ff_Value(la_Values, DateTime.UtcNow) & _
+                      ", TextMemo=" & ff_Value(la_Values, ff_Text(AllocateMemo)) & ", LastUpdated=" & ff_Value(la_Values, DateTime.UtcNow) & _
                       " WHERE LineID=" & ff_Value(la_Values, ff_Guid(LineID))
             Select Case ff_Run(ls_SQL, la_Values)
                 Case Is < 0

@@ -468,26 +468,37 @@ Public Module mdlGProc
         Return True
     End Function
 
-    ' Counts the files linked to a record into pi_Count and gives the text of its link tooltip.
+    ' The GUID in a record ID ("x", "{x}" or "{guid {x}}"); Nothing when it holds none.
+    Private Function ff_FindGuid(ByVal ps_ID As String) As Object
+        Dim lo_Match As RegularExpressions.Match = RegularExpressions.Regex.Match(If(ps_ID, ""), "[0-9a-fA-F]{8}-[0-9a-fA-F]{4}-[0-9a-fA-F]{4}-[0-9a-fA-F]{4}-[0-9a-fA-F]{12}")
+        If Not lo_Match.Success Then Return Nothing
+        Return New Guid(lo_Match.Value)
+    End Function
+
+    ' Counts the files linked to a record (LinkedFiles by record GUID) into pi_Count and gives the
+    ' text of its link tooltip.
     Public Function gf_GetLinkFilesCount(ByVal pi_EntryType As Integer, ByVal ps_EntryID As String, ByRef pi_Count As Integer) As String
-        pi_Count = CInt(gf_GetParamTable(SessionConnection, "SELECT COUNT(*) FROM LinkedFiles WHERE EntryType=? AND EntryID=?", pi_EntryType, If(ps_EntryID, "").Trim).Rows(0)(0))
+        Dim lo_ID As Object = ff_FindGuid(ps_EntryID)
+        pi_Count = 0
+        If lo_ID IsNot Nothing Then pi_Count = CInt(gf_GetParamTable(SessionConnection, "SELECT COUNT(*) FROM LinkedFiles WHERE EntryType=? AND LinkedRecordID=?", pi_EntryType, lo_ID).Rows(0)(0))
         If pi_Count = 0 Then Return "Link Files"
         Return pi_Count & " file(s) linked"
     End Function
 
-    ' Removes the links of the files attached to a record.
+    ' Removes the links of the files attached to a record (by record GUID).
     Public Sub gp_DeleteAttachedFiles(ByVal ps_EntryID As String, ByVal ps_EntryName As String, ByVal pe_Type As FileAttachmentEntryType)
-        gf_ExecuteParamQuery(SessionConnection, "DELETE FROM LinkedFiles WHERE EntryType=? AND EntryID=?", CInt(pe_Type), If(ps_EntryID, "").Trim)
+        Dim lo_ID As Object = ff_FindGuid(ps_EntryID)
+        If lo_ID Is Nothing Then Exit Sub
+        gf_ExecuteParamQuery(SessionConnection, "DELETE FROM LinkedFiles WHERE EntryType=? AND LinkedRecordID=?", CInt(pe_Type), lo_ID)
         WriteToEventLogFile(CStr(Session("gs_UserID")), ps_EntryName, "Delete Links", ps_EntryID)
     End Sub
 
     ' Counts the notification members of a record; ps_LinkedRecord is the record's GUID in braces
     ' (or in a {guid {…}} literal).
     Public Function gf_GetNotificationsCount(ByVal ps_LinkedRecord As String, ByVal pe_Type As NotificationType, ByVal ps_Extra As String) As Integer
-        Dim lg_ID As Guid
-        Dim lo_Match As RegularExpressions.Match = RegularExpressions.Regex.Match(If(ps_LinkedRecord, ""), "[0-9a-fA-F]{8}-[0-9a-fA-F]{4}-[0-9a-fA-F]{4}-[0-9a-fA-F]{4}-[0-9a-fA-F]{12}")
-        If Not lo_Match.Success OrElse Not Guid.TryParse(lo_Match.Value, lg_ID) Then Return 0
-        Return CInt(gf_GetParamTable(SessionConnection, "SELECT COUNT(*) FROM NotificationMembers WHERE EntryType=? AND LinkedRecordID=?", CInt(pe_Type), lg_ID).Rows(0)(0))
+        Dim lo_ID As Object = ff_FindGuid(ps_LinkedRecord)
+        If lo_ID Is Nothing Then Return 0
+        Return CInt(gf_GetParamTable(SessionConnection, "SELECT COUNT(*) FROM NotificationMembers WHERE EntryType=? AND LinkedRecordID=?", CInt(pe_Type), lo_ID).Rows(0)(0))
     End Function
 
     ' Sends an in-app message from one user to an employee (Messages table).

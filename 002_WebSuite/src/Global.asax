@@ -1,0 +1,1 @@
+<%@ Application Inherits="WebSuite.Global_asax" %>
