@@ -7,7 +7,7 @@ Imports Xunit
 ' The helpers are called in WebSuite.dll itself, on its own OleDbConnection (the OLE DB stand-in compiled into it).
 Public Class WebSuiteTests
 
-    Private Shared ReadOnly Suite As Assembly = Assembly.LoadFrom(IO.Path.Combine(Top, "002_WebSuite", "src", "bin", "WebSuite.dll"))
+    Private Shared ReadOnly Suite As Assembly = Assembly.LoadFrom(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(WebSuiteTests).Assembly.Location), "..", "..", "002_WebSuite", "src", "bin", "WebSuite.dll"))
 
     Private Shared Function Helper(name As String, ParamArray args() As Object) As Object
         For Each moduleName In {"WebSuite.mdlGDataAccess", "WebSuite.mdlGProc"}
