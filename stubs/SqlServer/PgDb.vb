@@ -2,6 +2,7 @@
 ' Runs translated statements one by one and buffers each statement's result for the TDS side.
 Class ColInfo
     Public Name As String, Type As Type, IsBit As Boolean, PgType As String
+    Public BaseTable As String, BaseColumn As String, IsKey As Boolean ' browse mode (SET NO_BROWSETABLE ON)
 End Class
 
 Class StmtResult
@@ -16,7 +17,7 @@ End Class
 Class PgDb
     Implements IDisposable
     Public Conn As NpgsqlConnection
-    Public InTran As Boolean
+    Public InTran As Boolean, FmtOnly As Boolean, Browse As Boolean
     ' Per database: lower-case column name -> {spelling, "bit" or ""}, read from the column comments CREATE TABLE leaves.
     Shared ReadOnly Maps As New Concurrent.ConcurrentDictionary(Of String, Dictionary(Of String, String()))
     Shared ReadOnly Inited As New Concurrent.ConcurrentDictionary(Of String, Boolean)
@@ -71,7 +72,7 @@ Class PgDb
         Dim m As Dictionary(Of String, String()) = Nothing
         If Maps.TryGetValue(dbName, m) Then Return m
         m = New Dictionary(Of String, String())
-        Using cmd As New NpgsqlCommand("SELECT description FROM pg_description WHERE classoid = 'pg_class'::regclass AND objsubid > 0", Conn),
+        Using cmd As New NpgsqlCommand("SELECT description FROM pg_description WHERE classoid = 'pg_class'::regclass", Conn),
               r = cmd.ExecuteReader()
             While r.Read()
                 Dim p = r.GetString(0).Split(" "c)
@@ -121,7 +122,13 @@ Class PgDb
     Function Statement(st As List(Of Tok), tr As Translator) As StmtResult
         Dim u0 = st(0).U, u1 = Translator.Sig(st, 1)
         Select Case True
-            Case u0 = "SET" OrElse u0 = "PRINT" OrElse u0 = "USE" OrElse u0 = "GO" : Return Nothing
+            Case u0 = "SET" OrElse u0 = "PRINT" OrElse u0 = "USE" OrElse u0 = "GO"
+                ' SqlClient sends these around ExecuteReader(SchemaOnly/KeyInfo), as SqlCommandBuilder does
+                If u1 = "FMTONLY" Then FmtOnly = (Translator.Sig(st, 2) = "ON")
+                If u1 = "NO_BROWSETABLE" Then Browse = (Translator.Sig(st, 2) = "ON")
+                Return Nothing
+            Case FmtOnly AndAlso u0 <> "SELECT"
+                Return Nothing
             Case u0 = "BEGIN" AndAlso (u1 = "TRAN" OrElse u1 = "TRANSACTION")
                 Return Tran(8)
             Case u0 = "COMMIT" OrElse u0 = "ROLLBACK"
@@ -148,6 +155,7 @@ Class PgDb
             sql = tr.Tr(st)
         End If
         If tr.Columns.Count > 0 Then
+            If u0 = "CREATE" Then sql &= "; COMMENT ON TABLE " & tr.Columns(0)(0) & " IS " & Translator.Lit(tr.TableName)
             sql &= ";" & String.Concat(tr.Columns.Select(Function(c) " COMMENT ON COLUMN " & c(0) & ".""" & c(1).ToLowerInvariant().Replace("""", """""") & """ IS " & Translator.Lit(Trim(c(1) & " " & c(2))) & ";"))
             tr.Columns.Clear()
             Maps.TryRemove(dbName, Nothing)
@@ -179,7 +187,7 @@ Class PgDb
 
     Function Query(sql As String, st As List(Of Tok)) As StmtResult
         Dim r As New StmtResult
-        Using cmd As New NpgsqlCommand(sql, Conn), rd = cmd.ExecuteReader()
+        Using cmd As New NpgsqlCommand(sql, Conn), rd = cmd.ExecuteReader(If(Browse, CommandBehavior.KeyInfo, CommandBehavior.Default))
             Do
                 If rd.FieldCount > 0 Then
                     r.Columns = New List(Of ColInfo)
@@ -192,9 +200,17 @@ Class PgDb
                         For i = 0 To v.Length - 1
                             v(i) = If(r.Columns(i).Type Is GetType(TimeSpan) OrElse r.Columns(i).PgType = "interval", rd.GetValue(i).ToString(), rd.GetValue(i))
                         Next
-                        r.Rows.Add(v)
+                        If Not FmtOnly Then r.Rows.Add(v)
                     End While
-                    r.Count = r.Rows.Count
+                    r.Count = If(FmtOnly, -1, r.Rows.Count)
+                    If Browse Then
+                        Dim schema = rd.GetColumnSchema()
+                        For i = 0 To rd.FieldCount - 1
+                            r.Columns(i).BaseTable = If(schema(i).BaseTableName Is Nothing OrElse Not Map().ContainsKey(schema(i).BaseTableName), schema(i).BaseTableName, Map()(schema(i).BaseTableName)(0))
+                            r.Columns(i).BaseColumn = schema(i).BaseColumnName
+                            r.Columns(i).IsKey = schema(i).IsKey.GetValueOrDefault()
+                        Next
+                    End If
                 End If
             Loop While rd.NextResult()
             If r.Columns Is Nothing Then r.Count = rd.RecordsAffected
@@ -220,6 +236,7 @@ Class PgDb
             ElseIf lc = "?column?" OrElse k >= 0 Then
                 c.Name = ""
             End If
+            If c.BaseColumn IsNot Nothing AndAlso m.TryGetValue(c.BaseColumn, s) Then c.BaseColumn = s(0)
             If m.TryGetValue(lc, s) AndAlso s(1) = "bit" AndAlso c.Type Is GetType(Short) Then c.IsBit = True
             If c.Type Is GetType(Boolean) Then c.IsBit = True
             ' SQL Server counts and sums of int columns are int; PostgreSQL's are bigint.

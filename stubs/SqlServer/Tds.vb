@@ -226,6 +226,20 @@ Class TdsSession
             If kind(c) = &HE7 Then Bytes(Collation)
             BStr(col.Name)
         Next
+        Dim tables = r.Columns.Where(Function(x) x.BaseTable IsNot Nothing).Select(Function(x) x.BaseTable).Distinct().ToList()
+        If tables.Count > 0 Then ' browse mode: TABNAME and COLINFO tell SqlCommandBuilder the base table and key
+            B(&HA4) : W(tables.Sum(Function(x) 3 + 2 * x.Length))
+            For Each tb In tables
+                B(1) : UStr(tb)
+            Next
+            B(&HA5) : W(r.Columns.Sum(Function(x) 3 + If(x.BaseColumn IsNot Nothing AndAlso x.BaseColumn <> x.Name, 1 + 2 * x.BaseColumn.Length, 0)))
+            For c = 0 To n - 1
+                Dim col = r.Columns(c), diff = col.BaseColumn IsNot Nothing AndAlso col.BaseColumn <> col.Name
+                B(c + 1) : B(If(col.BaseTable Is Nothing, 0, tables.IndexOf(col.BaseTable) + 1))
+                B(If(col.BaseTable Is Nothing, 4, 0) Or If(col.IsKey, 8, 0) Or If(diff, &H20, 0))
+                If diff Then BStr(col.BaseColumn)
+            Next
+        End If
         For Each row In r.Rows
             B(&HD1)
             For c = 0 To n - 1

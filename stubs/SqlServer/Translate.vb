@@ -15,6 +15,7 @@ End Class
 Class Translator
     Public Params As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Public Columns As New List(Of String())  ' (table, column spelling, "bit" or "") declared by CREATE/ALTER TABLE
+    Public TableName As String ' spelling of the table CREATE TABLE names
 
     Shared Function Lex(sql As String) As List(Of Tok)
         Dim r As New List(Of Tok), i = 0, n = sql.Length
@@ -268,6 +269,7 @@ Class Translator
         If open < 0 Then Return Tr(t)
         Dim tbl = t(open - 1), cl = Close(t, open), sb As New StringBuilder
         Dim temp = tbl.T.StartsWith("#")
+        TableName = tbl.T
         sb.Append(If(temp, "CREATE TEMP TABLE ", "CREATE TABLE ")).Append(Name(tbl)).Append(" (")
         Dim starts = {open}.Concat(Commas(t, open, cl)).ToList()
         For e = 0 To starts.Count - 1
