@@ -62,6 +62,7 @@ Class PgDb
             Using cmd As New NpgsqlCommand("SELECT count(*) FROM pg_proc WHERE proname = 'bq_init' AND prosrc LIKE '%" & Translator.InitVersion & "'", Conn)
                 If CLng(cmd.ExecuteScalar()) = 0 Then
                     Using init As New NpgsqlCommand(Translator.InitSql, Conn) : init.ExecuteNonQuery() : End Using
+                    Conn.ReloadTypes()
                 End If
             End Using
             Inited(dbName) = True

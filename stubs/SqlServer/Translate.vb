@@ -89,7 +89,7 @@ Class Translator
                     (u = "SELECT" AndAlso first = "INSERT" AndAlso Not sig.Any(Function(x) x.U = "VALUES" OrElse x.U = "SELECT")) OrElse
                     (u = "SELECT" AndAlso first = "WITH") OrElse
                     (u = "SET" AndAlso first = "UPDATE") OrElse (first = "ALTER" AndAlso u <> "ALTER") OrElse
-                    (first = "BEGIN" AndAlso sig.Count = 1) OrElse (u = "WITH" AndAlso first <> "WITH")
+                    (first = "BEGIN" AndAlso sig.Count = 1) OrElse (u = "IF" AndAlso (first = "DROP" OrElse first = "CREATE")) OrElse (u = "WITH" AndAlso first <> "WITH")
                 If Not keep Then all.Add(cur) : cur = New List(Of Tok)
             End If
             If t.K = "o"c AndAlso t.T = "(" Then depth += 1
@@ -186,9 +186,20 @@ Class Translator
                             sb.Append(" LIMIT ").Append(l.Value) : limits.Remove(l)
                         Next
                     End Sub
+        ' SQL Server sorts NULLs first (ascending) and last (descending); PostgreSQL does the opposite
+        Dim orderAt As New HashSet(Of Integer), prevU = ""
+        Dim endItem = Sub(d As Integer)
+                          If orderAt.Remove(d) Then sb.Append(If(prevU = "DESC", " NULLS LAST", " NULLS FIRST"))
+                      End Sub
         Dim i = a
         While i < b
             Dim tk = t(i), u = tk.U, nx = If(i + 1 < b, t(i + 1).U, "")
+            If i > a Then prevU = t(i - 1).U
+            If orderAt.Contains(depth) AndAlso (u = "," OrElse u = ")" OrElse u = "UNION" OrElse u = "EXCEPT" OrElse u = "INTERSECT" OrElse u = "OFFSET" OrElse u = "FOR") Then
+                endItem(depth)
+                If u = "," Then orderAt.Add(depth)
+            End If
+            If u = "ORDER" AndAlso nx = "BY" Then orderAt.Add(depth)
             If sb.Length > 0 AndAlso Not (tk.K = "o"c AndAlso ",.)".Contains(tk.T)) AndAlso sb(sb.Length - 1) <> "("c AndAlso sb(sb.Length - 1) <> "."c Then sb.Append(" "c)
             Select Case tk.K
                 Case "s"c : sb.Append(Lit(tk.T))
@@ -259,6 +270,8 @@ Class Translator
             End Select
             i += 1
         End While
+        If b > a Then prevU = t(b - 1).U
+        endItem(0)
         flush(0)
         Return sb.ToString()
     End Function
