@@ -227,7 +227,7 @@ Class PgDb
         For Each c In r.Columns
             Dim lc = c.Name, k = -1
             For j = 0 To st.Count - 1
-                If (st(j).K = "i"c OrElse st(j).K = "q"c) AndAlso st(j).T.ToLowerInvariant() = lc Then k = j : Exit For
+                If (st(j).K = "i"c OrElse st(j).K = "q"c) AndAlso st(j).T.ToLowerInvariant() = lc AndAlso (k < 0 OrElse st(j - 1).U = "AS") Then k = j
             Next
             Dim s As String() = Nothing
             If k >= 0 AndAlso Not (Translator.Sig(st, k + 1) = "(" AndAlso st(k).K = "i"c) Then

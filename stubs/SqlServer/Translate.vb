@@ -311,7 +311,7 @@ Class Translator
     End Function
 
     ' Functions, operators and settings a database needs for the translated SQL; run once per database.
-    Public Const InitVersion As Integer = 1
+    Public Const InitVersion As Integer = 2
     Public Shared ReadOnly InitSql As String = "
 CREATE EXTENSION IF NOT EXISTS citext;
 CREATE OR REPLACE FUNCTION bq_cat(text, text) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 || $2';
@@ -324,6 +324,10 @@ DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = citext, RIGHTARG = text, FUNCTION = bq_cat);
   CREATE OPERATOR + (LEFTARG = text, RIGHTARG = citext, FUNCTION = bq_cat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+CREATE OR REPLACE FUNCTION bq_uuid_text(uuid) RETURNS citext LANGUAGE sql IMMUTABLE STRICT AS 'SELECT upper($1::text)::citext';
+DO $$ BEGIN
+  CREATE CAST (uuid AS citext) WITH FUNCTION bq_uuid_text(uuid);
+EXCEPTION WHEN duplicate_object THEN NULL; END $$;
 CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT length(rtrim($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT strpos(lower($2), lower($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text, int) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS
