@@ -256,6 +256,8 @@ Class Translator
                         Case u = "CLUSTERED" OrElse u = "NONCLUSTERED" OrElse u = "ROWGUIDCOL"
                         Case (u = "ON" OrElse u = "TEXTIMAGE_ON") AndAlso (nx = "PRIMARY")
                             i += 2 : Continue While
+                        Case u = "WITH" AndAlso (nx = "CHECK" OrElse nx = "NOCHECK")
+                            i += 2 : Continue While
                         Case u = "COLLATE"
                             i += 2 : Continue While
                         Case u = "IDENTITY" AndAlso (t(0).U = "CREATE" OrElse t(0).U = "ALTER")
@@ -289,7 +291,11 @@ Class Translator
             Dim s = starts(e) + 1, f = If(e + 1 < starts.Count, starts(e + 1), cl)
             If e > 0 Then sb.Append(", ")
             If {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "INDEX"}.Contains(t(s).U) Then
-                sb.Append(Tr(t, s, f))
+                Dim part = t.Take(f).ToList() ' key column lists take no ASC/DESC in PostgreSQL
+                For k = s To f - 1
+                    If part(k).U = "ASC" OrElse part(k).U = "DESC" Then part(k) = New Tok(" "c, "")
+                Next
+                sb.Append(Tr(part.Where(Function(x) x.K <> " "c).ToList(), s, f - part.Skip(s).Count(Function(x) x.K = " "c)))
             Else
                 Dim p = s + 1, isBit As Boolean
                 Dim ty = MapType(t, p, isBit)
@@ -302,7 +308,10 @@ Class Translator
 
     ' ALTER TABLE name ADD col type ...: maps the type.
     Function AlterTable(t As List(Of Tok)) As String
-        Dim ad = t.FindIndex(Function(x) x.U = "ADD")
+        Dim ad = t.FindIndex(Function(x) x.U = "ADD"), df = t.FindIndex(Function(x) x.U = "DEFAULT"), fr = t.FindLastIndex(Function(x) x.U = "FOR")
+        If ad > 0 AndAlso df > ad AndAlso fr > df AndAlso fr = t.Count - 2 Then ' ADD CONSTRAINT name DEFAULT value FOR column
+            Return Tr(t, 0, ad) & " ALTER COLUMN " & Name(t(fr + 1)) & " SET DEFAULT " & Tr(t, df + 1, fr)
+        End If
         If ad < 0 OrElse ad + 2 >= t.Count OrElse {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK"}.Contains(t(ad + 1).U) Then Return Tr(t)
         Dim p = ad + 2, isBit As Boolean
         Dim ty = MapType(t, p, isBit)
