@@ -1,7 +1,7 @@
 ' Stand-in for Microsoft SQL Server: one login's session on its PostgreSQL database (Initial Catalog = database).
 ' Runs translated statements one by one and buffers each statement's result for the TDS side.
 Class ColInfo
-    Public Name As String, Type As Type, IsBit As Boolean, PgType As String
+    Public Name As String, Type As Type, IsBit As Boolean, IsMax As Boolean, PgType As String
     Public BaseTable As String, BaseColumn As String, IsKey As Boolean ' browse mode (SET NO_BROWSETABLE ON)
 End Class
 
@@ -18,7 +18,7 @@ Class PgDb
     Implements IDisposable
     Public Conn As NpgsqlConnection
     Public InTran As Boolean, FmtOnly As Boolean, Browse As Boolean
-    ' Per database: lower-case column name -> {spelling, "bit" or ""}, read from the column comments CREATE TABLE leaves.
+    ' Per database: lower-case column name -> {spelling, "bit", "max" or ""}, read from the column comments CREATE TABLE leaves.
     Shared ReadOnly Maps As New Concurrent.ConcurrentDictionary(Of String, Dictionary(Of String, String()))
     Shared ReadOnly Inited As New Concurrent.ConcurrentDictionary(Of String, Boolean)
     ReadOnly dbName As String
@@ -240,6 +240,7 @@ Class PgDb
             If c.BaseColumn IsNot Nothing AndAlso m.TryGetValue(c.BaseColumn, s) Then c.BaseColumn = s(0)
             If m.TryGetValue(lc, s) AndAlso s(1) = "bit" AndAlso c.Type Is GetType(Short) Then c.IsBit = True
             If c.Type Is GetType(Boolean) Then c.IsBit = True
+            c.IsMax = s IsNot Nothing AndAlso s(1) = "max"
             ' SQL Server counts and sums of int columns are int; PostgreSQL's are bigint.
             If c.Type Is GetType(Long) AndAlso Not m.ContainsKey(lc) AndAlso r.Rows.All(Function(row) IsDBNull(row(r.Columns.IndexOf(c))) OrElse Math.Abs(CLng(row(r.Columns.IndexOf(c)))) <= Integer.MaxValue) Then
                 c.Type = GetType(Integer)

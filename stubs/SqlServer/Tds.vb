@@ -21,7 +21,10 @@ Class TdsSession
                 Dim type As Integer, status As Integer
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
-                If (status And &H8) <> 0 AndAlso db IsNot Nothing AndAlso db.InTran Then db.Tran(10) ' reset connection
+                If (status And &H8) <> 0 AndAlso db IsNot Nothing Then ' reset connection (a pooled connection reused)
+                    If db.InTran Then db.Tran(10)
+                    db.FmtOnly = False : db.Browse = False
+                End If
                 Select Case type
                     Case &H12 : Prelogin()
                     Case &H10 : If Not Login(msg) Then Exit Do
@@ -216,9 +219,9 @@ Class TdsSession
             ElseIf t Is GetType(Guid) Then
                 kind(c) = &H24 : size(c) = 16
             ElseIf t Is GetType(Byte()) Then
-                kind(c) = &HA5 : size(c) = If(vals.All(Function(v) CType(v, Byte()).Length <= 8000), 8000, &HFFFF)
+                kind(c) = &HA5 : size(c) = If(Not col.IsMax AndAlso vals.All(Function(v) CType(v, Byte()).Length <= 8000), 8000, &HFFFF)
             Else
-                kind(c) = &HE7 : size(c) = If(vals.All(Function(v) v.ToString().Length <= 4000), 8000, &HFFFF)
+                kind(c) = &HE7 : size(c) = If(Not col.IsMax AndAlso vals.All(Function(v) v.ToString().Length <= 4000), 8000, &HFFFF)
             End If
             B(kind(c))
             If kind(c) = &HE7 OrElse kind(c) = &HA5 Then W(size(c)) Else B(size(c))

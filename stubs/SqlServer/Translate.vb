@@ -14,7 +14,7 @@ End Class
 
 Class Translator
     Public Params As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Public Columns As New List(Of String())  ' (table, column spelling, "bit" or "") declared by CREATE/ALTER TABLE
+    Public Columns As New List(Of String())  ' (table, column spelling, MapType's note) declared by CREATE/ALTER TABLE
     Public TableName As String ' spelling of the table CREATE TABLE names
 
     Shared Function Lex(sql As String) As List(Of Tok)
@@ -135,7 +135,8 @@ Class Translator
     End Function
 
     ' SQL Server type name (with its arguments) at t(i) to a PostgreSQL type; i moves past it.
-    Shared Function MapType(t As List(Of Tok), ByRef i As Integer, Optional ByRef isBit As Boolean = False) As String
+    ' note: "bit" for bit, "max" for long text/binary (ntext, nvarchar(max), ...), else "".
+    Shared Function MapType(t As List(Of Tok), ByRef i As Integer, Optional ByRef note As String = "") As String
         Dim u = t(i).U, args = "", nm = Name(t(i))
         i += 1
         If Sig(t, i) = "(" Then
@@ -143,7 +144,7 @@ Class Translator
             args = String.Concat(t.Skip(i).Take(c - i + 1).Select(Function(x) x.T))
             i = c + 1
         End If
-        isBit = (u = "BIT")
+        note = If(u = "BIT", "bit", If({"TEXT", "NTEXT", "IMAGE", "XML"}.Contains(u) OrElse args.ToUpperInvariant().Contains("MAX"), "max", ""))
         Select Case u
             Case "BIT", "TINYINT" : Return "smallint"
             Case "MONEY" : Return "numeric(19,4)"
@@ -297,10 +298,10 @@ Class Translator
                 Next
                 sb.Append(Tr(part.Where(Function(x) x.K <> " "c).ToList(), s, f - part.Skip(s).Count(Function(x) x.K = " "c)))
             Else
-                Dim p = s + 1, isBit As Boolean
-                Dim ty = MapType(t, p, isBit)
+                Dim p = s + 1, note = ""
+                Dim ty = MapType(t, p, note)
                 sb.Append(Name(t(s))).Append(" "c).Append(ty).Append(" "c).Append(Tr(t, p, f))
-                Columns.Add({Name(tbl), t(s).T, If(isBit, "bit", "")})
+                Columns.Add({Name(tbl), t(s).T, note})
             End If
         Next
         Return sb.Append(")").ToString()
@@ -313,14 +314,14 @@ Class Translator
             Return Tr(t, 0, ad) & " ALTER COLUMN " & Name(t(fr + 1)) & " SET DEFAULT " & Tr(t, df + 1, fr)
         End If
         If ad < 0 OrElse ad + 2 >= t.Count OrElse {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK"}.Contains(t(ad + 1).U) Then Return Tr(t)
-        Dim p = ad + 2, isBit As Boolean
-        Dim ty = MapType(t, p, isBit)
-        Columns.Add({Name(t(ad - 1)), t(ad + 1).T, If(isBit, "bit", "")})
+        Dim p = ad + 2, note = ""
+        Dim ty = MapType(t, p, note)
+        Columns.Add({Name(t(ad - 1)), t(ad + 1).T, note})
         Return Tr(t, 0, ad + 2) & " " & ty & " " & Tr(t, p)
     End Function
 
     ' Functions, operators and settings a database needs for the translated SQL; run once per database.
-    Public Const InitVersion As Integer = 2
+    Public Const InitVersion As Integer = 3
     Public Shared ReadOnly InitSql As String = "
 CREATE EXTENSION IF NOT EXISTS citext;
 CREATE OR REPLACE FUNCTION bq_cat(text, text) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 || $2';
@@ -337,6 +338,16 @@ CREATE OR REPLACE FUNCTION bq_uuid_text(uuid) RETURNS citext LANGUAGE sql IMMUTA
 DO $$ BEGIN
   CREATE CAST (uuid AS citext) WITH FUNCTION bq_uuid_text(uuid);
 EXCEPTION WHEN duplicate_object THEN NULL; END $$;
+CREATE OR REPLACE FUNCTION bq_eq(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 = $2::uuid';
+CREATE OR REPLACE FUNCTION bq_eq(text, uuid) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1::uuid = $2';
+CREATE OR REPLACE FUNCTION bq_ne(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 <> $2::uuid';
+CREATE OR REPLACE FUNCTION bq_ne(text, uuid) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1::uuid <> $2';
+DO $$ BEGIN
+  CREATE OPERATOR = (LEFTARG = uuid, RIGHTARG = text, FUNCTION = bq_eq);
+  CREATE OPERATOR = (LEFTARG = text, RIGHTARG = uuid, FUNCTION = bq_eq);
+  CREATE OPERATOR <> (LEFTARG = uuid, RIGHTARG = text, FUNCTION = bq_ne);
+  CREATE OPERATOR <> (LEFTARG = text, RIGHTARG = uuid, FUNCTION = bq_ne);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT length(rtrim($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT strpos(lower($2), lower($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text, int) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS
