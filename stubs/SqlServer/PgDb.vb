@@ -29,7 +29,7 @@ Class PgDb
 
     Shared Function ConnString(db As String) As String
         Dim tz = TimeZoneInfo.Local.Id
-        Return PgLogin & ";Database=" & db & ";Options=-c DateStyle=ISO,MDY" & If(tz.Contains("/") OrElse tz = "UTC", " -c TimeZone=" & tz, "")
+        Return PgLogin & ";Database=" & db & ";Include Error Detail=true;Options=-c DateStyle=ISO,MDY" & If(tz.Contains("/") OrElse tz = "UTC", " -c TimeZone=" & tz, "")
     End Function
 
     Shared Sub Admin(sql As String)
