@@ -1,19 +1,27 @@
-' Stand-in for System.Data.OleDb.OleDbDataAdapter (Mono has no OLE DB provider): a DbDataAdapter whose SELECT is
-' an OleDbCommand on the given connection. Update takes each row's INSERT or UPDATE from the OleDbCommandBuilder
-' made on it.
+' Stand-in for System.Data.OleDb.OleDbDataAdapter (Mono has no OLE DB provider): a System.Data.SqlClient
+' SqlDataAdapter whose SELECT runs on the connection's SqlConnection. Update takes its INSERT and UPDATE from the
+' OleDbCommandBuilder made on it.
 Namespace Global.System.Data.OleDb
 
     Public NotInheritable Class OleDbDataAdapter
-        Inherits Common.DbDataAdapter
+        Implements IDisposable
 
-        Friend Builder As OleDbCommandBuilder
+        Friend ReadOnly Sql As SqlClient.SqlDataAdapter
 
         Public Sub New(ByVal selectCommandText As String, ByVal selectConnection As OleDbConnection)
-            CType(Me, IDbDataAdapter).SelectCommand = New OleDbCommand(selectCommandText, selectConnection)
+            Sql = New SqlClient.SqlDataAdapter(selectCommandText, selectConnection.Sql)
         End Sub
 
-        Protected Overrides Sub OnRowUpdating(ByVal value As Common.RowUpdatingEventArgs)
-            If Builder IsNot Nothing AndAlso value.Command Is Nothing Then value.Command = Builder.GetCommand(value.Row, value.StatementType)
+        Public Function Fill(ByVal dataTable As DataTable) As Integer
+            Return Sql.Fill(dataTable)
+        End Function
+
+        Public Function Update(ByVal dataTable As DataTable) As Integer
+            Return Sql.Update(dataTable)
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Sql.Dispose()
         End Sub
     End Class
 
