@@ -7,7 +7,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 Public Module Support
-    Public ReadOnly Top As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
+    Public ReadOnly Top As String = IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Browser).Assembly.Location), "..", ".."))
     Public ReadOnly BaseUrl As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("BQ_HTTP_PORT"), "8080")
     Public Const DataFile As String = "BQDATA"
 
