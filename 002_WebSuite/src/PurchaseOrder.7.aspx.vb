@@ -60,6 +60,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     End Sub
 
+    ' The report list posts back the picked report type (or "Close List").
+    Protected Sub lstReporttypes_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstReporttypes.SelectedIndexChanged
+        fp_PrintReport()
+    End Sub
+
     Protected Sub FilterAct_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FilterAct.Click
         Session("ReturnURL") = ""
         ' The third argument names the text box that receives the picked value. Activity and
@@ -368,7 +373,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             lintCurPos = 9999
             lintI = 0
             Do
-                llLenOccur = InStr(1, lstrNoSpaces, lintI)
+                llLenOccur = InStr(1, lstrNoSpaces, CStr(lintI))
                 If llLenOccur < lintCurPos And llLenOccur <> 0 Then
                     lintCurPos = llLenOccur
                 End If
