@@ -60,6 +60,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     End Sub
 
+    ' The report list posts back the picked report type (or "Close List").
+    Protected Sub lstReporttypes_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstReporttypes.SelectedIndexChanged
+        fp_PrintReport()
+    End Sub
+
     Protected Sub FilterAct_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FilterAct.Click
         Session("ReturnURL") = ""
         ' The third argument names the text box that receives the picked value. Activity and
