@@ -155,12 +155,13 @@ Partial Public Class Project_AllocateHrsUnits
         Dim ls_User As String = Session("gs_UserID").ToString.ToUpper
         Dim ls_Value As String
 
-        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_INTERVAL", ddInterval.SelectedValue, True, ls_User)
+        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_INTERVAL", "", True, ls_User)
         If ddInterval.Items.FindByValue(ls_Value) IsNot Nothing Then ddInterval.SelectedValue = ls_Value
-        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_VIEWBY", ddViewByCalView.SelectedValue, True, ls_User)
+        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_VIEWBY", "", True, ls_User)
         If ddViewByCalView.Items.FindByValue(ls_Value) IsNot Nothing Then ddViewByCalView.SelectedValue = ls_Value
-        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_PERIOD", txtPeriodIncluding.Text, True, ls_User)
-        If IsDate(ls_Value) Then txtPeriodIncluding.Text = ls_Value
+        ' The period is kept as yyyy-MM-dd and shown in the user's date format.
+        ls_Value = gf_GetSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_PERIOD", "", True, ls_User)
+        If IsDate(ls_Value) Then txtPeriodIncluding.Text = CDate(ls_Value).ToShortDateString
     End Sub
 
     Private Sub fp_SaveCalViewUserSettings()
@@ -169,7 +170,7 @@ Partial Public Class Project_AllocateHrsUnits
         gf_WriteSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_INTERVAL", ddInterval.SelectedValue, True, ls_User)
         gf_WriteSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_VIEWBY", ddViewByCalView.SelectedValue, True, ls_User)
         If IsDate(txtPeriodIncluding.Text) Then
-            gf_WriteSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_PERIOD", txtPeriodIncluding.Text, True, ls_User)
+            gf_WriteSettings(Session("cnGlobal"), "ALLOCATE_CALVIEW_PERIOD", CDate(txtPeriodIncluding.Text).ToString("yyyy-MM-dd"), True, ls_User)
         End If
     End Sub
 
