@@ -52,15 +52,15 @@
                 <asp:TextBox ID="txtActivity" runat="server" autocomplete="off" onkeyup="AllocateGetItems(this,event,'ProjCtrl2Act','hdnActivity')"></asp:TextBox>
                 <asp:Image ID="imgLstAct" runat="server" ImageUrl="../images/Buttons/List.gif" AlternateText="List" onclick="AllocateGetItems(document.getElementById('txtActivity'),null,'ProjCtrl2Act','hdnActivity')" />
                 <asp:Label ID="lblControlUnits" runat="server" Text="Hours / Units:"></asp:Label>
-                <asp:TextBox ID="txtControlUnits" runat="server" onkeypress="return AllocateNumericOnly(event,true)"></asp:TextBox>
+                <asp:TextBox ID="txtControlUnits" runat="server" onkeypress="return NumericOnly(event)"></asp:TextBox>
                 <asp:Label ID="Label1" runat="server" Text="Start Date:"></asp:Label>
                 <asp:TextBox ID="txtStartDate" runat="server"></asp:TextBox>
                 <asp:Label ID="Label2" runat="server" Text="End Date:"></asp:Label>
                 <asp:TextBox ID="txtEndDate" runat="server"></asp:TextBox>
                 <asp:Label ID="lblDelay" runat="server" Text="Delay (Days):"></asp:Label>
-                <asp:TextBox ID="txtDelay" runat="server" Text="0" onkeypress="return AllocateNumericOnly(event,false)"></asp:TextBox>
+                <asp:TextBox ID="txtDelay" runat="server" Text="0" onkeypress="return NumericOnly(event)"></asp:TextBox>
                 <asp:Label ID="lblPercentComplete" runat="server" Text="% Complete:"></asp:Label>
-                <asp:TextBox ID="txtPercentComplete" runat="server" Text="0" onkeypress="return AllocateNumericOnly(event,false)"></asp:TextBox>
+                <asp:TextBox ID="txtPercentComplete" runat="server" Text="0" onkeypress="return NumericOnly(event)"></asp:TextBox>
                 <asp:Label ID="lblPriority" runat="server" Text="Priority:"></asp:Label>
                 <asp:DropDownList ID="ddPriority" runat="server"></asp:DropDownList>
                 <asp:Label ID="lblPredecessorTask" runat="server" Text="Predecessor Task:"></asp:Label>
@@ -72,7 +72,7 @@
                 <asp:Label ID="lblEmployeeID" runat="server" Text="Employee ID:"></asp:Label>
                 <asp:TextBox ID="txtEmployee" runat="server" AutoPostBack="True" autocomplete="off" onkeyup="AllocateGetItems(this,event,'ProjCtrl2EV','hdnEmployee')"></asp:TextBox>
                 <asp:Image ID="imglstEmp" runat="server" ImageUrl="../images/Buttons/List.gif" AlternateText="List" onclick="AllocateGetItems(document.getElementById('txtEmployee'),null,'ProjCtrl2EV','hdnEmployee')" />
-                <div id="lstMatch" style="position:absolute; display:none;"></div>
+                <select id="lstMatch" size="8" style="position:absolute; display:none;"></select>
             </asp:Panel>
             <asp:DataGrid ID="gridEmpControlData" runat="server" AutoGenerateColumns="False" AllowSorting="True" CellPadding="2">
                 <SelectedItemStyle CssClass="BQGridSelectedRow" />

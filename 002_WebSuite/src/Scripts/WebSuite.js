@@ -246,3 +246,95 @@ function LogoutNavigator(bCloseWindow) {
     window.location.href = WebSuiteRoot + 'Default.aspx';
 }
 
+
+/* ---- Allocate Hours & Units page (AllocateHrsUnits/Project_AllocateHrsUnits.aspx) ----------------------------- */
+
+// onkeyup of the project, employee and activity boxes: the type-ahead list of Session(sessionKey). Picking a row also
+// puts the row's kind (its last field: EMP, VEN or IsGroup; Activity, ActivityGroup, Expense or ExpenseGroup) into
+// the hidden field hiddenID; typing clears it.
+function AllocateGetItems(txt, evt, sessionKey, hiddenID) {
+    var hid = hiddenID ? document.getElementById(hiddenID) : null;
+    if (!txt.getAttribute('data-allocate')) {
+        txt.setAttribute('data-allocate', '1');
+        var prev = txt.onchange;
+        txt.onchange = function () {
+            var lst = document.getElementById('lstMatch');
+            if (hid && lst && lst.selectedIndex >= 0 && lst.getAttribute('data-for') == txt.id) {
+                var f = lst.options[lst.selectedIndex].value.split(' |. ');
+                if (f[0] == txt.value) hid.value = f[f.length - 1];
+            }
+            return prev ? prev.apply(txt, arguments) : true;
+        };
+    }
+    var code = evt ? evt.keyCode : 0;
+    if (hid && evt && !(code == 13 || code == 27 || code == 9 || code == 16 || (code >= 37 && code <= 40))) hid.value = '';
+    // The list button opens the whole list.
+    fp_LookupList(txt, evt || { keyCode: 0 }, sessionKey, true, 0);
+}
+
+// onclick of Allocate: an employee and a project are needed, dates must be dates and the start may not be after
+// the end. Returns false (and says why) to keep the form from posting.
+function formValidation() {
+    var v = function (id) { var e = document.getElementById(id); return e ? e.value.replace(/^\s+|\s+$/g, '') : ''; };
+    if (v('txtProject') == '') { alert('Please enter a project.'); return false; }
+    if (v('txtEmployee') == '') { alert('Please enter an employee.'); return false; }
+    var s = fp_AllocateParseDate(v('txtStartDate')), e = fp_AllocateParseDate(v('txtEndDate'));
+    if (v('txtStartDate') != '' && s == null) { alert('Start Date is not a date.'); return false; }
+    if (v('txtEndDate') != '' && e == null) { alert('End Date is not a date.'); return false; }
+    if (s && e && s > e) { alert('Start Date of the Task cannot be after End Date'); return false; }
+    return true;
+}
+
+// A date typed in the page's format (hidden field currentDateCulture, e.g. "m/d/yy" or "dd.mm.yy"); null if none.
+function fp_AllocateParseDate(text) {
+    var c = document.getElementById('currentDateCulture');
+    var order = ((c && c.value) || 'm/d/yy').replace(/[^dmy]+/g, ' ').replace(/(\w)\1+/g, '$1').split(' ');
+    var parts = text.split(/[^0-9]+/);
+    if (text == '' || parts.length < 3) return null;
+    var d, m, y;
+    for (var i = 0; i < 3; i++) {
+        if (order[i] == 'd') d = +parts[i]; else if (order[i] == 'm') m = +parts[i]; else y = +parts[i];
+    }
+    if (y < 100) y += 2000;
+    var dt = new Date(y, m - 1, d);
+    return (dt.getMonth() == m - 1 && dt.getDate() == d) ? dt : null;
+}
+
+// The "Data saved / updated / deleted successfully" note, shown for a few seconds in the middle ('MID') or at the
+// top of the page.
+function gf_DisplayUpdateAddMessage(msg, where) {
+    var show = function () {
+        var div = document.createElement('div');
+        div.className = 'BQUpdateAddMessage';
+        div.appendChild(document.createTextNode(msg));
+        div.style.cssText = 'position:fixed;left:50%;transform:translateX(-50%);padding:8px 16px;background:#ffffe0;' +
+            'border:1px solid #999;z-index:200;top:' + (where == 'MID' ? '45%' : '10px');
+        document.body.appendChild(div);
+        setTimeout(function () { if (div.parentNode) div.parentNode.removeChild(div); }, 3000);
+    };
+    if (document.body) show(); else window.addEventListener('load', show);
+}
+
+// onclick of the memo's clock: adds the current date and time, in the user's .NET pattern (e.g. "M/d/yyyy h:mm tt"),
+// on a new line of the memo box.
+function insertTimeStamp(textboxID, pattern) {
+    var txt = document.getElementById(textboxID);
+    if (!txt || txt.readOnly) return;
+    var n = new Date(), h = n.getHours();
+    var two = function (x) { return (x < 10 ? '0' : '') + x; };
+    var map = {
+        yyyy: n.getFullYear(), yy: two(n.getFullYear() % 100), MM: two(n.getMonth() + 1), M: n.getMonth() + 1,
+        dd: two(n.getDate()), d: n.getDate(), HH: two(h), H: h, hh: two(h % 12 || 12), h: h % 12 || 12,
+        mm: two(n.getMinutes()), ss: two(n.getSeconds()), tt: h < 12 ? 'AM' : 'PM'
+    };
+    var stamp = (pattern || 'M/d/yyyy h:mm tt').replace(/yyyy|yy|MM|M|dd|d|HH|H|hh|h|mm|ss|tt/g, function (t) { return map[t]; });
+    txt.value = txt.value + (txt.value == '' ? '' : '\n') + stamp + ' ';
+    txt.focus();
+}
+
+// onclick of Print: shows or hides the page's report links.
+function AllocateTogglePrint(id) {
+    var s = document.getElementById(id);
+    if (s) s.style.display = (s.style.display == 'none' ? 'inline' : 'none');
+    return false;
+}
