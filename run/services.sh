@@ -25,7 +25,7 @@ wait_port() { for _ in $(seq 1 "${2:-60}"); do (exec 3<>"/dev/tcp/127.0.0.1/$1")
 
 start() {
   stop
-  mkdir -p "$tmp" "$top/run/mail"
+  mkdir -p "$tmp" "$top/run/mail/new" "$top/run/mail/cur" "$top/run/mail/tmp"
   pg_ctlcluster 15 "$BQ_PG_CLUSTER" start 2>/dev/null
   su postgres -c "psql -q -p ${pgport:-5432} -c \"ALTER USER postgres PASSWORD 'postgres'\"" >/dev/null
   if [ -f "$top/stubs/SqlServer/bin/SqlServer.dll" ]; then

@@ -66,14 +66,15 @@
                 <asp:Label ID="lblPredecessorTask" runat="server" Text="Predecessor Task:"></asp:Label>
                 <asp:DropDownList ID="ddPredecessorTask" runat="server"></asp:DropDownList>
                 <asp:ImageButton ID="ImgNotifications" runat="server" ImageUrl="../images/Buttons/Notifications.gif" AlternateText="Notifications" Visible="False" />
-                <asp:Label ID="lblMemo" runat="server" Text="Memo:"></asp:Label>
-                <img id="memoTimeStamp" runat="server" src="../images/Buttons/TimeStamp.gif" alt="Time stamp" />
-                <asp:TextBox ID="txtAllocateMemo" runat="server" TextMode="MultiLine" Rows="4" Columns="60"></asp:TextBox>
                 <asp:Label ID="lblEmployeeID" runat="server" Text="Employee ID:"></asp:Label>
                 <asp:TextBox ID="txtEmployee" runat="server" AutoPostBack="True" autocomplete="off" onkeyup="AllocateGetItems(this,event,'ProjCtrl2EV','hdnEmployee')"></asp:TextBox>
                 <asp:Image ID="imglstEmp" runat="server" ImageUrl="../images/Buttons/List.gif" AlternateText="List" onclick="AllocateGetItems(document.getElementById('txtEmployee'),null,'ProjCtrl2EV','hdnEmployee')" />
                 <select id="lstMatch" size="8" style="position:absolute; display:none;"></select>
             </asp:Panel>
+            <%-- Outside the panel: Mono indents a text area's content inside one, and the tab would become part of the memo. --%>
+            <asp:Label ID="lblMemo" runat="server" Text="Memo:"></asp:Label>
+            <img id="memoTimeStamp" runat="server" src="../images/Buttons/TimeStamp.gif" alt="Time stamp" />
+            <asp:TextBox ID="txtAllocateMemo" runat="server" TextMode="MultiLine" Rows="4" Columns="60"></asp:TextBox>
             <asp:DataGrid ID="gridEmpControlData" runat="server" AutoGenerateColumns="False" AllowSorting="True" CellPadding="2">
                 <SelectedItemStyle CssClass="BQGridSelectedRow" />
                 <Columns>
