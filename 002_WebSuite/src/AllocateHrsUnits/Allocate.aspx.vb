@@ -343,8 +343,8 @@ Partial Public Class Project_AllocateHrsUnits
         txtEmployee.Text = String.Empty
         txtControlUnits.Text = String.Empty
         txtControlUnits.Text = String.Empty
-        btnSave.Enabled = True
-        lnkSave.Enabled = True
+        btnSave.Enabled = ViewState("AllowAddNew")
+        lnkSave.Enabled = ViewState("AllowAddNew")
         If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
             lo_AJX_GetDataTables.CurrentProjectID = Session("gs_UserID").ToString()
             lo_AJX_GetDataTables.CurrentUserLoggedIn = Session("gs_UserID").ToString()

@@ -193,10 +193,10 @@ Partial Public Class Project_AllocateHrsUnits
         Dim empID As String
         empID = ""
         Dim lb_ProjectControlON As Boolean
-        Dim RecCount As String = String.Empty
+        Dim RecCount As String = "0"
 
         lb_ProjectControlON = gf_IsProjectControlON(txtProject.Text.Trim, Session.Item("cnGlobal"))
-        ' A blank project sets RecCount to "0", so the ProjectControl filter is not added.
+        ' A blank project, or one without project control, leaves RecCount "0", so the ProjectControl filter is not added.
         If Not txtProject.Text.Trim = String.Empty Then
             If lb_ProjectControlON = True Then
                 RecCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 1 AND ProjectID ='" & txtProject.Text.Trim.Replace("'", "''") & "'", Session.Item("cnGlobal"))

@@ -114,7 +114,7 @@
             <asp:LinkButton ID="lnkPrevious7Weeks" runat="server" Text="Previous 7 Weeks"></asp:LinkButton>
             <asp:ImageButton ID="cmdNext7Weeks" runat="server" ImageUrl="../images/Buttons/Next.gif" AlternateText="Next 7 Weeks" />
             <asp:LinkButton ID="lnkNext7Weeks" runat="server" Text="Next 7 Weeks"></asp:LinkButton>
-            <asp:GridView ID="gridCalview" runat="server" AutoGenerateColumns="False" ShowFooter="True" CellPadding="2">
+            <asp:GridView ID="gridCalview" runat="server" AutoGenerateColumns="False" ShowFooter="True" CellPadding="2" EmptyDataText="No allocations in this period.">
                 <Columns>
                     <asp:BoundField DataField="ID" HeaderText="ID"></asp:BoundField>
                     <asp:BoundField DataField="EmpTitle" HeaderText="Title"></asp:BoundField>
