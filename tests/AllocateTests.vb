@@ -305,7 +305,10 @@ Public Class AllocateTests
 
         Post(b, "ddViewByCalView", "ddViewByCalView", "Project")
         r = Rows(b.Html, "gridCalview")
-        HasRow(r, d.P & " Allocated project &nbsp; 0 3 10 6 4 0 0 0 Ann One " & d.A & " Design 3 6 6 0 0 0 0 Bob Two " & d.A & " Design 0 4 0 4")
+        HasRow(r, d.P & " Allocated project &nbsp; 0 3 10 6 4 0 0 0 ")
+        Dim row = r.Find(Function(x) x.StartsWith(d.P & " "))
+        Assert.Contains("Ann One " & d.A & " Design 3 6 6 0 0 0 0", row)
+        Assert.Contains("Bob Two " & d.A & " Design 0 4 0 4 0 0 0", row)
 
         Post(b, "lnkNext7Weeks")
         Assert.Equal(Us(wed.AddDays(49)), Field(b, "txtPeriodIncluding"))
@@ -349,7 +352,8 @@ Public Class AllocateTests
     Public Sub PrintLinksBuildTheReportAndOpenTheViewer()
         Dim d = Seed()
         Dim reports = IO.Path.Combine(Root, "002_WebSuite", "src", "Reports")
-        For Each f In {"Project/Project Allocation Units Summary.rpt", "Project/Project Allocation Calendar.rpl", "Employee/Employee Allocation Calendar Summarized.rpl"}
+        Dim files = {"Project/Project Allocation Units Summary.rpt", "Project/Project Allocation Calendar.rpl", "Employee/Employee Allocation Calendar Summarized.rpl"}
+        For Each f In files
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(reports, f)))
             IO.File.WriteAllText(IO.Path.Combine(reports, f), "")
         Next
@@ -368,18 +372,26 @@ Public Class AllocateTests
         Post(b, "ddViewBy", "ddViewBy", "Employee", "txtEmployee", d.E1)
         Post(b, "lnkPrintAllocation1")
         Assert.Contains("alert('The report file Employee Allocation Units Summary.rpt was not found.'", b.Html)
+        For Each f In files
+            IO.File.Delete(IO.Path.Combine(reports, f))
+        Next
     End Sub
 
     <Fact>
-    Public Sub SecurityOnAppliesTheUsersRights()
+    Public Sub SecurityAppliesTheUsersRights()
         Dim d = Seed()
         Dim noView = Unique("U"), noAdd = Unique("U")
         Exec("INSERT INTO SecurityTable (ModuleID, EmployeeID, Settings) VALUES (54, @p0, '|0|1|1|1|1|1|1|1|1|1|1|'), (54, @p1, '|1|0|1|0|1|1|1|1|1|1|1|')", noView, noAdd)
         Alloc(d.P, d.E1, d.A, 1, New Date(2031, 8, 4), New Date(2031, 8, 4))
+        ' Security off: a user who manages no project sees every project in the calendar.
+        Dim b = Open(noAdd)
+        Post(b, "lnkCalView")
+        Post(b, "ddViewByCalView", "ddViewByCalView", "Project", "ddInterval", "Week", "txtPeriodIncluding", "08/04/2031")
+        HasRow(Rows(b.Html, "gridCalview"), d.P & " ")
         Exec("UPDATE Miscellaneous SET SecurityOn = -1")
         Try
             Assert.Contains("You do not have permission to access this screen.", Open(noView).Html)
-            Dim b = Open(noAdd)
+            b = Open(noAdd)
             Assert.Contains("aspNetDisabled", Regex.Match(b.Html, "<input[^>]*id=""btnNew""[^>]*>").Value)
             Assert.Contains("aspNetDisabled", Regex.Match(b.Html, "<input[^>]*id=""btnSave""[^>]*>").Value)
             Post(b, "txtProject", "txtProject", d.P)

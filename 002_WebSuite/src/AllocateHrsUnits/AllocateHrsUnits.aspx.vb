@@ -107,8 +107,8 @@ Partial Public Class Project_AllocateHrsUnits
             Catch ex As Exception
             End Try
 
-            ' With security off, only AllowAddNew is set. The Allocate_* Session and ViewState
-            ' flags keep whatever values they had before.
+            ' With security off every right is allowed: the ViewState flags stay unset (unset
+            ' allows) and the project and employee-control flags are set on.
             If Session.Item("gb_SecurityOn") = True Then
                 ' Response.End stops the request, so nothing below runs for a user without view
                 ' permission.
@@ -178,6 +178,9 @@ Partial Public Class Project_AllocateHrsUnits
                 Else
                     ViewState.Item("Allocate_Allow_Access_To_ Notifications") = True
                 End If
+            Else
+                Session.Item("Allocate_EmployeeControl") = True
+                Session.Item("Allocate_AllowViewAllProjects") = True
             End If
         End If
 
