@@ -14,7 +14,8 @@ End Class
 
 Class Translator
     Public Params As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Public Columns As New List(Of String())  ' (table, column spelling, "bit" or "") declared by CREATE/ALTER TABLE
+    Public Columns As New List(Of String())  ' (table, column spelling, MapType's note) declared by CREATE/ALTER TABLE
+    Public TableName As String ' spelling of the table CREATE TABLE names
 
     Shared Function Lex(sql As String) As List(Of Tok)
         Dim r As New List(Of Tok), i = 0, n = sql.Length
@@ -88,7 +89,7 @@ Class Translator
                     (u = "SELECT" AndAlso first = "INSERT" AndAlso Not sig.Any(Function(x) x.U = "VALUES" OrElse x.U = "SELECT")) OrElse
                     (u = "SELECT" AndAlso first = "WITH") OrElse
                     (u = "SET" AndAlso first = "UPDATE") OrElse (first = "ALTER" AndAlso u <> "ALTER") OrElse
-                    (first = "BEGIN" AndAlso sig.Count = 1) OrElse (u = "WITH" AndAlso first <> "WITH")
+                    (first = "BEGIN" AndAlso sig.Count = 1) OrElse (u = "IF" AndAlso (first = "DROP" OrElse first = "CREATE")) OrElse (u = "WITH" AndAlso first <> "WITH")
                 If Not keep Then all.Add(cur) : cur = New List(Of Tok)
             End If
             If t.K = "o"c AndAlso t.T = "(" Then depth += 1
@@ -134,7 +135,8 @@ Class Translator
     End Function
 
     ' SQL Server type name (with its arguments) at t(i) to a PostgreSQL type; i moves past it.
-    Shared Function MapType(t As List(Of Tok), ByRef i As Integer, Optional ByRef isBit As Boolean = False) As String
+    ' note: "bit" for bit, "max" for long text/binary (ntext, nvarchar(max), ...), else "".
+    Shared Function MapType(t As List(Of Tok), ByRef i As Integer, Optional ByRef note As String = "") As String
         Dim u = t(i).U, args = "", nm = Name(t(i))
         i += 1
         If Sig(t, i) = "(" Then
@@ -142,7 +144,7 @@ Class Translator
             args = String.Concat(t.Skip(i).Take(c - i + 1).Select(Function(x) x.T))
             i = c + 1
         End If
-        isBit = (u = "BIT")
+        note = If(u = "BIT", "bit", If({"TEXT", "NTEXT", "IMAGE", "XML"}.Contains(u) OrElse args.ToUpperInvariant().Contains("MAX"), "max", ""))
         Select Case u
             Case "BIT", "TINYINT" : Return "smallint"
             Case "MONEY" : Return "numeric(19,4)"
@@ -185,9 +187,20 @@ Class Translator
                             sb.Append(" LIMIT ").Append(l.Value) : limits.Remove(l)
                         Next
                     End Sub
+        ' SQL Server sorts NULLs first (ascending) and last (descending); PostgreSQL does the opposite
+        Dim orderAt As New HashSet(Of Integer), prevU = ""
+        Dim endItem = Sub(d As Integer)
+                          If orderAt.Remove(d) Then sb.Append(If(prevU = "DESC", " NULLS LAST", " NULLS FIRST"))
+                      End Sub
         Dim i = a
         While i < b
             Dim tk = t(i), u = tk.U, nx = If(i + 1 < b, t(i + 1).U, "")
+            If i > a Then prevU = t(i - 1).U
+            If orderAt.Contains(depth) AndAlso (u = "," OrElse u = ")" OrElse u = "UNION" OrElse u = "EXCEPT" OrElse u = "INTERSECT" OrElse u = "OFFSET" OrElse u = "FOR") Then
+                endItem(depth)
+                If u = "," Then orderAt.Add(depth)
+            End If
+            If u = "ORDER" AndAlso nx = "BY" Then orderAt.Add(depth)
             If sb.Length > 0 AndAlso Not (tk.K = "o"c AndAlso ",.)".Contains(tk.T)) AndAlso sb(sb.Length - 1) <> "("c AndAlso sb(sb.Length - 1) <> "."c Then sb.Append(" "c)
             Select Case tk.K
                 Case "s"c : sb.Append(Lit(tk.T))
@@ -244,6 +257,8 @@ Class Translator
                         Case u = "CLUSTERED" OrElse u = "NONCLUSTERED" OrElse u = "ROWGUIDCOL"
                         Case (u = "ON" OrElse u = "TEXTIMAGE_ON") AndAlso (nx = "PRIMARY")
                             i += 2 : Continue While
+                        Case u = "WITH" AndAlso (nx = "CHECK" OrElse nx = "NOCHECK")
+                            i += 2 : Continue While
                         Case u = "COLLATE"
                             i += 2 : Continue While
                         Case u = "IDENTITY" AndAlso (t(0).U = "CREATE" OrElse t(0).U = "ALTER")
@@ -258,6 +273,8 @@ Class Translator
             End Select
             i += 1
         End While
+        If b > a Then prevU = t(b - 1).U
+        endItem(0)
         flush(0)
         Return sb.ToString()
     End Function
@@ -268,18 +285,23 @@ Class Translator
         If open < 0 Then Return Tr(t)
         Dim tbl = t(open - 1), cl = Close(t, open), sb As New StringBuilder
         Dim temp = tbl.T.StartsWith("#")
+        TableName = tbl.T
         sb.Append(If(temp, "CREATE TEMP TABLE ", "CREATE TABLE ")).Append(Name(tbl)).Append(" (")
         Dim starts = {open}.Concat(Commas(t, open, cl)).ToList()
         For e = 0 To starts.Count - 1
             Dim s = starts(e) + 1, f = If(e + 1 < starts.Count, starts(e + 1), cl)
             If e > 0 Then sb.Append(", ")
             If {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "INDEX"}.Contains(t(s).U) Then
-                sb.Append(Tr(t, s, f))
+                Dim part = t.Take(f).ToList() ' key column lists take no ASC/DESC in PostgreSQL
+                For k = s To f - 1
+                    If part(k).U = "ASC" OrElse part(k).U = "DESC" Then part(k) = New Tok(" "c, "")
+                Next
+                sb.Append(Tr(part.Where(Function(x) x.K <> " "c).ToList(), s, f - part.Skip(s).Count(Function(x) x.K = " "c)))
             Else
-                Dim p = s + 1, isBit As Boolean
-                Dim ty = MapType(t, p, isBit)
+                Dim p = s + 1, note = ""
+                Dim ty = MapType(t, p, note)
                 sb.Append(Name(t(s))).Append(" "c).Append(ty).Append(" "c).Append(Tr(t, p, f))
-                Columns.Add({Name(tbl), t(s).T, If(isBit, "bit", "")})
+                Columns.Add({Name(tbl), t(s).T, note})
             End If
         Next
         Return sb.Append(")").ToString()
@@ -287,16 +309,19 @@ Class Translator
 
     ' ALTER TABLE name ADD col type ...: maps the type.
     Function AlterTable(t As List(Of Tok)) As String
-        Dim ad = t.FindIndex(Function(x) x.U = "ADD")
+        Dim ad = t.FindIndex(Function(x) x.U = "ADD"), df = t.FindIndex(Function(x) x.U = "DEFAULT"), fr = t.FindLastIndex(Function(x) x.U = "FOR")
+        If ad > 0 AndAlso df > ad AndAlso fr > df AndAlso fr = t.Count - 2 Then ' ADD CONSTRAINT name DEFAULT value FOR column
+            Return Tr(t, 0, ad) & " ALTER COLUMN " & Name(t(fr + 1)) & " SET DEFAULT " & Tr(t, df + 1, fr)
+        End If
         If ad < 0 OrElse ad + 2 >= t.Count OrElse {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK"}.Contains(t(ad + 1).U) Then Return Tr(t)
-        Dim p = ad + 2, isBit As Boolean
-        Dim ty = MapType(t, p, isBit)
-        Columns.Add({Name(t(ad - 1)), t(ad + 1).T, If(isBit, "bit", "")})
+        Dim p = ad + 2, note = ""
+        Dim ty = MapType(t, p, note)
+        Columns.Add({Name(t(ad - 1)), t(ad + 1).T, note})
         Return Tr(t, 0, ad + 2) & " " & ty & " " & Tr(t, p)
     End Function
 
     ' Functions, operators and settings a database needs for the translated SQL; run once per database.
-    Public Const InitVersion As Integer = 1
+    Public Const InitVersion As Integer = 3
     Public Shared ReadOnly InitSql As String = "
 CREATE EXTENSION IF NOT EXISTS citext;
 CREATE OR REPLACE FUNCTION bq_cat(text, text) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 || $2';
@@ -308,6 +333,20 @@ DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = citext, RIGHTARG = citext, FUNCTION = bq_cat);
   CREATE OPERATOR + (LEFTARG = citext, RIGHTARG = text, FUNCTION = bq_cat);
   CREATE OPERATOR + (LEFTARG = text, RIGHTARG = citext, FUNCTION = bq_cat);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+CREATE OR REPLACE FUNCTION bq_uuid_text(uuid) RETURNS citext LANGUAGE sql IMMUTABLE STRICT AS 'SELECT upper($1::text)::citext';
+DO $$ BEGIN
+  CREATE CAST (uuid AS citext) WITH FUNCTION bq_uuid_text(uuid);
+EXCEPTION WHEN duplicate_object THEN NULL; END $$;
+CREATE OR REPLACE FUNCTION bq_eq(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 = $2::uuid';
+CREATE OR REPLACE FUNCTION bq_eq(text, uuid) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1::uuid = $2';
+CREATE OR REPLACE FUNCTION bq_ne(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 <> $2::uuid';
+CREATE OR REPLACE FUNCTION bq_ne(text, uuid) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1::uuid <> $2';
+DO $$ BEGIN
+  CREATE OPERATOR = (LEFTARG = uuid, RIGHTARG = text, FUNCTION = bq_eq);
+  CREATE OPERATOR = (LEFTARG = text, RIGHTARG = uuid, FUNCTION = bq_eq);
+  CREATE OPERATOR <> (LEFTARG = uuid, RIGHTARG = text, FUNCTION = bq_ne);
+  CREATE OPERATOR <> (LEFTARG = text, RIGHTARG = uuid, FUNCTION = bq_ne);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT length(rtrim($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT strpos(lower($2), lower($1))';
