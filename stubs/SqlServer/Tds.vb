@@ -21,7 +21,10 @@ Class TdsSession
                 Dim type As Integer, status As Integer
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
-                If (status And &H8) <> 0 AndAlso db IsNot Nothing AndAlso db.InTran Then db.Tran(10) ' reset connection
+                If (status And &H8) <> 0 AndAlso db IsNot Nothing Then ' reset connection (a pooled connection reused)
+                    If db.InTran Then db.Tran(10)
+                    db.FmtOnly = False : db.Browse = False
+                End If
                 Select Case type
                     Case &H12 : Prelogin()
                     Case &H10 : If Not Login(msg) Then Exit Do
@@ -216,9 +219,9 @@ Class TdsSession
             ElseIf t Is GetType(Guid) Then
                 kind(c) = &H24 : size(c) = 16
             ElseIf t Is GetType(Byte()) Then
-                kind(c) = &HA5 : size(c) = If(vals.All(Function(v) CType(v, Byte()).Length <= 8000), 8000, &HFFFF)
+                kind(c) = &HA5 : size(c) = If(Not col.IsMax AndAlso vals.All(Function(v) CType(v, Byte()).Length <= 8000), 8000, &HFFFF)
             Else
-                kind(c) = &HE7 : size(c) = If(vals.All(Function(v) v.ToString().Length <= 4000), 8000, &HFFFF)
+                kind(c) = &HE7 : size(c) = If(Not col.IsMax AndAlso vals.All(Function(v) v.ToString().Length <= 4000), 8000, &HFFFF)
             End If
             B(kind(c))
             If kind(c) = &HE7 OrElse kind(c) = &HA5 Then W(size(c)) Else B(size(c))
@@ -226,6 +229,20 @@ Class TdsSession
             If kind(c) = &HE7 Then Bytes(Collation)
             BStr(col.Name)
         Next
+        Dim tables = r.Columns.Where(Function(x) x.BaseTable IsNot Nothing).Select(Function(x) x.BaseTable).Distinct().ToList()
+        If tables.Count > 0 Then ' browse mode: TABNAME and COLINFO tell SqlCommandBuilder the base table and key
+            B(&HA4) : W(tables.Sum(Function(x) 3 + 2 * x.Length))
+            For Each tb In tables
+                B(1) : UStr(tb)
+            Next
+            B(&HA5) : W(r.Columns.Sum(Function(x) 3 + If(x.BaseColumn IsNot Nothing AndAlso x.BaseColumn <> x.Name, 1 + 2 * x.BaseColumn.Length, 0)))
+            For c = 0 To n - 1
+                Dim col = r.Columns(c), diff = col.BaseColumn IsNot Nothing AndAlso col.BaseColumn <> col.Name
+                B(c + 1) : B(If(col.BaseTable Is Nothing, 0, tables.IndexOf(col.BaseTable) + 1))
+                B(If(col.BaseTable Is Nothing, 4, 0) Or If(col.IsKey, 8, 0) Or If(diff, &H20, 0))
+                If diff Then BStr(col.BaseColumn)
+            Next
+        End If
         For Each row In r.Rows
             B(&HD1)
             For c = 0 To n - 1
