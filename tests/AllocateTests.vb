@@ -40,7 +40,7 @@ Public Class AllocateTests
     End Function
 
     Private Shared Function Us(value As Date) As String
-        Return value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+        Return value.ToString("d", CultureInfo.GetCultureInfo("en-US"))
     End Function
 
     ' Logs in (making the user with this test's password) and opens the page.
@@ -296,7 +296,7 @@ Public Class AllocateTests
         Exec("INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDate, aHours) VALUES (@p0, @p1, @p2, @p3, @p4, 3)", Guid.NewGuid(), d.E1, d.P, d.A, wed)
         Dim b = Open()
         Post(b, "lnkCalView")
-        Post(b, "ddViewByCalView", "ddViewByCalView", "Employee", "ddInterval", "Week", "txtPeriodIncluding", Us(wed))
+        Post(b, "lnkRefresh", "ddViewByCalView", "Employee", "ddInterval", "Week", "txtPeriodIncluding", Us(wed))
         ' Week of Sunday 11 Jan: E1 has 6 units in the first week and 3 actual hours; E2 4 units in the second.
         Dim r = Rows(b.Html, "gridCalview")
         Assert.Contains(Us(wed.AddDays(-3)), r(0))
@@ -386,7 +386,7 @@ Public Class AllocateTests
         ' Security off: a user who manages no project sees every project in the calendar.
         Dim b = Open(noAdd)
         Post(b, "lnkCalView")
-        Post(b, "ddViewByCalView", "ddViewByCalView", "Project", "ddInterval", "Week", "txtPeriodIncluding", "08/04/2031")
+        Post(b, "lnkRefresh", "ddViewByCalView", "Project", "ddInterval", "Week", "txtPeriodIncluding", "08/04/2031")
         HasRow(Rows(b.Html, "gridCalview"), d.P & " ")
         Exec("UPDATE Miscellaneous SET SecurityOn = -1")
         Try
