@@ -277,6 +277,7 @@ Public Class AllocateTests
 
         ' New puts the form back; Delete removes the selected allocation.
         Post(b, Target(b.Html, d.E2))
+        Assert.Equal(a.ToString(), Field(b, "ddPredecessorTask"))
         Post(b, "lnkNew")
         Assert.Contains("id=""lnkSave""", b.Html)
         Assert.Equal("", Field(b, "txtActivity"))
