@@ -300,7 +300,7 @@ Public Class AllocateTests
         Post(b, "lnkRefresh", "ddViewByCalView", "Employee", "ddInterval", "Week", "txtPeriodIncluding", Us(wed))
         ' Week of Sunday 11 Jan: E1 has 6 units in the first week and 3 actual hours; E2 4 units in the second.
         Dim r = Rows(b.Html, "gridCalview")
-        Assert.Contains(Us(wed.AddDays(-3)), r(0))
+        Assert.True(r(0).Contains(Us(wed.AddDays(-3))), String.Join(" | ", r) & " / " & Field(b, "txtPeriodIncluding") & " " & Field(b, "ddInterval") & " " & Field(b, "ddViewByCalView"))
         HasRow(r, d.E1 & " " & d.E1 & " Ann One &nbsp; 3 6 6 0 0 0 0 " & d.P & " " & d.A & " Design 3 6 6 0")
         HasRow(r, d.E2 & " " & d.E2 & " Bob Two &nbsp; 0 4 0 4 0 0 0")
 
