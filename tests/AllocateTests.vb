@@ -105,12 +105,9 @@ Public Class AllocateTests
         Return New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&text=" & text & "&start=1&field=0")
     End Function
 
-    ' The repository (the test assembly is in tests/bin).
-    Private Shared ReadOnly Root As String = IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(AllocateTests).Assembly.Location), "..", ".."))
-
     Private Shared Function MailsTo(address As String) As List(Of String)
         Dim l As New List(Of String)
-        Dim dir = IO.Path.Combine(Root, "run", "mail", "new")
+        Dim dir = IO.Path.Combine(Top, "run", "mail", "new")
         If IO.Directory.Exists(dir) Then
             For Each f In IO.Directory.GetFiles(dir)
                 Dim text = IO.File.ReadAllText(f)
@@ -352,7 +349,7 @@ Public Class AllocateTests
     <Fact>
     Public Sub PrintLinksBuildTheReportAndOpenTheViewer()
         Dim d = Seed()
-        Dim reports = IO.Path.Combine(Root, "002_WebSuite", "src", "Reports")
+        Dim reports = IO.Path.Combine(Top, "002_WebSuite", "src", "Reports")
         Dim files = {"Project/Project Allocation Units Summary.rpt", "Project/Project Allocation Calendar.rpl", "Employee/Employee Allocation Calendar Summarized.rpl"}
         For Each f In files
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(reports, f)))
