@@ -107,8 +107,8 @@ Partial Public Class Project_AllocateHrsUnits
             Catch ex As Exception
             End Try
 
-            ' With security off, only AllowAddNew is set. The Allocate_* Session and ViewState
-            ' flags keep whatever values they had before.
+            ' With security off every right is allowed: the ViewState flags stay unset (unset
+            ' allows) and the project and employee-control flags are set on.
             If Session.Item("gb_SecurityOn") = True Then
                 ' Response.End stops the request, so nothing below runs for a user without view
                 ' permission.
@@ -178,6 +178,9 @@ Partial Public Class Project_AllocateHrsUnits
                 Else
                     ViewState.Item("Allocate_Allow_Access_To_ Notifications") = True
                 End If
+            Else
+                Session.Item("Allocate_EmployeeControl") = True
+                Session.Item("Allocate_AllowViewAllProjects") = True
             End If
         End If
 
@@ -193,10 +196,10 @@ Partial Public Class Project_AllocateHrsUnits
         Dim empID As String
         empID = ""
         Dim lb_ProjectControlON As Boolean
-        Dim RecCount As String = String.Empty
+        Dim RecCount As String = "0"
 
         lb_ProjectControlON = gf_IsProjectControlON(txtProject.Text.Trim, Session.Item("cnGlobal"))
-        ' A blank project sets RecCount to "0", so the ProjectControl filter is not added.
+        ' A blank project, or one without project control, leaves RecCount "0", so the ProjectControl filter is not added.
         If Not txtProject.Text.Trim = String.Empty Then
             If lb_ProjectControlON = True Then
                 RecCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 1 AND ProjectID ='" & txtProject.Text.Trim.Replace("'", "''") & "'", Session.Item("cnGlobal"))
