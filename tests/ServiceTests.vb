@@ -231,6 +231,7 @@ Public Class ServiceTests
         Dim url = BaseUrl & "/BQOWSWebService/BQOService.svc/DownloadFile?pTokenID=" & t & "&pEmployeeID=" & E & "&pBaseUrl=x&pLinkedFileID="
         Assert.Equal(bytes, wc.DownloadData(url & file.ToString()))
         Assert.Equal("File not found", wc.DownloadString(url & gone.ToString()))
+        IO.File.Delete(path)
     End Sub
 
     <Fact>
