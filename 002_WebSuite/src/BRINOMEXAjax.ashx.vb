@@ -1066,7 +1066,7 @@ Public Class BRINOMEXAjax
             End If
 
             If context.Session("TcSVIncomeExpenseAccountTableAJAX") Is Nothing Then
-                Dim loADOGetDataTables As AJAXEngine.GetDataTables = Nothing
+                Dim loADOGetDataTables As New AJAXEngine.GetDataTables(CType(context.Session("cnGlobal"), OleDbConnection), IIf(context.Session("gs_DataProvider").ToString.ToUpper = "JET", BQENUMS.BQWS_DataBaseType.MSAccess, BQENUMS.BQWS_DataBaseType.SQL))
                 context.Session("TcSVIncomeExpenseAccountTableAJAX") = loADOGetDataTables.GetDataTable(BQENUMS.BQWS_TableName.IncomeExpenseAccount, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, "", 999)
             End If
             TcSVIncomeExpenseAccountTable = CType(context.Session("TcSVIncomeExpenseAccountTableAJAX"), DataTable)

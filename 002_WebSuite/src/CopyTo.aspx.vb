@@ -140,7 +140,7 @@ Partial Class CopyTo
             '-----------------------------------------------------------------------------
 
             Dim lst_sql As String = "SELECT EmpNSS FROM Employee WHERE EmployeeID='" & txtCopyFrom.Text.ToUpper.Replace("'", "''") & "';"
-            gf_ExecuteQueryScalar(lst_sql, CType(Session("cnGlobal"), OleDbConnection))
+            ls_NSS = gf_ExecuteQueryScalar(lst_sql, CType(Session("cnGlobal"), OleDbConnection)).Replace("'", "''")
             lst_sql = "UPDATE Employee SET EmpNSS= '" & ls_NSS & "' WHERE EmployeeID='" & txtCopyTo.Text.ToUpper & "';"
             gf_ExecuteQuery(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), lst_sql)
 
