@@ -17,7 +17,7 @@
             <asp:Label ID="Label2" runat="server" Text="Copy To:"></asp:Label>
             <asp:TextBox ID="txtCopyTo" runat="server"></asp:TextBox>
             <asp:Image ID="imgLst2" runat="server" ImageUrl="../images/Buttons/List.gif" AlternateText="List" />
-            <div id="lstMatch" style="position:absolute; display:none;"></div>
+            <select id="lstMatch" size="8" style="position:absolute; display:none;"></select>
         </asp:Panel>
         <asp:Panel ID="pnlBottom" runat="server">
             <asp:ImageButton ID="cmbSave" runat="server" ImageUrl="../images/Buttons/Save.gif" AlternateText="Save" />
