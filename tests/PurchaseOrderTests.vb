@@ -128,4 +128,386 @@ Public Class PurchaseOrderTests
         b.PostBack(F("HiddenFieldPOID", POID(number).ToString(), "TxtBxAjxListPON", number), eventTarget:="TxtBxAjxListPON")
         Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
     End Sub
+
+    Private Shared Function Alerts(b As Browser) As String
+        Return String.Join(" | ", Regex.Matches(b.Html, "alert\('([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    Private Shared Sub SetSetting(key As String, value As String, Optional user As String = "")
+        Exec("DELETE FROM Settings WHERE SettingID = @p0 AND UserID = @p1", key, user)
+        If value IsNot Nothing Then Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0, @p1, @p2)", key, user, value)
+    End Sub
+
+    ' J1, J8: a new page offers the next free number after PO_LASTPONUM, today's date and Active; New clears an
+    ' entered form back to that.
+    <Fact>
+    Public Sub NewFormOffersTheNextFreeNumber()
+        Dim prefix = Unique("N-")
+        SetSetting("PO_LASTPONUM", prefix & "{0041}")
+        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID) VALUES (@p0, @p1, 'X')", Guid.NewGuid(), prefix & "0042")
+        Dim d = Seed(), b = Open()
+        Assert.Equal(prefix & "0043", Value(b, "TxtPONOAjx"))
+        Assert.Matches("<option selected=""selected"" value=""" & Today.Day & """", b.Html)
+        Assert.Matches("id=""ChkIsActive""[^>]*checked", b.Html)
+        Assert.Contains("id=""LnkSave""", b.Html)
+        b.PostBack(F("TxtAjxVendor", d.Vendor), eventTarget:="TxtAjxVendor")
+        b.PostBack(F("TxtPONOAjx", "typed"), eventTarget:="LnkNewRecord")
+        Assert.Equal("", Value(b, "TxtAjxVendor"))
+        Assert.Equal(prefix & "0043", Value(b, "TxtPONOAjx"))
+    End Sub
+
+    ' J2: Save writes the header and the first line, its rate from the project's fee schedule for this vendor.
+    <Fact>
+    Public Sub SaveWritesThePOAndItsFirstLine()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        Dim po = Table("SELECT * FROM PurchaseOrder WHERE PONumber = @p0", number)
+        Assert.Equal(1, po.Rows.Count)
+        Assert.Equal(d.Vendor, po.Rows(0)("VendorID"))
+        Assert.Equal(d.Client, po.Rows(0)("ClientID"))
+        Assert.Equal("1 Main St Springfield IL 62701", CStr(po.Rows(0)("ShipToAddress")).Trim())
+        Assert.Equal(0, CInt(po.Rows(0)("IsInActive")))
+        Assert.Equal(Today, CDate(po.Rows(0)("PODate")))
+        Dim line = Lines(number).Rows(0)
+        Assert.Equal(d.Activity, line("ItemID"))
+        Assert.Equal(1, CInt(line("ItemType")))
+        Assert.Equal(d.Client, line("ClientID"))
+        Assert.Equal(3.0, CDbl(line("Units")))
+        Assert.Equal(55.0, CDbl(line("Rate")))
+        Assert.Equal("fee memo", line("PODMemo"))
+        Assert.Contains("Total Amount: $165.00", b.Html)
+        Assert.Contains("id=""lnkSubmit""", b.Html)
+        Dim counter = CStr(Scalar("SELECT SettingValue FROM Settings WHERE SettingID = 'PO_LASTPONUM' AND UserID = ''"))
+        Assert.Contains("{", counter)
+        Assert.Equal(number, counter.Replace("{", "").Replace("}", ""))
+    End Sub
+
+    ' J3, J13: lines added to an opened PO; without a fee-schedule row the rate is the activity's or expense's own.
+    <Fact>
+    Public Sub AddedLinesTakeFeeScheduleElseDefaultRates()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        b = Open()
+        OpenPO(b, number)
+        For Each l In {New Object() {d.PlainProject, d.OtherActivity, True, 25.0, 1}, New Object() {d.Project, d.Expense, False, 9.0, 0},
+                       New Object() {d.PlainProject, d.Expense, False, 7.0, 0}}
+            b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkCancel")
+            EnterLine(b, CStr(l(0)), CStr(l(1)), CBool(l(2)), "2")
+            b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkSave")
+            Dim row = Lines(number).Rows(Lines(number).Rows.Count - 1)
+            Assert.Equal(l(1), row("ItemID"))
+            Assert.Equal(CDbl(l(3)), CDbl(row("Rate")))
+            Assert.Equal(CInt(l(4)), CInt(row("ItemType")))
+        Next
+        Assert.Equal(4, Lines(number).Rows.Count)
+        Assert.Equal("expense memo", Lines(number).Rows(3)("PODMemo"))
+        Assert.Contains("Total Amount: $247.00", b.Html)
+    End Sub
+
+    ' J4, J5, J24: the pencil shows a line; Update writes the header and the line; back on the grid, Cancel leaves
+    ' the edit for an empty new line.
+    <Fact>
+    Public Sub LineIsShownUpdatedAndCancelled()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        Click(b, RowButton(b, d.Activity, "imgEditButton"))
+        Assert.Equal(d.Activity, Value(b, "txtItemIDajxForPoDet"))
+        Assert.Equal("3.00", Value(b, "txtUnits"))
+        Assert.Equal("$165.00", Value(b, "txtAmount"))
+        Assert.Contains(">Return</a>", b.Html)
+        b.PostBack(F("txtUnits", "4", "TxtDescription", "changed", "TxtMemmo", "header memo", "cmbPaymenterm", d.TermID.ToString()), eventTarget:="lnkUpdate")
+        Assert.Contains("Data updated successfully.", Alerts(b))
+        Dim line = Lines(number).Rows(0)
+        Assert.Equal(4.0, CDbl(line("Units")))
+        Assert.Equal("changed", line("Description"))
+        Assert.Equal("header memo", Scalar("SELECT POMemo FROM PurchaseOrder WHERE PONumber = @p0", number))
+        Assert.Equal(d.TermID, Scalar("SELECT TermID FROM PurchaseOrder WHERE PONumber = @p0", number))
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnlClose")
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkCancel")
+        Assert.Equal("", Value(b, "txtItemIDajxForPoDet"))
+        Assert.Equal("1", Value(b, "txtUnits"))
+    End Sub
+
+    ' J6: the red icon asks first; Cancel keeps the line, OK deletes it with its receipts.
+    <Fact>
+    Public Sub DeleteLineAsksThenRemovesItAndItsReceipts()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkCancel")
+        EnterLine(b, d.PlainProject, d.OtherActivity, True)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkSave")
+        Dim second = CType(Lines(number).Rows(1)("PODetailID"), Guid)
+        Exec("INSERT INTO PurchaseOrderReceived (PODetailID) VALUES (@p0)", second)
+        Click(b, RowButton(b, d.OtherActivity, "imgDeleteButton"))
+        Assert.Contains("has items received against it", b.Html)
+        b.PostBack(New Dictionary(Of String, String), "cmdAlertCancel")
+        Assert.Equal(2, Lines(number).Rows.Count)
+        Click(b, RowButton(b, d.OtherActivity, "imgDeleteButton"))
+        b.PostBack(New Dictionary(Of String, String), "cmdPnlOk")
+        Assert.Equal(1, Lines(number).Rows.Count)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrderReceived WHERE PODetailID = @p0", second)))
+        Assert.DoesNotContain(d.OtherActivity, b.Html)
+    End Sub
+
+    ' J7: Delete removes the PO with its lines and receipts, then shows another PO or a new form.
+    <Fact>
+    Public Sub DeletePORemovesItsLinesAndReceipts()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        Dim id = POID(number)
+        Exec("INSERT INTO PurchaseOrderReceived (PODetailID) SELECT PODetailID FROM PurchaseOrderDetail WHERE POID = @p0", id)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkDelete")
+        Assert.Contains("has items received against it", b.Html)
+        b.PostBack(New Dictionary(Of String, String), "cmdPnlOk")
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrder WHERE POID = @p0", id)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrderDetail WHERE POID = @p0", id)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrderReceived r LEFT JOIN PurchaseOrderDetail d ON d.PODetailID = r.PODetailID WHERE d.PODetailID IS NULL")))
+        Assert.NotEqual(number, Value(b, "TxtBxAjxListPON"))
+    End Sub
+
+    ' J9, J10: View Previous POs shows a stored PO; a number picked from the type-ahead opens that PO.
+    <Fact>
+    Public Sub ViewPreviousThenOpenAChosenPO()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        b = Open()
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkBtnViewPO")
+        Assert.Contains(">Create New PO</a>", b.Html)
+        Assert.NotNull(Value(b, "TxtBxAjxListPON"))
+        b.Get("/WebSuite/GetItems.ashx?key=POIDTableAjax&field=1&text=" & Uri.EscapeDataString(number))
+        Assert.StartsWith(POID(number).ToString().ToUpper() & " |. " & number & " | " & d.Vendor, b.Html.ToUpper())
+        b.Get(PageUrl)
+        OpenPO(b, number)
+        Assert.Equal(d.Vendor, Value(b, "TxtAjxVendor"))
+        Assert.Equal(d.Client, Value(b, "txtShipToAjx"))
+        Assert.Contains("Total Amount: $165.00", b.Html)
+        Assert.Contains("POTransHistory.aspx?ParamPOID=" & POID(number).ToString(), b.Html, StringComparison.OrdinalIgnoreCase)
+    End Sub
+
+    ' J22: the previous-PO tab lists every PO, ten a page, sorts on a header, and a row's link opens that PO.
+    <Fact>
+    Public Sub PreviousPOTabPagesSortsAndOpens()
+        Dim prefix = "ZZZ" & Unique("")
+        For i As Integer = 1 To 12
+            Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, PODate, ApprovalStatus) VALUES (@p0, @p1, 'V', @p2, 2)", Guid.NewGuid(), prefix & i.ToString("00"), Today)
+        Next
+        Dim b = Open()
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkViewPreviousPOTab")
+        Assert.Contains("id=""pnlGridPreviousPOs"" style=""display:block;""", b.Html)
+        Assert.Equal(10, Regex.Matches(b.Html, "name=""[^""]*HdnApprovalSatusValue""").Count)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(gridPreviousPO[^&]*)&#39;,&#39;&#39;\)"">PO Number").Groups(1).Value)
+        Assert.Matches(prefix & "12</a>.*" & prefix & "03</a>", b.Html.Replace(vbLf, " "))
+        b.PostBack(New Dictionary(Of String, String), eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(gridPreviousPO[^&]*)&#39;,&#39;&#39;\)"">2</a>").Groups(1).Value)
+        Assert.Contains(prefix & "02</a>", b.Html)
+        Assert.DoesNotContain(prefix & "12</a>", b.Html)
+        Dim id = Regex.Match(b.Html, "HiddenFieldPOID'\).value='([^']*)';__doPostBack\('lnkViewGeneralPOTab',''\);"">" & prefix & "02<").Groups(1).Value
+        b.PostBack(F("HiddenFieldPOID", id), eventTarget:="lnkViewGeneralPOTab")
+        Assert.Equal(prefix & "02", Value(b, "TxtBxAjxListPON"))
+        Assert.Contains("id=""pnlGridPreviousPOs"" style=""display:none;""", b.Html)
+    End Sub
+
+    ''' <summary>Posts the page back with a box unticked (the browser then sends no field for it).</summary>
+    Private Shared Sub Untick(b As Browser, box As String, Optional eventTarget As String = "", Optional changes As Dictionary(Of String, String) = Nothing)
+        Dim f = Browser.FormFields(b.Html)
+        f.Remove(box)
+        f("__EVENTTARGET") = eventTarget : f("__EVENTARGUMENT") = ""
+        If changes IsNot Nothing Then
+            For Each kv In changes
+                f(kv.Key) = kv.Value
+            Next
+        End If
+        b.Post(b.Url, f)
+    End Sub
+
+    Private Shared Function Rows(b As Browser, key As String, text As String) As String()
+        Dim body = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&text=" & Uri.EscapeDataString(text))
+        Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    ' J23: the line grid shows ten lines a page with a pager, and a header click sorts, the next click reverses.
+    <Fact>
+    Public Sub LineGridPagesAndSorts()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        For i As Integer = 1 To 11
+            Exec("INSERT INTO PurchaseOrderDetail (PODetailID, POID, ItemID, ItemType, ProjectID, Units, Rate) VALUES (@p0, @p1, @p2, 1, @p3, 1, 1)", Guid.NewGuid(), POID(number), "L" & i.ToString("00"), d.Project)
+        Next
+        b = Open()
+        OpenPO(b, number)
+        Assert.Equal(10, Regex.Matches(b.Html, "\$imgEditButton""").Count)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(GridPODetail[^&]*)&#39;,&#39;&#39;\)"">2</a>").Groups(1).Value)
+        Assert.Equal(2, Regex.Matches(b.Html, "\$imgEditButton""").Count)
+        Dim sortLink = Regex.Match(b.Html, "__doPostBack\(&#39;(GridPODetail[^&]*)&#39;,&#39;&#39;\)"">Item ID</a>").Groups(1).Value
+        b.PostBack(New Dictionary(Of String, String), eventTarget:=sortLink)
+        Dim first = Regex.Matches(b.Html, "<td>(L\d\d|" & d.Activity & ")</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        b.PostBack(New Dictionary(Of String, String), eventTarget:=sortLink)
+        Dim second = Regex.Matches(b.Html, "<td>(L\d\d|" & d.Activity & ")</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        Assert.Equal(2, first.Count)
+        second.Reverse()
+        Assert.Equal(first, second)
+    End Sub
+
+    ' J11, J12: the line panel opens once vendor and ship-to are given; each ship-to kind fills the address from its
+    ' record, a client limits the line projects to its own, and a custom address is saved as typed.
+    <Fact>
+    Public Sub ShipToKindsFillTheAddress()
+        Dim d = Seed(), b = Open()
+        b.PostBack(F("TxtAjxVendor", d.Vendor), eventTarget:="TxtAjxVendor")
+        Assert.DoesNotContain("id=""txtProjectIDajxForPoDet""", b.Html)
+        b.PostBack(F("txtShipToAjx", d.Client), eventTarget:="txtShipToAjx")
+        Assert.Contains("id=""txtProjectIDajxForPoDet""", b.Html)
+        Dim projects = Rows(b, "cProjectTableAjaxForPoDetails", "")
+        Assert.Equal(2, projects.Length)
+        Assert.Contains(d.Project & " |. Bridge", projects)
+        Assert.Contains(d.PlainProject & " |. Road", projects)
+        b.PostBack(F("cmbShipTo", "1"), eventTarget:="cmbShipTo")
+        b.PostBack(F("txtShipToAjx", d.Contact), eventTarget:="txtShipToAjx")
+        Assert.Equal("Contact Co 9 Side Rd Shelbyville", TextArea(b, "txtShipAddress"))
+        b.PostBack(F("cmbShipTo", "2"), eventTarget:="cmbShipTo")
+        Assert.Equal(d.Project & " |. Bridge", Rows(b, "cProjectTableAjax", d.Project).Single())
+        b.PostBack(F("txtShipToAjx", d.Project), eventTarget:="txtShipToAjx")
+        Assert.Equal("5 Site Way Capital City", TextArea(b, "txtShipAddress"))
+        b.PostBack(F("cmbShipTo", "3"), eventTarget:="cmbShipTo")
+        Assert.Matches("<input[^>]*id=""txtShipToAjx""[^>]*disabled|<input[^>]*disabled[^>]*id=""txtShipToAjx""", b.Html)
+        EnterLine(b, d.Project, d.Activity, True)
+        Dim number = Value(b, "TxtPONOAjx")
+        b.PostBack(F("txtShipAddress", "Dock 4, Harbour Rd"), eventTarget:="LnkSave")
+        Dim po = Table("SELECT ShipToType, ShipToAddress FROM PurchaseOrder WHERE PONumber = @p0", number).Rows(0)
+        Assert.Equal(3, CInt(po("ShipToType")))
+        Assert.Equal("Dock 4, Harbour Rd", po("ShipToAddress"))
+    End Sub
+
+    ' J14: with Filters ticked the type-ahead lists hold only the user's saved IDs; unticked, all again.
+    <Fact>
+    Public Sub FiltersLimitTheLists()
+        Dim d = Seed(), other = Seed(), user = Unique("U")
+        Exec("INSERT INTO Employee (EmployeeID, EmpPassword, IsWebUser, Status) VALUES (@p0, 'pw', -1, 'Active')", user)
+        SetSetting("EMP_FILTERS", "'" & d.Vendor & "'", user.ToUpper())
+        SetSetting("ACTIVITY_FILTERS", "'" & d.Activity & "'", user.ToUpper())
+        Dim b = Open(user)
+        Assert.Single(Rows(b, "VendorIDsTableAjax", other.Vendor))
+        b.PostBack(F("chkFilters", "on"), eventTarget:="chkFilters")
+        Assert.Empty(Rows(b, "VendorIDsTableAjax", other.Vendor))
+        Assert.Single(Rows(b, "VendorIDsTableAjax", d.Vendor))
+        Assert.Empty(Rows(b, "ActivityExpenseTableAjx", other.Activity))
+        Assert.Single(Rows(b, "ActivityExpenseTableAjx", d.Activity))
+        Assert.Contains("flts=True", b.Html)
+        Untick(b, "chkFilters", "chkFilters")
+        Assert.Single(Rows(b, "VendorIDsTableAjax", other.Vendor))
+        Assert.Single(Rows(b, "ActivityExpenseTableAjx", other.Activity))
+    End Sub
+
+    ' J25, J16: unticking Active and updating makes the PO inactive, which then cannot be submitted; a PO with
+    ' received items warns on the client first.
+    <Fact>
+    Public Sub InactivePOIsSavedAndNotSubmitted()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d)
+        Click(b, RowButton(b, d.Activity, "imgEditButton"))
+        Untick(b, "ChkIsActive", "lnkUpdate")
+        Assert.Equal(-1, CInt(Scalar("SELECT IsInActive FROM PurchaseOrder WHERE PONumber = @p0", number)))
+        OpenPO(b, number)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkSubmit")
+        Assert.Contains("Cannot submit Inactive", Alerts(b))
+        Exec("UPDATE PurchaseOrder SET IsInActive = 0 WHERE PONumber = @p0", number)
+        Exec("INSERT INTO PurchaseOrderReceived (PODetailID) SELECT PODetailID FROM PurchaseOrderDetail WHERE POID = @p0", POID(number))
+        OpenPO(b, number)
+        Click(b, RowButton(b, d.Activity, "imgEditButton"))
+        Assert.Contains("MsgInCaseChangedToInactivePO(", b.Html)
+    End Sub
+
+    ' J26: Return leaves the line view for the grid; Close then leaves the page.
+    <Fact>
+    Public Sub ReturnThenClose()
+        Dim d = Seed(), b = Open()
+        CreatePO(b, d)
+        Click(b, RowButton(b, d.Activity, "imgEditButton"))
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnlClose")
+        Assert.Contains(">Close</a>", b.Html)
+        Assert.Contains("id=""PanelEditPOdetail"" style=""display:none;""", b.Html)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnlClose")
+        Assert.Contains("LogoutNavigator(false)", b.Html)
+    End Sub
+
+    ' J2 checks: a required field left empty, a number already used, a date on or before the closing date.
+    <Fact>
+    Public Sub SaveRefusesMissingFieldsDuplicatesAndClosedDates()
+        Dim d = Seed(), b = Open()
+        b.PostBack(F("TxtAjxVendor", d.Vendor), eventTarget:="TxtAjxVendor")
+        b.PostBack(F("txtShipToAjx", d.Client), eventTarget:="txtShipToAjx")
+        b.PostBack(F("txtProjectIDajxForPoDet", d.Project), eventTarget:="LnkSave")
+        Assert.Contains("are required fields and cannot be left blank", Alerts(b))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrder WHERE VendorID = @p0", d.Vendor)))
+        Dim taken = Unique("DUP")
+        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID) VALUES (@p0, @p1, 'X')", Guid.NewGuid(), taken)
+        EnterLine(b, d.Project, d.Activity, True)
+        b.PostBack(F("TxtPONOAjx", taken), eventTarget:="LnkSave")
+        Assert.Contains("already exists", Alerts(b))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrder WHERE PONumber = @p0", taken)))
+        SetSetting("CLOSING_DATE", Today.ToString("yyyy-MM-dd"))
+        Try
+            b = Open()
+        Finally
+            SetSetting("CLOSING_DATE", Nothing)
+        End Try
+        EnterPO(b, d)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkSave")
+        Assert.Contains("date cannot be older than the closing date", Alerts(b))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrder WHERE VendorID = @p0", d.Vendor)))
+    End Sub
+
+    ' J1 rights: with security on, a user without add, update and delete rights gets no Save and no Delete.
+    <Fact>
+    Public Sub SecurityTakesAwayAddUpdateAndDelete()
+        Dim d = Seed(), user = Unique("U"), number = Unique("S")
+        Exec("INSERT INTO Employee (EmployeeID, EmpPassword, IsWebUser, Status) VALUES (@p0, 'pw', -1, 'Active')", user)
+        Exec("INSERT INTO SecurityTable (ModuleID, EmployeeID, Settings) VALUES (44, @p0, '|1|0|0|0|1|1|')", user)
+        Dim id = Guid.NewGuid()
+        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ClientID, ShipToType, PODate) VALUES (@p0, @p1, @p2, @p3, 0, @p4)", id, number, d.Vendor, d.Client, Today)
+        Exec("INSERT INTO PurchaseOrderDetail (PODetailID, POID, ItemID, ItemType, ProjectID, Units, Rate) VALUES (@p0, @p1, @p2, 1, @p3, 1, 1)", Guid.NewGuid(), id, d.Activity, d.Project)
+        Exec("UPDATE Miscellaneous SET SecurityOn = -1")
+        Dim b As Browser
+        Try
+            b = Open(user)
+        Finally
+            Exec("UPDATE Miscellaneous SET SecurityOn = 0")
+        End Try
+        Assert.DoesNotContain("id=""LnkSave""", b.Html)
+        OpenPO(b, number)
+        Assert.DoesNotContain("id=""lnkDelete""", b.Html)
+        Assert.Contains("Delete disabled due to security reason", b.Html)
+    End Sub
+
+    ' J15-J21, J27: the jobs handed to other pages go to the URL the page builds, with this PO's values.
+    <Fact>
+    Public Sub HandOversGoToTheirPagesWithThisPO()
+        Dim d = Seed(), b = Open()
+        Dim number = CreatePO(b, d), id = POID(number).ToString()
+        OpenPO(b, number)
+        Dim html = b.Html.ToLower()
+        Assert.Contains(("POClone.aspx?PONumberToBeCloned=" & number & "&amp;POID=" & id).ToLower(), html)
+        Assert.Contains(("POTransHistory.aspx?ParamPOID=" & id).ToLower(), html)
+        Assert.Contains(("frmWorkflow.aspx?pFromScreen=fromTEScreen&amp;pTEID=" & id).ToLower(), html)
+        Assert.Contains("frmList.aspx?txtBx=5&amp;ReqObj=0&amp;reqtextbxName=txtShipToAjx", b.Html)
+        Assert.Contains("DisplayHelp(&#39;/purchase_orders_-_view_previous_orders.htm&#39;,false)", b.Html)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkAttachFiles")
+        Assert.Contains("FileAttach/FileAttach.aspx?ID=" & number & "&Type=8", b.Html)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="FilterEmpVen")
+        Assert.Contains("Filters/Filter.aspx?Type=Employee", b.Html)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkPrint")
+        Assert.True(b.Html.Contains("id=""lstReporttypes""") OrElse Alerts(b).Contains("No report is available."))
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LinkBtnRI")
+        Assert.Contains("receive items against unapproved", Alerts(b))
+        Exec("UPDATE PurchaseOrder SET ApprovalStatus = 2 WHERE PONumber = @p0", number)
+        OpenPO(b, number)
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="LinkBtnRI")
+        Assert.Contains("/WebSuite/PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" & number, b.Url)
+        b.Get(PageUrl)
+        Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
+        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkSubmit")
+        Assert.Contains(("/WebSuite/TimeExpense/SubmitForm.aspx?pPOID=" & id & "&pPO_ApprovalStatus=2").ToLower(), b.Url.ToLower())
+        Assert.Contains("&pVendorIDPO=" & d.Vendor & "&pClientID=" & d.Client, b.Url)
+        b.Get(PageUrl & "?FromSubmit=true")
+        Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
+    End Sub
 End Class

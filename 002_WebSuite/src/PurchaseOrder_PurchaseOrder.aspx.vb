@@ -165,6 +165,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 cmdLinkFile.Visible = True
                 LnkBttnPOhistory.Visible = True
                 TxtPONOAjx.Visible = False
+                TxtBxAjxListPON.Visible = True
                 txtProjectIDajxForPoDet.Text = ""
                 txtItemIDajxForPoDet.Text = ""
                 chkdServiceOrExp.Checked = False
