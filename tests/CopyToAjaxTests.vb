@@ -27,9 +27,9 @@ Public Class CopyToAjaxTests
         Return If(text = "", New String() {}, Split(text, " |. "))
     End Function
 
-    ' The rows of a Session lookup table whose first field begins with the prefix.
+    ' The rows of a Session lookup table whose first field begins with the prefix (the page in b stays).
     Private Shared Function Rows(b As Browser, key As String, prefix As String) As String()
-        Dim text = b.Get("/WebSuite/GetItems.ashx?key=" & key & "&text=" & Uri.EscapeDataString(prefix) & "&start=1&field=0")
+        Dim text = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&text=" & Uri.EscapeDataString(prefix) & "&start=1&field=0")
         Return text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
