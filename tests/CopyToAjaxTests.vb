@@ -77,4 +77,49 @@ Public Class CopyToAjaxTests
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SecurityTable WHERE EmployeeID LIKE @p0", p & "%"))
     End Sub
 
+    ' A data set named by the prefix p: employee pE (rates 100/40, a currency), vendor pV, activity pA (rates 80/30,
+    ' accounts pI and pK), expense pX, project pJ with service and expense fee schedules for pE, project pN without.
+    Private Shared Sub Seed(p As String)
+        Dim cur = Guid.NewGuid(), accType = New Random().Next(1000000, Integer.MaxValue)
+        Exec("INSERT INTO CurrencyMultiplier (CurrencyID, CurrentMultiplier, CurrencySymbol) VALUES (@p0, 1.25, 'E$')", cur)
+        Exec("INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, Status, IsSub, EmpBillRate, EmpCostRate, CurrencyID) VALUES " &
+             "(@p0, 'Ann', 'Lee', 'Active', 0, 100, 40, @p2), (@p1, 'Van', 'Dor', 'Active', -1, 0, 0, NULL)", p & "E", p & "V", cur)
+        Exec("INSERT INTO AccountTypeList (AccountTypeID, AccountTypeName) VALUES (@p0, 'Income')", accType)
+        Exec("INSERT INTO AccountList (AccountID, AccountName, AccountTypeID) VALUES (@p0, 'Sales', @p2), (@p1, 'Costs', @p2)", p & "I", p & "K", accType)
+        Exec("INSERT INTO Activity (ActivityID, ActivityDescription, ActivityBillable, AC_MinHours, AC_BillRate, AC_CostRate, Tax1_Rate, Tax2_Rate, Tax3_Rate, IncomeAccountID, ExpenseAccountID) " &
+             "VALUES (@p0, 'Design', -1, 0.5, 80, 30, 1.5, 2, 3, @p1, @p2)", p & "A", p & "I", p & "K")
+        Exec("INSERT INTO Expense (ExpID, ExpDescription, ExpBillable, Reimbursable, ExpCost, ExpMarkup, Tax1_Rate, Tax2_Rate, Tax3_Rate, PurchaseTaxRate, IncomeAccountID, ExpenseAccountID) " &
+             "VALUES (@p0, 'Taxi', -1, -1, 12.5, 10, 4, 5, 6, 7, @p1, '12000')", p & "X", p & "I")
+        Exec("INSERT INTO Project (ProjectID, ProjectName, ProjectStatus, FSID, FSExpID) VALUES (@p0, 'Alpha', 'Active', @p0, @p0), (@p1, 'Beta', 'Active', NULL, NULL)", p & "J", p & "N")
+        Exec("INSERT INTO FeeSchedule (FSID, Status) VALUES (@p0, 'Active')", p & "J")
+        Exec("INSERT INTO FeeScheduleDetail (FSID, ActivityID, EmployeeID, FSBillRate, FSCostRate, Classification, PriorityNumber) VALUES (@p0, @p1, @p2, 150, 60, 'CLS', 1)", p & "J", p & "A", p & "E")
+        Exec("INSERT INTO FeeScheduleExp (FSExpID, Status) VALUES (@p0, 'Active')", p & "J")
+        Exec("INSERT INTO FeeScheduleDetailExp (FSExpID, ExpID, EmployeeID, ExpCost, Amount, FSExpMarkup, Reimbursable, Tax1_Rate, Tax2_Rate, Tax3_Rate, Classification, PriorityNumber) " &
+             "VALUES (@p0, @p1, @p2, 20, 25, 15, -1, 0.1, 0.2, 0.3, 'XC', 1)", p & "J", p & "X", p & "E")
+    End Sub
+
+    ' Time sheet view: rates and classification from the project's fee schedule, the activity's billable flag, taxes
+    ' and accounts, the list arguments, and the lookup tables (both operations take this path).
+    <Fact>
+    Public Sub SheetViewAnswersFeeScheduleRatesAndFillsTheLists()
+        Dim p = Unique("AX")
+        Seed(p)
+        Dim b = LogIn(NewUser("U" & p))
+        For Each op In {"REFRESHACTIVITYCODELIST", "GETTIMERATESANDCLASSIFICATION"}
+            Ajax(b, "RESETBRID", "", "", "", "")
+            Dim t = Ajax(b, op, "SHEETVIEW", p & "E", p & "J", p & "A")
+            Assert.Equal(15, t.Length)
+            Assert.Contains("&cEID=" & p & "E&CRul=True&cPID=" & p & "J&PC=False&reqtextbxName=txtEmpProj&flts=False&SkipEmployeeControl=True", t(1))
+            Assert.Contains("reqtextbxName=txtActivity", t(3))
+            Assert.Equal({"TCSV", "CLS", "150", "60", "-1", "1.5", "2", "3", p & "I . Sales . Income", p & "K . Costs . Income", "", ""},
+                         {t(0), t(4), t(5), t(6), t(7), t(8), t(9), t(10), t(11), t(12), t(13), t(14)})
+        Next
+        Assert.Equal({p & "E |. Ann Lee |. EMP", p & "V |. Van Dor |. VEN"}, Rows(b, "TcSVEmpVenTableAJAX", p))
+        Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "TcSVEmployeeTableAJAX", p))
+        Assert.Equal({p & "V |. Van Dor"}, Rows(b, "TcSVVendorTableAJAX", p))
+        Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "TcSVProjectTableAJAX", p))
+        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TcSVActivityTableAJAX", p))
+        Assert.Equal({p & "I . Sales . Income", p & "K . Costs . Income"}, Rows(b, "TcSVIncomeExpenseAccountTableAJAX", p))
+    End Sub
+
 End Class
