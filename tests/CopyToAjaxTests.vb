@@ -122,4 +122,36 @@ Public Class CopyToAjaxTests
         Assert.Equal({p & "I . Sales . Income", p & "K . Costs . Income"}, Rows(b, "TcSVIncomeExpenseAccountTableAJAX", p))
     End Sub
 
+    ' A repeated request with unchanged parameters gets the empty answer; RESETBRID answers "done" and makes the
+    ' next one answered afresh.
+    <Fact>
+    Public Sub RepeatedRequestIsEmptyUntilReset()
+        Dim p = Unique("AX")
+        Seed(p)
+        Dim b = LogIn(NewUser("U" & p))
+        Assert.Equal("TCSV", Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A")(0))
+        Assert.Empty(Ajax(b, "GETTIMERATESANDCLASSIFICATION", "SHEETVIEW", p & "E", p & "J", p & "A"))
+        Assert.Equal({"done"}, Ajax(b, "RESETBRID", "", "", "", ""))
+        Assert.Equal("TCSV", Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A")(0))
+    End Sub
+
+    ' Timer: without a fee schedule the rates come from the activity (ACRateSwitch on) or the employee; a fee-schedule
+    ' row with no bill rate and a zero cost rate falls back the same way.
+    <Fact>
+    Public Sub TimerRatesFallBackToActivityOrEmployee()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("INSERT INTO Project (ProjectID, ProjectName, ProjectStatus, ACRateSwitch, FSID) VALUES (@p0, 'Gamma', 'Active', -1, NULL), (@p1, 'Delta', 'Active', -1, @p1)", p & "M", p & "Q")
+        Exec("INSERT INTO FeeSchedule (FSID, Status) VALUES (@p0, 'Active')", p & "Q")
+        Exec("INSERT INTO FeeScheduleDetail (FSID, ActivityID, EmployeeID, FSBillRate, FSCostRate, PriorityNumber) VALUES (@p0, @p1, @p2, NULL, 0, 1)", p & "Q", p & "A", p & "E")
+        Dim b = LogIn(NewUser("U" & p))
+        For Each c In {({"N", "100", "40"}), ({"M", "80", "30"}), ({"Q", "80", "30"}), ({"J", "150", "60"})}
+            Dim t = Ajax(b, "REFRESHTIMERACTIVITYCODELIST", "TIMER", p & "E", p & c(0), p & "A")
+            Assert.Equal(10, t.Length)
+            Assert.Contains("&EmpMNGR=False&TERUDNUrTEs=True&cEID=" & p & "E&CRul=True&cPID=" & p & c(0) & "&PC=False&reqtextbxName=txtempProj&", t(1))
+            Assert.Equal({"TIMER", c(1), c(2), "-1", "1.5", "2", "3"}, {t(0), t(4), t(5), t(6), t(7), t(8), t(9)})
+        Next
+        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TimerActivityTableAJAX", p))
+    End Sub
+
 End Class
