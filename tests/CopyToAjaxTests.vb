@@ -154,4 +154,66 @@ Public Class CopyToAjaxTests
         Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TimerActivityTableAJAX", p))
     End Sub
 
+    ' Start and stop times of a new time card: the user's defaults, or the last stop time entered that day as start.
+    <Fact>
+    Public Sub SheetViewStartAndStopTimes()
+        Dim p = Unique("AX"), user = "U" & p
+        Seed(p)
+        For Each kv In {({"SHOW_START_STOP", "-1"}), ({"DEFAULT_TC_START_TIME_FLAG", "-1"}), ({"DEFAULT_TC_START_TIME_VALUE", "08:00 AM"}),
+                        ({"DEFAULT_TC_STOP_TIME_FLAG", "-1"}), ({"DEFAULT_TC_STOP_TIME_VALUE", "05:00 PM"}), ({"AUTOFILL_START_TIME_FLAG", "-1"})}
+            Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0, @p1, @p2)", kv(0), user, kv(1))
+        Next
+        Exec("INSERT INTO TimeEntry (TEID, EmployeeID, TEDate, StopTime) VALUES (@p0, @p2, '2026-03-02', 810), (@p1, @p2, '2026-03-02', 600)", Guid.NewGuid(), Guid.NewGuid(), p & "E")
+        Dim b = LogIn(NewUser(user))
+        For Each c In {({"03/02/2026", "1:30 PM", ""}), ({"03/03/2026", "08:00 AM", "05:00 PM"})}
+            Ajax(b, "RESETBRID", "", "", "", "")
+            Dim t = Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A", "&teiddate=" & c(0))
+            Assert.Equal({c(1), c(2)}, {t(13), t(14)})
+        Next
+    End Sub
+
+    ' Expense log: amounts from the expense fee schedule (both operations), else from the expense; accounts (12000
+    ' left out), the employee's currency, and the lookup tables.
+    <Fact>
+    Public Sub ExpenseLogAnswersRatesAccountsAndCurrency()
+        Dim p = Unique("AX")
+        Seed(p)
+        Dim b = LogIn(NewUser("U" & p))
+        Dim cur = Scalar("SELECT CurrencyID FROM Employee WHERE EmployeeID = @p0", p & "E").ToString()
+        For Each c In {({"REFRESHEXPENSECODELIST", "J", "XC", "25", "20", "15", "0.1", "0.2", "0.3"}),
+                       ({"GETEXPENSERATESANDCLASSIFICATION", "J", "XC", "25", "20", "15", "0.1", "0.2", "0.3"}),
+                       ({"REFRESHEXPENSECODELIST", "N", "", "0", "12.5", "10", "4", "5", "6"})}
+            Ajax(b, "RESETBRID", "", "", "", "")
+            Dim t = Ajax(b, c(0), "EXPENSELOG", p & "E", p & c(1), p & "X")
+            Assert.Equal(18, t.Length)
+            Assert.Contains("&cEID=" & p & "E&CRul=True&cPID=" & p & c(1) & "&PC=False&reqtextbxName=txtExpense&", t(3))
+            Assert.Equal({"ELSV", c(2), c(3), c(4), "7", c(5), "-1", c(6), c(7), c(8), p & "I . Sales . Income", "", cur, "1.25", "E$"},
+                         {t(0), t(4), t(5), t(6), t(7), t(8), t(9), t(10), t(11), t(12), t(13), t(14), t(15), t(16), t(17)})
+        Next
+        Assert.Matches("^" & p & "X \|\. Taxi \|\. B \|\. 12\.50* \|\. 10 \|\. R$", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+        Assert.Equal({p & "E |. Ann Lee |. EMP", p & "V |. Van Dor |. VEN"}, Rows(b, "ExpEmpVenTableAJAX", p))
+        Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "ExpProjectTableAJAX", p))
+    End Sub
+
+    ' Simple time card and simple expense log answer nothing and fill their lookup tables (projects also by name).
+    <Fact>
+    Public Sub SimpleSendersFillTheirLists()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("UPDATE Project SET ProjectName = @p1 WHERE ProjectID = @p0", p & "J", p & " Alpha")
+        Dim b = LogIn(NewUser("U" & p))
+        Assert.Empty(Ajax(b, "REFRESHACTIVITYCODELIST", "SIMPLETC", p & "E", p & "J", p & "A"))
+        Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "TcSTEmployeeTableAJAX", p))
+        Assert.Equal({p & "V |. Van Dor"}, Rows(b, "TcSTEmpVenTableAJAX", p))
+        Assert.Equal({p & "J |. " & p & " Alpha", p & "N |. Beta"}, Rows(b, "TcSTProjectTableAJAX", p))
+        Assert.Equal({p & " Alpha |. " & p & "J"}, Rows(b, "TcSTProjectNameTableAJAX", p))
+        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TcSTActivityTableAJAX", p))
+        Assert.Empty(Ajax(b, "GETEXPENSERATESANDCLASSIFICATION", "SIMPLEEL", p & "E", p & "J", p & "X"))
+        Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "ELSTEmployeeTableAJAX", p))
+        Assert.Equal({p & "V |. Van Dor"}, Rows(b, "ELSTVendorTableAJAX", p))
+        Assert.Equal({p & " Alpha |. " & p & "J"}, Rows(b, "ELSTProjectNameTableAJAX", p))
+        Assert.Equal({p & "J |. " & p & " Alpha", p & "N |. Beta"}, Rows(b, "ELSTProjectTableAJAX", p))
+        Assert.Matches("^" & p & "X \|\. Taxi \|\. B \|\. 12\.50* \|\. 10 \|\. R$", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+    End Sub
+
 End Class
