@@ -216,4 +216,51 @@ Public Class CopyToAjaxTests
         Assert.Matches("^" & p & "X \|\. Taxi \|\. B \|\. 12\.50* \|\. 10 \|\. R$", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
     End Sub
 
+    ' Project control on: project pJ allows employee pE, activity pA (not billable) and expense pX; pK allows another
+    ' employee only, so pE's project list holds pJ and the uncontrolled pN.
+    <Fact>
+    Public Sub ProjectControlLimitsTheLists()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("INSERT INTO Employee (EmployeeID, Status) VALUES (@p0, 'Active')", p & "F")
+        Exec("INSERT INTO Activity (ActivityID, ActivityDescription) VALUES (@p0, 'Other')", p & "B")
+        Exec("INSERT INTO Expense (ExpID, ExpDescription) VALUES (@p0, 'Other')", p & "Y")
+        Exec("INSERT INTO Project (ProjectID, ProjectName, ProjectStatus) VALUES (@p0, 'Kappa', 'Active')", p & "K")
+        Exec("INSERT INTO ProjectControl (ProjectID, ControlType, ControlID, Billable) VALUES (@p0, 1, @p2, 0), (@p0, 2, @p3, 0), (@p0, 3, @p4, -1), (@p1, 1, @p5, 0)",
+             p & "J", p & "K", p & "E", p & "A", p & "X", p & "F")
+        Dim b = LogIn(NewUser("U" & p))
+        Assert.Contains("&PC=True&", Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A")(1))
+        Assert.Equal({p & "E |. Ann Lee |. EMP"}, Rows(b, "TcSVEmpVenTableAJAX", p))
+        Assert.Equal({p & "A |. Design |. NB |. 0.5"}, Rows(b, "TcSVActivityTableAJAX", p))
+        Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "TcSVProjectTableAJAX", p))
+        Assert.Contains("&PC=True&", Ajax(b, "REFRESHEXPENSECODELIST", "EXPENSELOG", p & "E", p & "J", p & "X")(1))
+        Assert.StartsWith(p & "X |. Taxi |. B |. 12.5", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+        Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "ExpProjectTableAJAX", p))
+    End Sub
+
+    ' Employee control on (security on, flag 5 of the time entry and expense log rows): the user's own controlled
+    ' projects, activities and expenses, billable as the control row says.
+    <Fact>
+    Public Sub EmployeeControlLimitsTheLists()
+        Dim p = Unique("AX"), user = "U" & p
+        Seed(p)
+        Exec("INSERT INTO Activity (ActivityID, ActivityDescription) VALUES (@p0, 'Other')", p & "B")
+        Exec("INSERT INTO Expense (ExpID, ExpDescription) VALUES (@p0, 'Other')", p & "Y")
+        Exec("INSERT INTO SecurityTable (ModuleID, EmployeeID, Settings) VALUES (8, @p0, '|1|1|1|1|1|1|'), (10, @p0, '|1|1|1|1|1|1|')", user)
+        Exec("INSERT INTO EmployeeControl (EmployeeID, ControlType, ControlID, Billable) VALUES (@p0, 1, @p1, 0), (@p0, 2, @p2, 0), (@p0, 3, @p3, 0)", user, p & "J", p & "A", p & "X")
+        NewUser(user)
+        Exec("UPDATE Miscellaneous SET SecurityOn = -1")
+        Try
+            Dim b = LogIn(user)
+            Assert.Contains("&SkipEmployeeControl=False&", Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A")(1))
+            Assert.Equal({p & "J |. Alpha"}, Rows(b, "TcSVProjectTableAJAX", p))
+            Assert.Equal({p & "A |. Design |. NB |. 0.5"}, Rows(b, "TcSVActivityTableAJAX", p))
+            Assert.Contains("&SkipEmployeeControl=False&", Ajax(b, "REFRESHEXPENSECODELIST", "EXPENSELOG", p & "E", p & "J", p & "X")(1))
+            Assert.StartsWith(p & "X |. Taxi |. NB |. 12.5", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+            Assert.Equal({p & "J |. Alpha"}, Rows(b, "ExpProjectTableAJAX", p))
+        Finally
+            Exec("UPDATE Miscellaneous SET SecurityOn = 0")
+        End Try
+    End Sub
+
 End Class

@@ -188,7 +188,7 @@ Class Translator
                         Next
                     End Sub
         ' SQL Server sorts NULLs first (ascending) and last (descending); PostgreSQL does the opposite
-        Dim orderAt As New HashSet(Of Integer), prevU = ""
+        Dim orderAt As New HashSet(Of Integer), prevU = "", unionAt As New HashSet(Of Integer) ' depths holding a UNION
         Dim endItem = Sub(d As Integer)
                           If orderAt.Remove(d) Then sb.Append(If(prevU = "DESC", " NULLS LAST", " NULLS FIRST"))
                       End Sub
@@ -201,6 +201,8 @@ Class Translator
                 If u = "," Then orderAt.Add(depth)
             End If
             If u = "ORDER" AndAlso nx = "BY" Then orderAt.Add(depth)
+            ' the ORDER BY of a UNION names the result's columns: PostgreSQL takes no table prefix there
+            If (tk.K = "i"c OrElse tk.K = "q"c) AndAlso nx = "." AndAlso orderAt.Contains(depth) AndAlso unionAt.Contains(depth) Then i += 2 : Continue While
             If sb.Length > 0 AndAlso Not (tk.K = "o"c AndAlso ",.)".Contains(tk.T)) AndAlso sb(sb.Length - 1) <> "("c AndAlso sb(sb.Length - 1) <> "."c Then sb.Append(" "c)
             Select Case tk.K
                 Case "s"c : sb.Append(Lit(tk.T))
@@ -212,7 +214,7 @@ Class Translator
                     sb.Append(Name(tk))
                 Case "o"c
                     If tk.T = "(" Then depth += 1
-                    If tk.T = ")" Then flush(depth) : depth -= 1
+                    If tk.T = ")" Then flush(depth) : unionAt.Remove(depth) : depth -= 1
                     sb.Append(If(tk.T = "!=", "<>", tk.T))
                 Case "i"c
                     Select Case True
@@ -253,7 +255,7 @@ Class Translator
                             limits.Add(New KeyValuePair(Of Integer, String)(depth, n))
                             Continue While
                         Case u = "UNION" OrElse u = "EXCEPT" OrElse u = "INTERSECT"
-                            flush(depth) : sb.Append(" "c).Append(tk.T)
+                            flush(depth) : unionAt.Add(depth) : sb.Append(" "c).Append(tk.T)
                         Case u = "CLUSTERED" OrElse u = "NONCLUSTERED" OrElse u = "ROWGUIDCOL"
                         Case (u = "ON" OrElse u = "TEXTIMAGE_ON") AndAlso (nx = "PRIMARY")
                             i += 2 : Continue While
