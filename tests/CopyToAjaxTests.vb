@@ -263,4 +263,20 @@ Public Class CopyToAjaxTests
         End Try
     End Sub
 
+    ' The Allocate page asks for ControlProject (a user who may see all projects) and Items: activities, expenses and
+    ' their groups, each row ending with its kind.
+    <Fact>
+    Public Sub AllocatePageListsControlProjectsAndItems()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("INSERT INTO ActivityGroupDetail (AGID, ActivityID) VALUES (@p0, @p1)", p & "G", p & "A")
+        Exec("INSERT INTO ExpenseGroupDetail (XGID, ExpID) VALUES (@p0, @p1)", p & "H", p & "X")
+        Dim b = LogIn(NewUser("U" & p))
+        b.Get("/WebSuite/AllocateHrsUnits/Project_AllocateHrsUnits.aspx")
+        Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "ProjCtrl2Proj", p))
+        Dim items = Rows(b, "ProjCtrl2Act", p)
+        Assert.Equal({p & "A Activity", p & "G ActivityGroup", p & "H ExpenseGroup", p & "X Expense"}, items.Select(Function(r) Split(r, " |. ")(0) & " " & Split(r, " |. ").Last()))
+        Assert.StartsWith(p & "A |. Design |. 1 |. 80", items(0))
+    End Sub
+
 End Class
