@@ -246,3 +246,14 @@ function LogoutNavigator(bCloseWindow) {
     window.location.href = WebSuiteRoot + 'Default.aspx';
 }
 
+
+/* ---- CopyTo page (Security/CopyTo.aspx) ----------------------------------------------------------------------- */
+
+// Hover image of a list button: shows the image at url (the page names the glowing and the plain one).
+function btn_onmouseover(img, url) {
+    img.src = url;
+}
+
+function btn_onmouseout(img, url) {
+    img.src = url;
+}
