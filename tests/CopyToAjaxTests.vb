@@ -21,7 +21,7 @@ Public Class CopyToAjaxTests
     ' One handler request; the item is sent as both activity and expense.
     Private Shared Function Ajax(b As Browser, operation As String, sender As String, emp As String, proj As String, item As String, Optional more As String = "") As String()
         Dim q = "operation=" & operation & "&senderid=" & sender & "&employeeid=" & Uri.EscapeDataString(emp) & "&projectid=" & Uri.EscapeDataString(proj) &
-            "&activityid=" & Uri.EscapeDataString(item) & "&expenseid=" & Uri.EscapeDataString(item) & "&filteron=false&viewby=undefined" & more
+            "&activityid=" & Uri.EscapeDataString(item) & "&expenseid=" & Uri.EscapeDataString(item) & "&viewby=undefined" & If(more.Contains("&filteron="), "", "&filteron=false") & more
         Dim text = b.Get("/WebSuite/BRINOMEXAjax.ashx?" & q)
         Assert.Equal(200, b.Status)
         Return If(text = "", New String() {}, Split(text, " |. "))
@@ -146,7 +146,7 @@ Public Class CopyToAjaxTests
         Exec("INSERT INTO FeeScheduleDetail (FSID, ActivityID, EmployeeID, FSBillRate, FSCostRate, PriorityNumber) VALUES (@p0, @p1, @p2, NULL, 0, 1)", p & "Q", p & "A", p & "E")
         Dim b = LogIn(NewUser("U" & p))
         For Each c In {({"N", "100", "40"}), ({"M", "80", "30"}), ({"Q", "80", "30"}), ({"J", "150", "60"})}
-            Dim t = Ajax(b, "REFRESHTIMERACTIVITYCODELIST", "TIMER", p & "E", p & c(0), p & "A")
+            Dim t = Ajax(b, If(c(0) = "J", "GETTIMERATESANDCLASSIFICATION", "REFRESHTIMERACTIVITYCODELIST"), "TIMER", p & "E", p & c(0), p & "A")
             Assert.Equal(10, t.Length)
             Assert.Contains("&EmpMNGR=False&TERUDNUrTEs=True&cEID=" & p & "E&CRul=True&cPID=" & p & c(0) & "&PC=False&reqtextbxName=txtempProj&", t(1))
             Assert.Equal({"TIMER", c(1), c(2), "-1", "1.5", "2", "3"}, {t(0), t(4), t(5), t(6), t(7), t(8), t(9)})
@@ -202,18 +202,26 @@ Public Class CopyToAjaxTests
         Seed(p)
         Exec("UPDATE Project SET ProjectName = @p1 WHERE ProjectID = @p0", p & "J", p & " Alpha")
         Dim b = LogIn(NewUser("U" & p))
-        Assert.Empty(Ajax(b, "REFRESHACTIVITYCODELIST", "SIMPLETC", p & "E", p & "J", p & "A"))
+        For Each op In {"REFRESHACTIVITYCODELIST", "GETTIMERATESANDCLASSIFICATION"}
+            Exec("UPDATE Activity SET ActivityDescription = @p1 WHERE ActivityID = @p0", p & "A", op)
+            Ajax(b, "RESETBRID", "", "", "", "")
+            Assert.Empty(Ajax(b, op, "SIMPLETC", p & "E", p & "J", p & "A"))
+            Assert.Equal({p & "A |. " & op & " |. B |. 0.5"}, Rows(b, "TcSTActivityTableAJAX", p))
+        Next
         Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "TcSTEmployeeTableAJAX", p))
         Assert.Equal({p & "V |. Van Dor"}, Rows(b, "TcSTEmpVenTableAJAX", p))
         Assert.Equal({p & "J |. " & p & " Alpha", p & "N |. Beta"}, Rows(b, "TcSTProjectTableAJAX", p))
         Assert.Equal({p & " Alpha |. " & p & "J"}, Rows(b, "TcSTProjectNameTableAJAX", p))
-        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TcSTActivityTableAJAX", p))
-        Assert.Empty(Ajax(b, "GETEXPENSERATESANDCLASSIFICATION", "SIMPLEEL", p & "E", p & "J", p & "X"))
+        For Each op In {"REFRESHEXPENSECODELIST", "GETEXPENSERATESANDCLASSIFICATION"}
+            Exec("UPDATE Expense SET ExpDescription = @p1 WHERE ExpID = @p0", p & "X", op)
+            Ajax(b, "RESETBRID", "", "", "", "")
+            Assert.Empty(Ajax(b, op, "SIMPLEEL", p & "E", p & "J", p & "X"))
+            Assert.Matches("^" & p & "X \|\. " & op & " \|\. B \|\. 12\.50* \|\. 10 \|\. R$", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+        Next
         Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "ELSTEmployeeTableAJAX", p))
         Assert.Equal({p & "V |. Van Dor"}, Rows(b, "ELSTVendorTableAJAX", p))
         Assert.Equal({p & " Alpha |. " & p & "J"}, Rows(b, "ELSTProjectNameTableAJAX", p))
         Assert.Equal({p & "J |. " & p & " Alpha", p & "N |. Beta"}, Rows(b, "ELSTProjectTableAJAX", p))
-        Assert.Matches("^" & p & "X \|\. Taxi \|\. B \|\. 12\.50* \|\. 10 \|\. R$", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
     End Sub
 
     ' Project control on: project pJ allows employee pE, activity pA (not billable) and expense pX; pK allows another
@@ -277,6 +285,22 @@ Public Class CopyToAjaxTests
         Dim items = Rows(b, "ProjCtrl2Act", p)
         Assert.Equal({p & "A Activity", p & "G ActivityGroup", p & "H ExpenseGroup", p & "X Expense"}, items.Select(Function(r) Split(r, " |. ")(0) & " " & Split(r, " |. ").Last()))
         Assert.StartsWith(p & "A |. Design |. 1 |. 80", items(0))
+    End Sub
+
+    ' Filters on: the user's employee, project and activity filter settings narrow the lists.
+    <Fact>
+    Public Sub FiltersNarrowTheLists()
+        Dim p = Unique("AX"), user = "U" & p
+        Seed(p)
+        Exec("INSERT INTO Activity (ActivityID, ActivityDescription) VALUES (@p0, 'Other')", p & "B")
+        For Each kv In {({"EMP_FILTERS", "'" & p & "E'"}), ({"PROJ_FILTERS", "'" & p & "J',"}), ({"ACTIVITY_FILTERS", "'" & p & "A'"})}
+            Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0, @p1, @p2)", kv(0), user, kv(1))
+        Next
+        Dim b = LogIn(NewUser(user))
+        Assert.Contains("&flts=True&", Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "J", p & "A", "&filteron=true")(1))
+        Assert.Equal({p & "E |. Ann Lee |. EMP"}, Rows(b, "TcSVEmpVenTableAJAX", p))
+        Assert.Equal({p & "J |. Alpha"}, Rows(b, "TcSVProjectTableAJAX", p))
+        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TcSVActivityTableAJAX", p))
     End Sub
 
 End Class
