@@ -74,7 +74,7 @@ Public Class CopyToAjaxTests
         Assert.Contains("Security cannot be copied to itself.", b.Html)
         b.PostBack(New Dictionary(Of String, String) From {{"txtCopyFrom", src}, {"txtCopyTo", " "}}, Nothing, "lnkSave")
         Assert.Contains("Please provide valid Employee ID.", b.Html)
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SecurityTable WHERE EmployeeID LIKE @p0", p & "%"))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SecurityTable WHERE EmployeeID LIKE @p0 OR EmployeeID = ''", p & "%"))
     End Sub
 
     ' A data set named by the prefix p: employee pE (rates 100/40, a currency), vendor pV, activity pA (rates 80/30,
