@@ -337,6 +337,8 @@ function AllocateTogglePrint(id) {
     var s = document.getElementById(id);
     if (s) s.style.display = (s.style.display == 'none' ? 'inline' : 'none');
     return false;
+}
+
 /* ---- CopyTo page (Security/CopyTo.aspx) ----------------------------------------------------------------------- */
 
 // Hover image of a list button: shows the image at url (the page names the glowing and the plain one).
