@@ -338,3 +338,14 @@ function AllocateTogglePrint(id) {
     if (s) s.style.display = (s.style.display == 'none' ? 'inline' : 'none');
     return false;
 }
+
+/* ---- CopyTo page (Security/CopyTo.aspx) ----------------------------------------------------------------------- */
+
+// Hover image of a list button: shows the image at url (the page names the glowing and the plain one).
+function btn_onmouseover(img, url) {
+    img.src = url;
+}
+
+function btn_onmouseout(img, url) {
+    img.src = url;
+}
