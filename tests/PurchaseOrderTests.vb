@@ -287,7 +287,7 @@ Public Class PurchaseOrderTests
     ' J22: the previous-PO tab lists every PO, ten a page, sorts on a header, and a row's link opens that PO.
     <Fact>
     Public Sub PreviousPOTabPagesSortsAndOpens()
-        Dim prefix = "ZZZ" & Unique("")
+        Dim prefix = "ZZZ" & DateTime.UtcNow.Ticks & "-"
         For i As Integer = 1 To 12
             Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, PODate, ApprovalStatus) VALUES (@p0, @p1, 'V', @p2, 2)", Guid.NewGuid(), prefix & i.ToString("00"), Today)
         Next
@@ -494,8 +494,17 @@ Public Class PurchaseOrderTests
         Assert.Contains("FileAttach/FileAttach.aspx?ID=" & number & "&Type=8", b.Html)
         b.PostBack(New Dictionary(Of String, String), eventTarget:="FilterEmpVen")
         Assert.Contains("Filters/Filter.aspx?Type=Employee", b.Html)
-        b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkPrint")
-        Assert.True(b.Html.Contains("id=""lstReporttypes""") OrElse Alerts(b).Contains("No report is available."))
+        Dim report = IO.Path.Combine(Top, "002_WebSuite", "src", "Reports", Unique("PurchaseOrder") & ".rpt")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(report))
+        IO.File.WriteAllText(report, "")
+        Try
+            b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkPrint")
+            Assert.Contains("<option value=""" & IO.Path.GetFileName(report) & """>", b.Html)
+            b.PostBack(F("lstReporttypes", IO.Path.GetFileName(report)), eventTarget:="lstReporttypes")
+            Assert.Contains("window.open('/WebSuite/ReportCenter/Report_View.aspx'", b.Html)
+        Finally
+            IO.File.Delete(report)
+        End Try
         b.PostBack(New Dictionary(Of String, String), eventTarget:="LinkBtnRI")
         Assert.Contains("receive items against unapproved", Alerts(b))
         Exec("UPDATE PurchaseOrder SET ApprovalStatus = 2 WHERE PONumber = @p0", number)

@@ -225,7 +225,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Try
             ls_strSQL = "SELECT POID,PONumber FROM PurchaseOrder order by PONumber;"
 
-            lobj_Adp = New OleDbDataAdapter(ls_strSQL, CType(Session("cnGlobal"), OleDbConnection))
+            lobj_Adp = New OleDbDataAdapter(ls_strSQL, Session("cnGlobal"))
 
             If ldt_Chks IsNot Nothing Then
                 ldt_Chks.Rows.Clear()
@@ -347,7 +347,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 'Select query for new module PurchaseOrder 
                 ls_Select = "SELECT * FROM PurchaseOrder WHERE 1 = 2 ;"
 
-                Dim lobj_Adp As OleDbDataAdapter = New OleDbDataAdapter(ls_Select, CType(Session("cnGlobal"), OleDbConnection))
+                Dim lobj_Adp As OleDbDataAdapter = New OleDbDataAdapter(ls_Select, Session("cnGlobal"))
 
                 Dim lobj_CmdBlr As OleDbCommandBuilder = New OleDbCommandBuilder(lobj_Adp)
                 Dim lw_guid As New Guid()

@@ -54,7 +54,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         objPurchaseOrderDetail = New DataTable
         ' The 1=2 filter returns no rows, so Fill only brings back the table's columns. That empty
         ' table gives NewRow the right schema for a single insert.
-        objODAPDetails = New OleDbDataAdapter("select * from PurchaseOrderDetail where 1=2", CType(Session("cnGlobal"), OleDbConnection))
+        objODAPDetails = New OleDbDataAdapter("select * from PurchaseOrderDetail where 1=2", Session("cnGlobal"))
         ' The builder must exist before Update so it can generate the INSERT from the select
         ' above. Without it, Update has no insert command for the added row.
         objODCBPDetails = New OleDbCommandBuilder(objODAPDetails)

@@ -287,7 +287,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' Failures are reported only through the False return value.
         Try
             lsSQL = "SELECT TermID, Name, GraceDays FROM TermsTable;"
-            ldar = New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
+            ldar = New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
             If Not (lobjdt Is Nothing) Then
                 lobjdt.Rows.Clear()
             End If
