@@ -265,7 +265,7 @@ Public Class PurchaseOrderTests
         Assert.NotEqual(number, Value(b, "TxtBxAjxListPON"))
     End Sub
 
-    ' J9, J10: View Previous POs shows a stored PO; a number picked from the type-ahead opens that PO.
+    ' J9, J10: View Previous POs shows a stored PO; a number picked from the type-ahead, or typed, opens that PO.
     <Fact>
     Public Sub ViewPreviousThenOpenAChosenPO()
         Dim d = Seed(), b = Open()
@@ -276,9 +276,14 @@ Public Class PurchaseOrderTests
         Assert.NotNull(Value(b, "TxtBxAjxListPON"))
         b.Get("/WebSuite/GetItems.ashx?key=POIDTableAjax&field=1&text=" & Uri.EscapeDataString(number))
         Assert.StartsWith(POID(number).ToString().ToUpper() & " |. " & number & " | " & d.Vendor, b.Html.ToUpper())
+        Dim other = Unique("T")
+        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ShipToType, PODate) VALUES (@p0, @p1, 'TYPED', 3, @p2)", Guid.NewGuid(), other, Today)
         b.Get(PageUrl)
         OpenPO(b, number)
         Assert.Equal(d.Vendor, Value(b, "TxtAjxVendor"))
+        b.PostBack(F("TxtBxAjxListPON", other), eventTarget:="TxtBxAjxListPON")
+        Assert.Equal("TYPED", Value(b, "TxtAjxVendor"))
+        OpenPO(b, number)
         Assert.Equal(d.Client, Value(b, "txtShipToAjx"))
         Assert.Contains("Total Amount: $165.00", b.Html)
         Assert.Contains("POTransHistory.aspx?ParamPOID=" & POID(number).ToString(), b.Html, StringComparison.OrdinalIgnoreCase)

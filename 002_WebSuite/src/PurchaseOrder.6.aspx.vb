@@ -100,7 +100,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 Page.ClientScript.RegisterStartupScript(GetType(PurchaseOrder_PurchaseOrder), "Alert Message", "<script language=Javascript> alert('PONumber cannot be left blank.'); </" & "script>")
                 Exit Sub
             End If
-            fp_FillPurchaseOrder("", False)
+            ' A number typed or picked in the box is looked up by number; Page_Load passes no sender after it
+            ' has set Session("POID") from HiddenFieldPOID.
+            fp_FillPurchaseOrder(TxtBxAjxListPON.Text.Trim(), sender IsNot Nothing)
             fp_isAddNewMode("D")
             cmdUpdate.Enabled = False
             lnkUpdate.Enabled = False
