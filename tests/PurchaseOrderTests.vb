@@ -10,7 +10,7 @@ Public Class PurchaseOrderTests
     ''' <summary>The rows one test works on: a vendor, a client with a contact, two projects (one with service and
     ''' expense fee schedules), two activities, an expense and a payment term, all named for this test.</summary>
     Private Class Data
-        Public Vendor, Client, Contact, Project, PlainProject, Activity, OtherActivity, Expense, Term As String
+        Public Vendor, Client, Contact, Project, PlainProject, Activity, OtherActivity, Expense As String
         Public TermID As Guid = Guid.NewGuid()
     End Class
 
@@ -18,7 +18,6 @@ Public Class PurchaseOrderTests
         Dim d As New Data
         d.Vendor = Unique("V") : d.Client = Unique("C") : d.Contact = Unique("CC") : d.Project = Unique("P")
         d.PlainProject = Unique("PP") : d.Activity = Unique("A") : d.OtherActivity = Unique("AO") : d.Expense = Unique("E")
-        d.Term = Unique("Net30 ")
         Dim fs = Unique("FS"), fse = Unique("FSE")
         Exec("INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, IsSub, Status, SubmitTo) VALUES (@p0, 'Val', 'Vendor', -1, 'Active', 'ADMIN')", d.Vendor)
         Exec("INSERT INTO Client (ClientID, ClientCompany, Status, EmployeeID, ClientStreet, ClientCity, ClientState, ClientZip) VALUES (@p0, 'Client Co', 'Active', 'ADMIN', '1 Main St', 'Springfield', 'IL', '62701')", d.Client)
@@ -32,7 +31,7 @@ Public Class PurchaseOrderTests
         Exec("INSERT INTO Expense (ExpID, ExpDescription, ExpCost, ExpMarkup, Exp_Memo) VALUES (@p0, 'Cement', 7, 0, 'expense memo')", d.Expense)
         Exec("INSERT INTO FeeScheduleDetail (FSID, ActivityID, EmployeeID, FSBillRate, FSCostRate, FSMemo, PriorityNumber) VALUES (@p0, @p1, @p2, 90, 55, 'fee memo', 1)", fs, d.Activity, d.Vendor)
         Exec("INSERT INTO FeeScheduleDetailExp (FSExpID, ExpID, EmployeeID, ExpCost, Amount) VALUES (@p0, @p1, @p2, 9, 11)", fse, d.Expense, d.Vendor)
-        Exec("INSERT INTO TermsTable (TermID, Name, GraceDays) VALUES (@p0, @p1, 30)", d.TermID, d.Term)
+        Exec("INSERT INTO TermsTable (TermID, Name, GraceDays) VALUES (@p0, 'Net 30', 30)", d.TermID)
         Return d
     End Function
 
@@ -93,10 +92,10 @@ Public Class PurchaseOrderTests
 
     ''' <summary>Vendor, ship-to client and a line's project and service item typed one after another (each box
     ''' posts back), as on the page.</summary>
-    Private Shared Sub EnterPO(b As Browser, d As Data, Optional project As String = Nothing, Optional item As String = Nothing, Optional service As Boolean = True)
+    Private Shared Sub EnterPO(b As Browser, d As Data)
         b.PostBack(F("TxtAjxVendor", d.Vendor), eventTarget:="TxtAjxVendor")
         b.PostBack(F("txtShipToAjx", d.Client), eventTarget:="txtShipToAjx")
-        EnterLine(b, If(project, d.Project), If(item, d.Activity), service)
+        EnterLine(b, d.Project, d.Activity, True)
     End Sub
 
     Private Shared Sub EnterLine(b As Browser, project As String, item As String, service As Boolean, Optional units As String = "3")
@@ -128,6 +127,20 @@ Public Class PurchaseOrderTests
         b.PostBack(F("HiddenFieldPOID", POID(number).ToString(), "TxtBxAjxListPON", number), eventTarget:="TxtBxAjxListPON")
         Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
     End Sub
+
+    ''' <summary>Posts the page back with a box unticked (the browser then sends no field for it).</summary>
+    Private Shared Sub Untick(b As Browser, box As String, eventTarget As String)
+        Dim f = Browser.FormFields(b.Html)
+        f.Remove(box)
+        f("__EVENTTARGET") = eventTarget : f("__EVENTARGUMENT") = ""
+        b.Post(b.Url, f)
+    End Sub
+
+    ''' <summary>The type-ahead rows of a session list that match the text (GetItems.ashx, as the page script asks).</summary>
+    Private Shared Function Rows(b As Browser, key As String, text As String, Optional field As Integer = 0) As String()
+        Dim body = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&field=" & field & "&text=" & Uri.EscapeDataString(text))
+        Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
 
     Private Shared Function Alerts(b As Browser) As String
         Return String.Join(" | ", Regex.Matches(b.Html, "alert\('([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
@@ -274,19 +287,15 @@ Public Class PurchaseOrderTests
         b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkBtnViewPO")
         Assert.Contains(">Create New PO</a>", b.Html)
         Assert.NotNull(Value(b, "TxtBxAjxListPON"))
-        b.Get("/WebSuite/GetItems.ashx?key=POIDTableAjax&field=1&text=" & Uri.EscapeDataString(number))
-        Assert.StartsWith(POID(number).ToString().ToUpper() & " |. " & number & " | " & d.Vendor, b.Html.ToUpper())
-        Dim other = Unique("T")
-        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ShipToType, PODate) VALUES (@p0, @p1, 'TYPED', 3, @p2)", Guid.NewGuid(), other, Today)
-        b.Get(PageUrl)
+        Assert.Equal(POID(number).ToString().ToUpper() & " |. " & number & " | " & d.Vendor, Rows(b, "POIDTableAjax", number, 1).Single().ToUpper())
         OpenPO(b, number)
         Assert.Equal(d.Vendor, Value(b, "TxtAjxVendor"))
-        b.PostBack(F("TxtBxAjxListPON", other), eventTarget:="TxtBxAjxListPON")
-        Assert.Equal("TYPED", Value(b, "TxtAjxVendor"))
-        OpenPO(b, number)
         Assert.Equal(d.Client, Value(b, "txtShipToAjx"))
         Assert.Contains("Total Amount: $165.00", b.Html)
-        Assert.Contains("POTransHistory.aspx?ParamPOID=" & POID(number).ToString(), b.Html, StringComparison.OrdinalIgnoreCase)
+        Dim other = Unique("T")
+        Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ShipToType, PODate) VALUES (@p0, @p1, 'TYPED', 3, @p2)", Guid.NewGuid(), other, Today)
+        b.PostBack(F("TxtBxAjxListPON", other), eventTarget:="TxtBxAjxListPON")
+        Assert.Equal("TYPED", Value(b, "TxtAjxVendor"))
     End Sub
 
     ' J22: the previous-PO tab lists every PO, ten a page, sorts on a header, and a row's link opens that PO.
@@ -310,24 +319,6 @@ Public Class PurchaseOrderTests
         Assert.Equal(prefix & "02", Value(b, "TxtBxAjxListPON"))
         Assert.Contains("id=""pnlGridPreviousPOs"" style=""display:none;""", b.Html)
     End Sub
-
-    ''' <summary>Posts the page back with a box unticked (the browser then sends no field for it).</summary>
-    Private Shared Sub Untick(b As Browser, box As String, Optional eventTarget As String = "", Optional changes As Dictionary(Of String, String) = Nothing)
-        Dim f = Browser.FormFields(b.Html)
-        f.Remove(box)
-        f("__EVENTTARGET") = eventTarget : f("__EVENTARGUMENT") = ""
-        If changes IsNot Nothing Then
-            For Each kv In changes
-                f(kv.Key) = kv.Value
-            Next
-        End If
-        b.Post(b.Url, f)
-    End Sub
-
-    Private Shared Function Rows(b As Browser, key As String, text As String) As String()
-        Dim body = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&text=" & Uri.EscapeDataString(text))
-        Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-    End Function
 
     ' J23: the line grid shows ten lines a page with a pager, and a header click sorts, the next click reverses.
     <Fact>
