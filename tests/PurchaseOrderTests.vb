@@ -500,6 +500,9 @@ Public Class PurchaseOrderTests
             Assert.Contains("<option value=""" & IO.Path.GetFileName(report) & """>", b.Html)
             b.PostBack(F("lstReporttypes", IO.Path.GetFileName(report)), eventTarget:="lstReporttypes")
             Assert.Contains("window.open('/WebSuite/ReportCenter/Report_View.aspx'", b.Html)
+            b.PostBack(New Dictionary(Of String, String), eventTarget:="lnkPrint")
+            b.PostBack(F("lstReporttypes", "Close List"), eventTarget:="lstReporttypes")
+            Assert.DoesNotContain("id=""lstReporttypes""", b.Html)
         Finally
             IO.File.Delete(report)
         End Try

@@ -384,9 +384,14 @@ Public Module mdlGProc
     End Function
 
     ' The report choice of a screen: the first call lists the screen's report files (ReportsPath)
-    ' in po_List; once one is picked, it is printed with the record filter.
+    ' in po_List, then "Close List"; once one is picked, it is printed with the record filter.
     Public Sub gp_HandlePrintDialogue(ByVal ps_ReportName As String, ByVal ps_RecordFilter As String, ByVal po_List As ListBox, ByVal po_Page As Page)
         If ps_ReportName = "" AndAlso po_List.SelectedIndex >= 0 Then ps_ReportName = po_List.SelectedValue
+        If ps_ReportName = "Close List" Then
+            po_List.Visible = False
+            po_List.SelectedIndex = -1
+            Exit Sub
+        End If
         If ps_ReportName = "" Then
             po_List.Items.Clear()
             Dim ls_Folder As String = CStr(Session("ReportsPath"))
@@ -397,6 +402,7 @@ Public Module mdlGProc
             End If
             po_List.Visible = True
             If po_List.Items.Count = 0 Then Alert.Show("No report is available.", "alert")
+            po_List.Items.Add("Close List")
             Exit Sub
         End If
         po_List.Visible = False
