@@ -107,66 +107,9 @@ Public Module mdlGProc
         Return If(ps_Text, "").Replace("'", "''")
     End Function
 
-    ' Plain text of an RTF memo; text that is not RTF comes back as it is.
+    ' Plain text of an RTF memo; text that is not RTF comes back as it is (the service's library does the work).
     Public Function CRTF2Text(ByVal ps_RTF As String) As String
-        If ps_RTF Is Nothing OrElse Not ps_RTF.TrimStart().StartsWith("{\rtf") Then Return If(ps_RTF, "")
-        Dim lo_Text As New StringBuilder
-        Dim lo_Skip As New Stack(Of Boolean)
-        Dim lb_Skipping As Boolean = False
-        Dim li As Integer = 0
-        While li < ps_RTF.Length
-            Dim lc As Char = ps_RTF(li)
-            If lc = "{"c Then
-                lo_Skip.Push(lb_Skipping)
-                li += 1
-                If li + 1 < ps_RTF.Length AndAlso ps_RTF(li) = "\"c AndAlso ps_RTF(li + 1) = "*"c Then lb_Skipping = True
-            ElseIf lc = "}"c Then
-                lb_Skipping = If(lo_Skip.Count > 0, lo_Skip.Pop(), False)
-                li += 1
-            ElseIf lc = "\"c AndAlso li + 1 < ps_RTF.Length Then
-                Dim lc_Next As Char = ps_RTF(li + 1)
-                If lc_Next = "\"c OrElse lc_Next = "{"c OrElse lc_Next = "}"c Then
-                    If Not lb_Skipping Then lo_Text.Append(lc_Next)
-                    li += 2
-                ElseIf lc_Next = "'"c AndAlso li + 3 < ps_RTF.Length Then
-                    If Not lb_Skipping Then lo_Text.Append(ChrW(Convert.ToInt32(ps_RTF.Substring(li + 2, 2), 16)))
-                    li += 4
-                ElseIf Char.IsLetter(lc_Next) Then
-                    Dim li_End As Integer = li + 1
-                    While li_End < ps_RTF.Length AndAlso Char.IsLetter(ps_RTF(li_End))
-                        li_End += 1
-                    End While
-                    Dim ls_Word As String = ps_RTF.Substring(li + 1, li_End - li - 1)
-                    Dim li_ArgStart As Integer = li_End
-                    If li_End < ps_RTF.Length AndAlso ps_RTF(li_End) = "-"c Then li_End += 1
-                    While li_End < ps_RTF.Length AndAlso Char.IsDigit(ps_RTF(li_End))
-                        li_End += 1
-                    End While
-                    Dim ls_Arg As String = ps_RTF.Substring(li_ArgStart, li_End - li_ArgStart)
-                    If li_End < ps_RTF.Length AndAlso ps_RTF(li_End) = " "c Then li_End += 1
-                    Select Case ls_Word
-                        Case "fonttbl", "colortbl", "stylesheet", "info", "pict", "header", "footer"
-                            lb_Skipping = True
-                        Case "par", "line"
-                            If Not lb_Skipping Then lo_Text.Append(vbCrLf)
-                        Case "tab"
-                            If Not lb_Skipping Then lo_Text.Append(vbTab)
-                        Case "u"
-                            If Not lb_Skipping AndAlso ls_Arg <> "" Then lo_Text.Append(ChrW(CInt(ls_Arg) And &HFFFF))
-                            If li_End < ps_RTF.Length AndAlso ps_RTF(li_End) = "?"c Then li_End += 1
-                    End Select
-                    li = li_End
-                Else
-                    li += 2
-                End If
-            ElseIf lc = vbCr OrElse lc = vbLf Then
-                li += 1
-            Else
-                If Not lb_Skipping Then lo_Text.Append(lc)
-                li += 1
-            End If
-        End While
-        Return lo_Text.ToString().TrimEnd(ControlChars.Cr, ControlChars.Lf)
+        Return BQClassLibrary.GlobalProc.CRTF2Text(ps_RTF)
     End Function
 
     ' "MM/dd/yyyy" (with " HH:mm:ss" when pb_WithTime) for date literals in SQL.
