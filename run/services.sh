@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts or stops, on loopback, everything both applications need: PostgreSQL, the SQL Server stand-in
-# (stubs/SqlServer), the mail sink (Debian's python3-aiosmtpd, mails into run/mail/), one Mono fastcgi server
-# holding /WebSuite and /BQOWSWebService, and nginx on 127.0.0.1:$BQ_HTTP_PORT.
+# (stubs/SqlServer) with the data file BQDATA (made the first time), the mail sink (Debian's python3-aiosmtpd, mails
+# into run/mail/), one Mono fastcgi server holding /WebSuite and /BQOWSWebService, and nginx on 127.0.0.1:$BQ_HTTP_PORT.
 # Settings (environment): BQ_HTTP_PORT (8080), BQ_FCGI_PORT (9000), BQ_SQL_PORT (1433), BQ_SMTP_PORT (2525), BQ_PG_CLUSTER (main), BQ_PG.
 set -u
 top=$(cd "$(dirname "$0")/.." && pwd)
@@ -32,6 +32,9 @@ start() {
     nohup dotnet "$top/stubs/SqlServer/bin/SqlServer.dll" >"$tmp/sqlserver.log" 2>&1 &
     echo $! >"$tmp/sqlserver.pid"
     wait_port "$BQ_SQL_PORT"
+    # The programs' data file BQDATA, made from sql/schema.sql the first time.
+    su postgres -c "psql -Atq -p ${pgport:-5432} -c \"SELECT 1 FROM pg_database WHERE datname = 'bqdata'\"" | grep -q 1 \
+      || "$top/run/newdatafile.sh" BQDATA
   fi
   nohup /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$BQ_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$top/run/mail" >"$tmp/smtp.log" 2>&1 &
   echo $! >"$tmp/smtp.pid"
