@@ -89,14 +89,7 @@ Public Class SchemaTests
     End Function
 
     Private Shared Function Run(sql As String) As DataTable
-        Using cn As New SqlConnection(ConnStr(NewSchemaDataFile.Catalog)), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            Dim dt As New DataTable
-            Using dr = cmd.ExecuteReader()
-                dt.Load(dr)
-            End Using
-            Return dt
-        End Using
+        Return TableIn(NewSchemaDataFile.Catalog, sql)
     End Function
 
     <Theory, MemberData(NameOf(Tables))>

@@ -18,7 +18,11 @@ Public Module Support
 
     ''' <summary>Runs SQL on a data file; values go in as @p0, @p1, …</summary>
     Public Function Table(sql As String, ParamArray values() As Object) As DataTable
-        Using cn As New SqlConnection(ConnStr()), cmd As New SqlCommand(sql, cn)
+        Return TableIn(DataFile, sql, values)
+    End Function
+
+    Public Function TableIn(catalog As String, sql As String, ParamArray values() As Object) As DataTable
+        Using cn As New SqlConnection(ConnStr(catalog)), cmd As New SqlCommand(sql, cn)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
             Next
