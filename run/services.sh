@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
-# Starts or stops, on loopback, everything both applications need: PostgreSQL, the SQL Server stand-in
-# (stubs/SqlServer) with the data file BQDATA (made the first time), the mail sink (Debian's python3-aiosmtpd, mails
-# into run/mail/), one Mono fastcgi server holding /WebSuite and /BQOWSWebService, and nginx on 127.0.0.1:$BQ_HTTP_PORT.
+# Starts or stops, on loopback, everything both applications need, building first what is not built yet: PostgreSQL,
+# the SQL Server stand-in (stubs/SqlServer) with the data file BQDATA (made the first time), the mail sink (Debian's
+# python3-aiosmtpd, mails into run/mail/), one Mono fastcgi server holding /WebSuite and /BQOWSWebService, and nginx on 127.0.0.1:$BQ_HTTP_PORT.
 # Settings (environment): BQ_HTTP_PORT (8080), BQ_FCGI_PORT (9000), BQ_SQL_PORT (1433), BQ_SMTP_PORT (2525), BQ_PG_CLUSTER (main), BQ_PG.
 set -u
 top=$(cd "$(dirname "$0")/.." && pwd)
@@ -26,6 +26,11 @@ wait_port() { for _ in $(seq 1 "${2:-60}"); do (exec 3<>"/dev/tcp/127.0.0.1/$1")
 start() {
   stop
   mkdir -p "$tmp" "$top/run/mail/tmp" "$top/run/mail/new" "$top/run/mail/cur"
+  # A clean checkout: build what is not built yet.
+  for p in stubs/SqlServer/SqlServer 001_BQOWSWebService/src/BQOWSWebService 002_WebSuite/src/WebSuite; do
+    [ -f "$top/$(dirname "$p")/bin/$(basename "$p").dll" ] && continue
+    dotnet build -nologo -v q "$top/$p.vbproj" >"$tmp/build.log" 2>&1 || { cat "$tmp/build.log"; echo "build of $p failed" >&2; return 1; }
+  done
   pg_ctlcluster 15 "$BQ_PG_CLUSTER" start 2>/dev/null
   su postgres -c "psql -q -p ${pgport:-5432} -c \"ALTER USER postgres PASSWORD 'postgres'\"" >/dev/null
   if [ -f "$top/stubs/SqlServer/bin/SqlServer.dll" ]; then

@@ -347,32 +347,57 @@ Public Class AllocateTests
     End Sub
 
     <Fact>
-    Public Sub PrintLinksBuildTheReportAndOpenTheViewer()
+    Public Sub PrintLinksOpenTheViewerWithTheChosenProjectOrEmployee()
         Dim d = Seed()
-        Dim reports = IO.Path.Combine(Top, "002_WebSuite", "src", "Reports")
-        Dim files = {"Project/Project Allocation Units Summary.rpt", "Project/Project Allocation Calendar.rpl", "Employee/Employee Allocation Calendar Summarized.rpl"}
-        For Each f In files
-            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(reports, f)))
-            IO.File.WriteAllText(IO.Path.Combine(reports, f), "")
-        Next
         Dim b = Open()
+        Dim viewer = Function() New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/ReportCenter/Report_View.aspx")
         Post(b, "txtProject", "txtProject", d.P)
         Post(b, "lnkPrintAllocation1")
         Assert.Contains("window.open('../ReportCenter/Report_View.aspx','ProjectAllocationUnitsSummary'", b.Html)
+        Dim v = viewer()
+        Assert.Contains("Project Allocation Units Summary", v)
+        Assert.Contains("{EmployeeProjectData.ProjectID}=&#39;" & d.P & "&#39;", v)
         Post(b, "lnkPrintAllocation2")
         Assert.Contains("window.open('../ReportCenter/Report_View.aspx','ProjectAllocationCalendar'", b.Html)
-        Post(b, "lnkCalView")
-        Post(b, "ddViewByCalView", "ddViewByCalView", "Employee")
+        Assert.Contains("MonthWeekSelector", viewer())
+        Post(b, "ddViewBy", "ddViewBy", "Employee", "txtEmployee", d.E1)
         Post(b, "lnkPrintAllocation3")
         Assert.Contains("window.open('../ReportCenter/Report_View.aspx','EmployeeAllocationCalendarSummarized'", b.Html)
-        ' A report file that is not there is named in an alert.
-        Post(b, "lnkAllocationView")
-        Post(b, "ddViewBy", "ddViewBy", "Employee", "txtEmployee", d.E1)
-        Post(b, "lnkPrintAllocation1")
-        Assert.Contains("alert('The report file Employee Allocation Units Summary.rpt was not found.'", b.Html)
-        For Each f In files
-            IO.File.Delete(IO.Path.Combine(reports, f))
-        Next
+        v = viewer()
+        Assert.Contains("Employee Allocation Calendar Summarized", v)
+        Assert.Contains("{EmployeeProjectData.EmployeeID}=&#39;" & d.E1 & "&#39;", v)
+    End Sub
+
+    <Fact>
+    Public Sub NotificationSubscribersAreAddedCountedNotifiedAndRemoved()
+        Dim d = Seed()
+        Dim mon = New Date(2031, 9, 1)
+        Dim a = Alloc(d.P, d.E1, d.A, 8, mon, mon.AddDays(2))
+        Dim b = Open()
+        Dim w As New Browser With {.Cookies = b.Cookies}
+        ' Without an allocation nothing is listed or added.
+        w.Get("/WebSuite/AllocateHrsUnits/frmNotificationSubscribers.aspx?LineID=")
+        Assert.Contains("Select an allocation first.", w.Html)
+        Assert.DoesNotContain("btnAdd", w.Html)
+        w.Get("/WebSuite/AllocateHrsUnits/frmNotificationSubscribers.aspx?LineID=" & a.ToString())
+        w.PostBack(New Dictionary(Of String, String) From {{"ddMember", "0|" & d.E2}, {"ddMethod", "1"}, {"ddNotifyUpon", "1"}}, "btnAdd")
+        w.PostBack(New Dictionary(Of String, String) From {{"ddMember", "1|" & d.G}, {"ddMethod", "0"}, {"ddNotifyUpon", "1"}}, "btnAdd")
+        Dim r = Rows(w.Html, "gridMembers")
+        HasRow(r, d.E2 & " Employee E-mail On Update")
+        HasRow(r, d.G & " Group Message On Update")
+
+        ' The Allocate page counts both; an update mails the employee and messages each member of the group.
+        Post(b, "txtProject", "txtProject", d.P)
+        Post(b, Target(b.Html, d.E1))
+        Assert.Contains("This Allocation has 2 Notification(s)", Regex.Match(b.Html, "<input[^>]*id=""ImgNotifications""[^>]*>").Value)
+        Post(b, "lnkUpdate", "txtAllocateMemo", "Notify")
+        Assert.Single(MailsTo(Mail(d.E2)))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM Messages WHERE ToEmployeeID IN (@p0, @p1) AND MessageText LIKE 'Below Task has been updated%'", d.E1, d.E2)))
+
+        ' Remove takes out the member of its row only.
+        w.PostBack(New Dictionary(Of String, String), Nothing, Target(w.Html, "Remove"))
+        Assert.Equal(d.G, CStr(Scalar("SELECT EmployeeID FROM NotificationMembers WHERE LinkedRecordID = @p0", a)))
+        Assert.Equal(2, Rows(w.Html, "gridMembers").Count)
     End Sub
 
     <Fact>
