@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts or stops, on loopback, everything both applications need, building first what is not built yet: PostgreSQL,
 # the SQL Server stand-in (stubs/SqlServer) with the data file BQDATA (made the first time), the mail sink (Debian's
-# python3-aiosmtpd, mails into run/mail/), one Mono fastcgi server holding /WebSuite and /BQOWSWebService, and nginx on 127.0.0.1:$BQ_HTTP_PORT.
+# python3-aiosmtpd, mails into run/mail/), one Mono fastcgi server holding /WebSuite and /BQOWSWebService, and nginx
+# on 127.0.0.1:$BQ_HTTP_PORT.
 # Settings (environment): BQ_HTTP_PORT (8080), BQ_FCGI_PORT (9000), BQ_SQL_PORT (1433), BQ_SMTP_PORT (2525), BQ_PG_CLUSTER (main), BQ_PG.
 set -u
 top=$(cd "$(dirname "$0")/.." && pwd)
