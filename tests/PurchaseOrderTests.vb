@@ -9,12 +9,12 @@ Public Class PurchaseOrderTests
 
     ''' <summary>The rows one test works on: a vendor, a client with a contact, two projects (one with service and
     ''' expense fee schedules), two activities, an expense and a payment term, all named for this test.</summary>
-    Private Class Data
+    Friend Class Data
         Public Vendor, Client, Contact, Project, PlainProject, Activity, OtherActivity, Expense As String
         Public TermID As Guid = Guid.NewGuid()
     End Class
 
-    Private Shared Function Seed() As Data
+    Friend Shared Function Seed() As Data
         Dim d As New Data
         d.Vendor = Unique("V") : d.Client = Unique("C") : d.Contact = Unique("CC") : d.Project = Unique("P")
         d.PlainProject = Unique("PP") : d.Activity = Unique("A") : d.OtherActivity = Unique("AO") : d.Expense = Unique("E")
@@ -35,7 +35,7 @@ Public Class PurchaseOrderTests
         Return d
     End Function
 
-    Private Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
+    Friend Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
         Dim d As New Dictionary(Of String, String)
         For i As Integer = 0 To kv.Length - 1 Step 2
             d(kv(i)) = kv(i + 1)
@@ -56,14 +56,14 @@ Public Class PurchaseOrderTests
     End Function
 
     ''' <summary>A logged-in browser on a new Purchase Order page.</summary>
-    Private Shared Function Open(Optional user As String = Nothing) As Browser
+    Friend Shared Function Open(Optional user As String = Nothing) As Browser
         Dim b = LoginPO(user)
         b.Get(PageUrl)
         Assert.Equal(200, b.Status)
         Return b
     End Function
 
-    Private Shared Function Value(b As Browser, id As String) As String
+    Friend Shared Function Value(b As Browser, id As String) As String
         Dim m = Regex.Match(b.Html, "<input\b[^>]*\bid=""" & id & """[^>]*>", RegexOptions.IgnoreCase)
         Return If(m.Success, Browser.Attr(m.Value, "value"), Nothing)
     End Function
@@ -74,7 +74,7 @@ Public Class PurchaseOrderTests
     End Function
 
     ''' <summary>The name of a control inside a grid row, e.g. the pencil of the line whose cells hold text.</summary>
-    Private Shared Function RowButton(b As Browser, rowText As String, button As String) As String
+    Friend Shared Function RowButton(b As Browser, rowText As String, button As String) As String
         For Each row As Match In Regex.Matches(b.Html, "<tr\b.*?</tr>", RegexOptions.Singleline)
             If row.Value.Contains(rowText) Then
                 Dim m = Regex.Match(row.Value, "name=""([^""]*\$" & button & ")""")
@@ -84,7 +84,7 @@ Public Class PurchaseOrderTests
         Throw New Exception("no row with " & rowText)
     End Function
 
-    Private Shared Function Click(b As Browser, imageButton As String, Optional changes As Dictionary(Of String, String) = Nothing) As String
+    Friend Shared Function Click(b As Browser, imageButton As String, Optional changes As Dictionary(Of String, String) = Nothing) As String
         Dim c = If(changes, New Dictionary(Of String, String))
         c(imageButton & ".x") = "1" : c(imageButton & ".y") = "1"
         Return b.PostBack(c)
@@ -106,23 +106,23 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>A new PO with one line (rates from the fee schedule), saved; returns its number.</summary>
-    Private Shared Function CreatePO(b As Browser, d As Data) As String
+    Friend Shared Function CreatePO(b As Browser, d As Data) As String
         EnterPO(b, d)
         Dim number = Value(b, "TxtPONOAjx")
         b.PostBack(F("TxtDescription", "first line"), eventTarget:="LnkSave")
         Return number
     End Function
 
-    Private Shared Function POID(number As String) As Guid
+    Friend Shared Function POID(number As String) As Guid
         Return CType(Scalar("SELECT POID FROM PurchaseOrder WHERE PONumber = @p0", number), Guid)
     End Function
 
-    Private Shared Function Lines(number As String) As DataTable
+    Friend Shared Function Lines(number As String) As DataTable
         Return Table("SELECT d.* FROM PurchaseOrderDetail d JOIN PurchaseOrder p ON p.POID = d.POID WHERE p.PONumber = @p0 ORDER BY d.CreatedOn", number)
     End Function
 
     ''' <summary>Opens a stored PO as the number type-ahead does: the picked row's POID goes into HiddenFieldPOID.</summary>
-    Private Shared Sub OpenPO(b As Browser, number As String)
+    Friend Shared Sub OpenPO(b As Browser, number As String)
         If Value(b, "TxtBxAjxListPON") Is Nothing Then b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkBtnViewPO")
         b.PostBack(F("HiddenFieldPOID", POID(number).ToString(), "TxtBxAjxListPON", number), eventTarget:="TxtBxAjxListPON")
         Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
@@ -142,11 +142,11 @@ Public Class PurchaseOrderTests
         Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
-    Private Shared Function Alerts(b As Browser) As String
+    Friend Shared Function Alerts(b As Browser) As String
         Return String.Join(" | ", Regex.Matches(b.Html, "alert\('([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
     End Function
 
-    Private Shared Sub SetSetting(key As String, value As String, Optional user As String = "")
+    Friend Shared Sub SetSetting(key As String, value As String, Optional user As String = "")
         Exec("DELETE FROM Settings WHERE SettingID = @p0 AND UserID = @p1", key, user)
         If value IsNot Nothing Then Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0, @p1, @p2)", key, user, value)
     End Sub

@@ -519,7 +519,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Tables   : PurchaseOrder 
     'Calls    : None
     '------------------------------------------------------------------------------
-    Private Function ff_CheckDuplicatePONumber(ByVal NewPONumber As String) As Boolean
+    Friend Function ff_CheckDuplicatePONumber(ByVal NewPONumber As String) As Boolean
         Dim FoundCount As Integer
         'Create SELECT Statment to Check the Posting no 
         FoundCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM PurchaseOrder WHERE PONumber='" & Trim(NewPONumber).Replace("'", "''") & "'", Session("cnGlobal"), "Double")
