@@ -9,12 +9,12 @@ Public Class PurchaseOrderTests
 
     ''' <summary>The rows one test works on: a vendor, a client with a contact, two projects (one with service and
     ''' expense fee schedules), two activities, an expense and a payment term, all named for this test.</summary>
-    Private Class Data
+    Friend Class Data
         Public Vendor, Client, Contact, Project, PlainProject, Activity, OtherActivity, Expense As String
         Public TermID As Guid = Guid.NewGuid()
     End Class
 
-    Private Shared Function Seed() As Data
+    Friend Shared Function Seed() As Data
         Dim d As New Data
         d.Vendor = Unique("V") : d.Client = Unique("C") : d.Contact = Unique("CC") : d.Project = Unique("P")
         d.PlainProject = Unique("PP") : d.Activity = Unique("A") : d.OtherActivity = Unique("AO") : d.Expense = Unique("E")
@@ -35,7 +35,7 @@ Public Class PurchaseOrderTests
         Return d
     End Function
 
-    Private Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
+    Friend Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
         Dim d As New Dictionary(Of String, String)
         For i As Integer = 0 To kv.Length - 1 Step 2
             d(kv(i)) = kv(i + 1)
@@ -56,14 +56,14 @@ Public Class PurchaseOrderTests
     End Function
 
     ''' <summary>A logged-in browser on a new Purchase Order page.</summary>
-    Private Shared Function Open(Optional user As String = Nothing) As Browser
+    Friend Shared Function Open(Optional user As String = Nothing) As Browser
         Dim b = LoginPO(user)
         b.Get(PageUrl)
         Assert.Equal(200, b.Status)
         Return b
     End Function
 
-    Private Shared Function Value(b As Browser, id As String) As String
+    Friend Shared Function Value(b As Browser, id As String) As String
         Dim m = Regex.Match(b.Html, "<input\b[^>]*\bid=""" & id & """[^>]*>", RegexOptions.IgnoreCase)
         Return If(m.Success, Browser.Attr(m.Value, "value"), Nothing)
     End Function
@@ -129,7 +129,7 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>Posts the page back with a box unticked (the browser then sends no field for it).</summary>
-    Private Shared Sub Untick(b As Browser, box As String, eventTarget As String)
+    Friend Shared Sub Untick(b As Browser, box As String, eventTarget As String)
         Dim f = Browser.FormFields(b.Html)
         f.Remove(box)
         f("__EVENTTARGET") = eventTarget : f("__EVENTARGUMENT") = ""
@@ -137,7 +137,7 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>The type-ahead rows of a session list that match the text (GetItems.ashx, as the page script asks).</summary>
-    Private Shared Function Rows(b As Browser, key As String, text As String, Optional field As Integer = 0) As String()
+    Friend Shared Function Rows(b As Browser, key As String, text As String, Optional field As Integer = 0) As String()
         Dim body = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&field=" & field & "&text=" & Uri.EscapeDataString(text))
         Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
