@@ -129,7 +129,7 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>Posts the page back with a box unticked (the browser then sends no field for it).</summary>
-    Private Shared Sub Untick(b As Browser, box As String, eventTarget As String)
+    Friend Shared Sub Untick(b As Browser, box As String, eventTarget As String)
         Dim f = Browser.FormFields(b.Html)
         f.Remove(box)
         f("__EVENTTARGET") = eventTarget : f("__EVENTARGUMENT") = ""
@@ -137,7 +137,7 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>The type-ahead rows of a session list that match the text (GetItems.ashx, as the page script asks).</summary>
-    Private Shared Function Rows(b As Browser, key As String, text As String, Optional field As Integer = 0) As String()
+    Friend Shared Function Rows(b As Browser, key As String, text As String, Optional field As Integer = 0) As String()
         Dim body = New Browser With {.Cookies = b.Cookies}.Get("/WebSuite/GetItems.ashx?key=" & key & "&field=" & field & "&text=" & Uri.EscapeDataString(text))
         Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
