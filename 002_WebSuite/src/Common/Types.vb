@@ -22,12 +22,8 @@ Public Module TimeLockRegLic
     End Property
 End Module
 
-' The page classes of the Submit form and the simple time entry screen; other pages use their
-' types as keys of their client script blocks.
-Public Class SubmitForm
-    Inherits BasePage
-End Class
-
+' The page class of the simple time entry screen; other pages use its type as a key of their client
+' script blocks.
 Public Class TimeExpense_SimpleTE
     Inherits BasePage
 End Class
