@@ -130,7 +130,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Catch ex As Exception
         End Try
 
-        ' hid_f of "1" asks for deletion of the files attached to the PO number kept in ViewState.
+        ' hid_f of "1" asks for deletion of the files attached to the deleted PO, whose POID is kept in ViewState.
         ' In that case no PO is loaded on this request.
         If Not Request.Form("hid_f") = Nothing AndAlso Request.Form("hid_f") = "1" Then
             gp_DeleteAttachedFiles(ViewState("PONumberDeletd"), "Purchase Order", FileAttachmentEntryType.Purchase_Order)

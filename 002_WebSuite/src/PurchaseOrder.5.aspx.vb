@@ -278,7 +278,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
             gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
 
-            Me.ViewState("PONumberDeletd") = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
+            Me.ViewState("PONumberDeletd") = ls_POid
 
             Call gf_GetLinkFilesCount(8, ls_POid, lintcount)
             If lintcount > 0 Then
