@@ -9,12 +9,12 @@ Public Class PurchaseOrderTests
 
     ''' <summary>The rows one test works on: a vendor, a client with a contact, two projects (one with service and
     ''' expense fee schedules), two activities, an expense and a payment term, all named for this test.</summary>
-    Private Class Data
+    Friend Class Data
         Public Vendor, Client, Contact, Project, PlainProject, Activity, OtherActivity, Expense As String
         Public TermID As Guid = Guid.NewGuid()
     End Class
 
-    Private Shared Function Seed() As Data
+    Friend Shared Function Seed() As Data
         Dim d As New Data
         d.Vendor = Unique("V") : d.Client = Unique("C") : d.Contact = Unique("CC") : d.Project = Unique("P")
         d.PlainProject = Unique("PP") : d.Activity = Unique("A") : d.OtherActivity = Unique("AO") : d.Expense = Unique("E")
@@ -35,7 +35,7 @@ Public Class PurchaseOrderTests
         Return d
     End Function
 
-    Private Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
+    Friend Shared Function F(ParamArray kv() As String) As Dictionary(Of String, String)
         Dim d As New Dictionary(Of String, String)
         For i As Integer = 0 To kv.Length - 1 Step 2
             d(kv(i)) = kv(i + 1)
@@ -56,14 +56,14 @@ Public Class PurchaseOrderTests
     End Function
 
     ''' <summary>A logged-in browser on a new Purchase Order page.</summary>
-    Private Shared Function Open(Optional user As String = Nothing) As Browser
+    Friend Shared Function Open(Optional user As String = Nothing) As Browser
         Dim b = LoginPO(user)
         b.Get(PageUrl)
         Assert.Equal(200, b.Status)
         Return b
     End Function
 
-    Private Shared Function Value(b As Browser, id As String) As String
+    Friend Shared Function Value(b As Browser, id As String) As String
         Dim m = Regex.Match(b.Html, "<input\b[^>]*\bid=""" & id & """[^>]*>", RegexOptions.IgnoreCase)
         Return If(m.Success, Browser.Attr(m.Value, "value"), Nothing)
     End Function
@@ -106,14 +106,14 @@ Public Class PurchaseOrderTests
     End Sub
 
     ''' <summary>A new PO with one line (rates from the fee schedule), saved; returns its number.</summary>
-    Private Shared Function CreatePO(b As Browser, d As Data) As String
+    Friend Shared Function CreatePO(b As Browser, d As Data) As String
         EnterPO(b, d)
         Dim number = Value(b, "TxtPONOAjx")
         b.PostBack(F("TxtDescription", "first line"), eventTarget:="LnkSave")
         Return number
     End Function
 
-    Private Shared Function POID(number As String) As Guid
+    Friend Shared Function POID(number As String) As Guid
         Return CType(Scalar("SELECT POID FROM PurchaseOrder WHERE PONumber = @p0", number), Guid)
     End Function
 
@@ -122,7 +122,7 @@ Public Class PurchaseOrderTests
     End Function
 
     ''' <summary>Opens a stored PO as the number type-ahead does: the picked row's POID goes into HiddenFieldPOID.</summary>
-    Private Shared Sub OpenPO(b As Browser, number As String)
+    Friend Shared Sub OpenPO(b As Browser, number As String)
         If Value(b, "TxtBxAjxListPON") Is Nothing Then b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkBtnViewPO")
         b.PostBack(F("HiddenFieldPOID", POID(number).ToString(), "TxtBxAjxListPON", number), eventTarget:="TxtBxAjxListPON")
         Assert.Equal(number, Value(b, "TxtBxAjxListPON"))
@@ -142,7 +142,7 @@ Public Class PurchaseOrderTests
         Return body.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
-    Private Shared Function Alerts(b As Browser) As String
+    Friend Shared Function Alerts(b As Browser) As String
         Return String.Join(" | ", Regex.Matches(b.Html, "alert\('([^']*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
     End Function
 
