@@ -14,11 +14,7 @@ Partial Public Class Report_View
     Protected WithEvents gridParameters As DataGrid
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         If Session("Report_Path") Is Nothing Then
             lblReport.Text = "No report was chosen."
             Exit Sub

@@ -27,11 +27,7 @@ Partial Public Class frmNotificationSubscribers
     End Property
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         fs_LineID = gf_IsGuidMalformed(Request.QueryString("LineID"))
         If fs_LineID = "" Then
             pnlAdd.Visible = False

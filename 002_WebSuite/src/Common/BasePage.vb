@@ -7,6 +7,15 @@ Public Class BasePage
     Protected Overrides Function CreateHtmlTextWriter(ByVal tw As System.IO.TextWriter) As System.Web.UI.HtmlTextWriter
         Return New FlatHtmlTextWriter(tw)
     End Function
+
+    ' Ends the request with the session-expired message when the session holds no login.
+    Protected Sub gp_EndIfSessionExpired()
+        If Session("ID") <> Session.SessionID Then
+            gp_DisplaySessionTimeOutMessage()
+            Response.Write(gs_SessionExpireMessage)
+            Response.End()
+        End If
+    End Sub
 End Class
 
 ' An HtmlTextWriter that writes no indentation.

@@ -18,11 +18,7 @@ Partial Public Class FileAttach
     Protected WithEvents btnUpload As Button
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
 
         If Not IsPostBack Then
             lblID.Text = Server.HtmlEncode(ff_PONumber())

@@ -16,11 +16,7 @@ Partial Public Class Filter
     Protected WithEvents btnSave As Button
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         If ff_SettingKey() = "" Then
             lblMessage.Text = "Unknown filter type."
             btnSave.Visible = False

@@ -13,12 +13,7 @@ Partial Public Class PurchaseOrder_POClone
     Protected WithEvents cmdClone As Button
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            MaintainScrollPositionOnPostBack = False
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         lblClone.Text = Server.HtmlEncode("Clone " & Session("PurchaseOrder_CustomLabel") & " " & Request.QueryString("PONumberToBeCloned").Trim())
         ' The next free number, as the Purchase Order page offers it for a new PO.
         If Not IsPostBack Then txtNewPONumber.Text = ff_POPage().ff_getLastPONum(False)

@@ -9,12 +9,7 @@ Partial Public Class PurchaseOrder_POTransHistory
     Protected WithEvents gridReceived As DataGrid
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            MaintainScrollPositionOnPostBack = False
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         gridReceived.DataSource = gf_GetParamTable(CType(Session("cnGlobal"), OleDbConnection), _
             "SELECT ItemID, Description, Units, Rate FROM PurchaseOrderDetail WHERE POID = ? AND PODetailID IN (SELECT PODetailID FROM PurchaseOrderReceived) ORDER BY CreatedOn", _
             New Guid(Request.QueryString("ParamPOID").Trim()))

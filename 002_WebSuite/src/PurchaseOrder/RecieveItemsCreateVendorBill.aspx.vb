@@ -15,12 +15,7 @@ Partial Public Class PurchaseOrder_RecieveItemsCreateVendorBill
     Protected WithEvents cmdCancel As Button
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            MaintainScrollPositionOnPostBack = False
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
         If Not IsPostBack Then
             Dim ls_PONumber As String = Request.QueryString("ParamPONumber").Trim()
             lblPONumber.Text = Server.HtmlEncode(Session("PurchaseOrder_CustomLabel") & " " & ls_PONumber)

@@ -18,11 +18,7 @@ Partial Public Class SubmitForm
     Private Const mc_ReturnURL As String = "../PurchaseOrder/PurchaseOrder.aspx?FromSubmit=true"
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
 
         If Not IsPostBack Then
             Dim ls_Status As String = (Request.QueryString("pPO_ApprovalStatus") & "").Trim

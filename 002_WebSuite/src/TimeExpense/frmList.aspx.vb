@@ -13,11 +13,7 @@ Partial Public Class frmList
     Protected WithEvents tblList As Table
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
 
         Dim ls_Kind As String = ff_Query("txtBx") & "/" & ff_Query("ReqObj")
         Dim ls_Box As String = ff_Query("reqtextbxName")

@@ -10,11 +10,7 @@ Partial Public Class frmWorkflow
     Protected WithEvents dgWorkflow As DataGrid
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Session("ID") <> Session.SessionID Then
-            gp_DisplaySessionTimeOutMessage()
-            Response.Write(gs_SessionExpireMessage)
-            Response.End()
-        End If
+        gp_EndIfSessionExpired()
 
         ' The rows are kept under the POID text that the Submit form writes (no braces).
         Dim ldt As DataTable = gf_GetParamTable(CType(Session("cnGlobal"), OleDbConnection), "SELECT LastUpdated, EmployeeID, Status FROM WorkFlow WHERE EntityType=? AND EntityID=? ORDER BY LastUpdated", _
