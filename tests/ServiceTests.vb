@@ -73,8 +73,12 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub OnPremisesLoginRefusals()
-        Assert.Equal("Invalid Password.", Login(password:="wrong")("StatusMessage"))
-        Assert.Equal("Invalid User ID.", Login(user:=E & "NOBODY")("StatusMessage"))
+        Dim r = Login(password:="wrong")
+        Assert.Equal("Invalid Password.", r("StatusMessage"))
+        Assert.Null(r("TokenString"))
+        r = Login(user:=E & "NOBODY")
+        Assert.Equal("Invalid User ID.", r("StatusMessage"))
+        Assert.Null(r("TokenString"))
         Assert.Equal("This user is inactive.", Login(user:=E & "I", password:="pw")("StatusMessage"))
         Assert.Equal("This user is not allowed to use the web.", Login(user:=E & "N", password:="pw")("StatusMessage"))
     End Sub
@@ -94,6 +98,12 @@ Public Class ServiceTests
         r = One("ValidateUser?pUserID=two%40bq.test&pPassword=two-pass&pDataFileID=DF-2A")
         Assert.Equal("Successful", r("StatusMessage"))
         Assert.Equal(E & "N", r("EmployeeID"))
+        ' DF-2B's data file BQDATA2 is not made by the tests: a failed open tells no connection string and gives no token.
+        r = One("ValidateUser?pUserID=two%40bq.test&pPassword=two-pass&pDataFileID=DF-2B")
+        If CStr(r("StatusMessage")) <> "Successful" Then
+            Assert.Equal("The application encountered problem when trying to open your database. ", r("StatusMessage"))
+            Assert.Null(r("TokenString"))
+        End If
 
         Assert.Equal("Invalid Email or Password.", One("ValidateUser?pUserID=one%40bq.test&pPassword=wrong")("StatusMessage"))
     End Sub

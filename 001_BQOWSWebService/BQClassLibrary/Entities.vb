@@ -38,8 +38,8 @@ Friend Module EntityQuery
 End Module
 
 Public Class Activity
-    Public Shared isSecurityOn As Boolean
-    Public Shared TESecurity As String
+    <ThreadStatic> Public Shared isSecurityOn As Boolean
+    <ThreadStatic> Public Shared TESecurity As String
 
     Public Shared Function GetActivity(ByVal cn As SqlConnection, ByVal pEmployeeID As String, ByVal pLastUpdated As String, ByVal pProjectID As String, ByVal pWhereClause As String) As DataTable
         Return EntityQuery.Run(cn, "ActivityID, ActivityDescription, ActivityBillable FROM Activity",
@@ -49,8 +49,8 @@ Public Class Activity
 End Class
 
 Public Class Expense
-    Public Shared isSecurityOn As Boolean
-    Public Shared ELSecurity As String
+    <ThreadStatic> Public Shared isSecurityOn As Boolean
+    <ThreadStatic> Public Shared ELSecurity As String
 
     Public Shared Function GetExpense(ByVal cn As SqlConnection, ByVal pEmployeeID As String, ByVal pLastUpdated As String, ByVal pProjectID As String, ByVal pWhereClause As String) As DataTable
         Return EntityQuery.Run(cn, "ExpID, ExpDescription, ExpBillable, Reimbursable FROM Expense",
@@ -60,9 +60,9 @@ Public Class Expense
 End Class
 
 Public Class Project
-    Public Shared isSecurityOn As Boolean
-    Public Shared TESecurity As String
-    Public Shared ELSecurity As String
+    <ThreadStatic> Public Shared isSecurityOn As Boolean
+    <ThreadStatic> Public Shared TESecurity As String
+    <ThreadStatic> Public Shared ELSecurity As String
 
     ' IsTEProj / IsELProj: 1 when the employee may enter time / expenses on the project.
     Public Shared Function GetProject(ByVal cn As SqlConnection, ByVal pEmployeeID As String, ByVal pLastUpdated As String, ByVal pWhereClause As String) As DataTable

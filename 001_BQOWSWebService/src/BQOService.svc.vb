@@ -56,15 +56,14 @@ Public Class BQOService
                 '   This is sent to the client to get entities data from a single web service over multiple calls. 
                 '   The client will send this concatenated string over every web service call
                 '   The same string is decoded at web service and then broken on delimiter. Once each component is available, connection string can be created to open connection to datafile. 
-                accStrArray.TokenString = HttpUtility.UrlEncode(conn.Server, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DbFile, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBUserID, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBPassword, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                Dim tokenString As String = HttpUtility.UrlEncode(conn.Server, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DbFile, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBUserID, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBPassword, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
 
                 connStr = ValidateToken(HttpUtility.UrlEncode(conn.Server, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DbFile, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBUserID, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(conn.DBPassword, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8))
                 Dim cn As SqlConnection = New SqlConnection(connStr)
                 Try
                     cn.Open()
                 Catch ex As Exception
-                    accStrArray.StatusMessage = "The application encountered problem when trying to open your database. ConnectionString is:  " & vbNewLine _
-                        & connStr
+                    accStrArray.StatusMessage = "The application encountered problem when trying to open your database. "
                     Return accStrArray
                 End Try
 
@@ -82,7 +81,7 @@ Public Class BQOService
                     TESec = getDefaultSecuritySettings(8)
                     ExpSec = getDefaultSecuritySettings(10)
                 End If
-                accStrArray.TokenString = accStrArray.TokenString() + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                accStrArray.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                 accStrArray.StatusMessage = "Successful"
                 cn.Close()
 
@@ -132,7 +131,7 @@ Public Class BQOService
                 prodCode = BQDecrypt(ff_GetSettings("APPSETTINGS", "ProdCode", iniFile))
 
                 Dim connString As String = String.Empty
-                accStrArray.TokenString = HttpUtility.UrlEncode(EncryptData(svrName), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(dbName), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(uid), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(pwd), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                Dim tokenString As String = HttpUtility.UrlEncode(EncryptData(svrName), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(dbName), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(uid), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(EncryptData(pwd), System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                 connString = "Data Source=" & svrName & ";Initial Catalog=" & dbName & ";User ID=" & uid & ";Password=" & pwd & ";"
 
                 Dim cn As SqlConnection = New SqlConnection(connString)
@@ -158,7 +157,7 @@ Public Class BQOService
                             TESec = getDefaultSecuritySettings(8)
                             ExpSec = getDefaultSecuritySettings(10)
                         End If
-                        accStrArray.TokenString = accStrArray.TokenString() + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                        accStrArray.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                         accStrArray.StatusMessage = "Successful"
                     Else
                         accStrArray.StatusMessage = strMsg
@@ -166,6 +165,7 @@ Public Class BQOService
                 Else
                     'username or password is incorrect
                     accStrArray.StatusMessage = strMsg
+                    cn.Close()
                     Return accStrArray
                 End If
                 cn.Close()
@@ -198,7 +198,7 @@ Public Class BQOService
             Dim row As String = JSONStr
             sb.Append("{")
             For k As Integer = 0 To Dt.Columns.Count - 1
-                row = row.Replace(Dt.Columns(k).Caption + k.ToString() + "¾", Dt.Rows(j)(k).ToString())
+                row = row.Replace(Dt.Columns(k).Caption + k.ToString() + "¾", Dt.Rows(j)(k).ToString().Replace("\", "\\").Replace("""", "\"""))
             Next
             sb.Append(row + "},")
         Next
@@ -756,7 +756,7 @@ Public Class BQOService
                         returnStatus = New ReturnStatus
                         returnStatus.ID = pTimeEntryList(i).TEID
 
-                        If canUpdate Then
+                        If canUpdate AndAlso updateSuccessful Then
                             returnStatus.Message = "Updated Successfully"
                         Else
                             If Not strMemo.Equals(String.Empty) Then
@@ -771,6 +771,8 @@ Public Class BQOService
                     End If
                 End If
             Next
+        Else
+            returnStatusColl.Add(New ReturnStatus With {.Message = "Authentication Failed"})
         End If
         cm = Nothing
         cnEntity.Close()
@@ -955,7 +957,7 @@ Public Class BQOService
                         returnStatus = New ReturnStatus
                         returnStatus.ID = pExpenseEntryList(i).ELID
 
-                        If canUpdate Then
+                        If canUpdate AndAlso updateSuccessful Then
                             returnStatus.Message = "Updated Successfully"
                         Else
                             If Not strMemo.Equals(String.Empty) Then
@@ -970,6 +972,8 @@ Public Class BQOService
                     End If
                 End If
             Next
+        Else
+            returnStatusColl.Add(New ReturnStatus With {.Message = "Authentication Failed"})
         End If
         cm = Nothing
         cnEntity.Close()
@@ -989,6 +993,7 @@ Public Class BQOService
         End Try
 
         filePath = BQClassLibrary.GlobalProc.GetAttachementFilePath(pLinkedFileID, cnEntity)
+        cnEntity.Close()
         If Not String.IsNullOrEmpty(filePath) Then
             Dim dnFile As System.IO.FileInfo = New System.IO.FileInfo(filePath)
 
@@ -1011,8 +1016,10 @@ Public Class BQOService
                 byteBuffer = New Byte((bytesString) - 1) {}
 
                 Dim bytesRead As Integer = 0
-                Do While (bytes = fs.Read(byteBuffer, bytesRead, (bytesString - bytesRead))) > 0
+                bytes = fs.Read(byteBuffer, bytesRead, (bytesString - bytesRead))
+                Do While bytes > 0
                     bytesRead = (bytesRead + bytes)
+                    bytes = fs.Read(byteBuffer, bytesRead, (bytesString - bytesRead))
                 Loop
 
                 fs.Close()
