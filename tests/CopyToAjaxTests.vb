@@ -195,6 +195,43 @@ Public Class CopyToAjaxTests
         Assert.Equal({p & "J |. Alpha", p & "N |. Beta"}, Rows(b, "ExpProjectTableAJAX", p))
     End Sub
 
+    ' An expense fee-schedule row without a classification keeps the default classification.
+    <Fact>
+    Public Sub ExpenseFeeScheduleWithoutClassificationKeepsTheDefault()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("UPDATE FeeScheduleDetailExp SET Classification = NULL WHERE FSExpID = @p0", p & "J")
+        Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES ('DEFAULT_CLASSIFICATION', '', 'DEF')")
+        Try
+            Dim t = Ajax(LogIn(NewUser("U" & p)), "REFRESHEXPENSECODELIST", "EXPENSELOG", p & "E", p & "J", p & "X")
+            Assert.Equal({"DEF", "25", "20"}, {t(4), t(5), t(6)})
+        Finally
+            Exec("DELETE FROM Settings WHERE SettingID = 'DEFAULT_CLASSIFICATION' AND UserID = ''")
+        End Try
+    End Sub
+
+    ' Budget-only lists: the budget's groups add only the active employees, activities and expenses.
+    <Fact>
+    Public Sub BudgetGroupsAddOnlyActiveRows()
+        Dim p = Unique("AX")
+        Seed(p)
+        Exec("INSERT INTO Project (ProjectID, ProjectName, ProjectStatus, BudgetID, Use_EmpfromBudgetOnly, Use_ACfromBudgetOnly, Use_ECfromBudgetOnly) VALUES (@p0, 'Budgeted', 'Active', @p1, -1, -1, -1)", p & "B", p & "D")
+        Exec("INSERT INTO Employee (EmployeeID, Status, IsSub) VALUES (@p0, 'InActive', 0)", p & "Z")
+        Exec("INSERT INTO Activity (ActivityID, ActivityDescription, IsInActive) VALUES (@p0, 'Old', -1)", p & "W")
+        Exec("INSERT INTO Expense (ExpID, ExpDescription, IsInActive) VALUES (@p0, 'Old', -1)", p & "Y")
+        Exec("INSERT INTO EmployeeGroupDetail (EGID, EmployeeID) VALUES (@p0, @p1), (@p0, @p2), (@p0, @p3)", p & "G", p & "E", p & "Z", p & "V")
+        Exec("INSERT INTO ActivityGroupDetail (AGID, ActivityID) VALUES (@p0, @p1), (@p0, @p2)", p & "H", p & "A", p & "W")
+        Exec("INSERT INTO ExpenseGroupDetail (XGID, ExpID) VALUES (@p0, @p1), (@p0, @p2)", p & "Q", p & "X", p & "Y")
+        Exec("INSERT INTO BudgetActivity (BudgetID, AGID) VALUES (@p0, @p1)", p & "D", p & "H")
+        Exec("INSERT INTO BudgetExpense (BudgetID, EGID, XGID) VALUES (@p0, @p1, @p2)", p & "D", p & "G", p & "Q")
+        Dim b = LogIn(NewUser("U" & p))
+        Ajax(b, "REFRESHACTIVITYCODELIST", "SHEETVIEW", p & "E", p & "B", p & "A")
+        Assert.Equal({p & "E |. Ann Lee"}, Rows(b, "TcSVEmployeeTableAJAX", p))
+        Assert.Equal({p & "A |. Design |. B |. 0.5"}, Rows(b, "TcSVActivityTableAJAX", p))
+        Ajax(b, "REFRESHEXPENSECODELIST", "EXPENSELOG", p & "E", p & "B", p & "X")
+        Assert.StartsWith(p & "X |. Taxi |. ", Assert.Single(Rows(b, "ExpenseTableAJAX", p)))
+    End Sub
+
     ' Simple time card and simple expense log answer nothing and fill their lookup tables (projects also by name).
     <Fact>
     Public Sub SimpleSendersFillTheirLists()

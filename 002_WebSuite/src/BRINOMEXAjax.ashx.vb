@@ -57,7 +57,9 @@ Public Class BRINOMEXAjax
            Or context.Session("LastAjaxProjectID") <> ls_IDProject _
            Or context.Session("LastAjaxFilterOn") <> lb_FilterOn _
            Or context.Session("LastAjaxActivityID") <> ls_IDActivity _
-           Or context.Session("LastAjaxExpenseID") <> ls_IDExpense Then
+           Or context.Session("LastAjaxExpenseID") <> ls_IDExpense _
+           Or context.Session("LastAjaxTEIDDate") <> ls_TEIDDate _
+           Or context.Session("LastAjaxViewBy") <> ls_ViewBy Then
 
             Select Case ls_Operation.ToUpper
                 Case "REFRESHACTIVITYCODELIST", "REFRESHTIMERACTIVITYCODELIST"
@@ -76,6 +78,8 @@ Public Class BRINOMEXAjax
         context.Session("LastAjaxFilterOn") = lb_FilterOn
         context.Session("LastAjaxActivityID") = ls_IDActivity
         context.Session("LastAjaxExpenseID") = ls_IDExpense
+        context.Session("LastAjaxTEIDDate") = ls_TEIDDate
+        context.Session("LastAjaxViewBy") = ls_ViewBy
     End Sub
 
     Private Sub BuildActivityTable(ByVal context As System.Web.HttpContext, ByVal pSenderID As String, ByVal pEmployeeID As String, ByVal pProjectID As String, _
@@ -894,6 +898,7 @@ Public Class BRINOMEXAjax
             gp_CloseReader(ldr_Rates)
             Return True
         Catch loEx As Exception
+            gp_ExceptionHandler(loEx, False)
             Return False
         Finally
             gp_CloseReader(ldr_Rates)
@@ -948,6 +953,7 @@ Public Class BRINOMEXAjax
             End If
             Exit Sub
         Catch loEx As Exception
+            gp_ExceptionHandler(loEx, False)
             Exit Sub
         Finally
             gp_CloseReader(ldr_Rates)
@@ -985,16 +991,18 @@ Public Class BRINOMEXAjax
 
                 ldr_Rates = gf_ExecuteReader(l_sSQLStr, CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection))
                 If ldr_Rates.Read Then
-                    pEFSAmount = CDbl(ldr_Rates("Amount") & "")
-                    pCostRate = CDbl(ldr_Rates("ExpCost") & "")
-                    pMarkUp = CDbl(ldr_Rates("FSExpMarkup") & "")
+                    pEFSAmount = IIf(IsDBNull(ldr_Rates("Amount")), 0, ldr_Rates("Amount"))
+                    pCostRate = IIf(IsDBNull(ldr_Rates("ExpCost")), 0, ldr_Rates("ExpCost"))
+                    pMarkUp = IIf(IsDBNull(ldr_Rates("FSExpMarkup")), 0, ldr_Rates("FSExpMarkup"))
 
                     pTax1 = IIf(IsDBNull(ldr_Rates("Tax1_Rate")), 0, ldr_Rates("Tax1_Rate"))
                     pTax2 = IIf(IsDBNull(ldr_Rates("Tax2_Rate")), 0, ldr_Rates("Tax2_Rate"))
                     pTax3 = IIf(IsDBNull(ldr_Rates("Tax3_Rate")), 0, ldr_Rates("Tax3_Rate"))
 
                     pReimbursable = IIf(IsDBNull(ldr_Rates("Reimbursable")), 0, ldr_Rates("Reimbursable"))
-                    pClassification = CStr(ldr_Rates("Classification") & "")
+                    If Not IsDBNull(ldr_Rates("Classification")) Then
+                        pClassification = CStr(ldr_Rates("Classification") & "")
+                    End If
 
                     l_sSQLStr = "SELECT PurchaseTaxRate FROM Expense WHERE ExpID='" & SqlValue(pExpenseID) & "'"
                     Dim pPurchaseTaxRA As String = gf_ExecuteQueryScalar(l_sSQLStr, CType(context.Session("cnGlobal"), OleDbConnection))
@@ -1026,6 +1034,7 @@ Public Class BRINOMEXAjax
 
             Return True
         Catch loEx As Exception
+            gp_ExceptionHandler(loEx, False)
             Return False
         Finally
             gp_CloseReader(ldr_Rates)

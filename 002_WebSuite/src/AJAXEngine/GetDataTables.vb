@@ -423,7 +423,7 @@ Public Class GetDataTables
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + 'EMP' as ID " _
                     & "FROM Employee " _
-                    & "WHERE (((Employee.Status)<>'Active' Or (Employee.Status) Is NOT Null)) and Employee.IsSub = 0 "
+                    & "WHERE (((Employee.Status)<>'Active' And (Employee.Status) Is NOT Null)) and Employee.IsSub = 0 "
                 End If
             ElseIf _DataBaseType = BQENUMS.BQWS_DataBaseType.SQL Then
                 If _Status = BQENUMS.BQWS_Status.Active Then
@@ -433,7 +433,7 @@ Public Class GetDataTables
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' +'EMP'  as ID " _
                         & "FROM Employee " _
-                        & "WHERE (((Employee.Status)<>'Active' Or (Employee.Status) Is NOT Null)) AND Employee.IsSub = 0 "
+                        & "WHERE (((Employee.Status)<>'Active' And (Employee.Status) Is NOT Null)) AND Employee.IsSub = 0 "
                 End If
             End If
 
@@ -451,7 +451,7 @@ Public Class GetDataTables
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + 'EMP' as ID " _
                     & "FROM Employee " _
-                    & "WHERE (((Employee.Status)<>'Active' OR (Employee.Status) Is NOT Null)) "
+                    & "WHERE (((Employee.Status)<>'Active' AND (Employee.Status) Is NOT Null)) "
                 End If
             ElseIf _DataBaseType = BQENUMS.BQWS_DataBaseType.SQL Then
                 If _Status = BQENUMS.BQWS_Status.Active Then
@@ -461,7 +461,7 @@ Public Class GetDataTables
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' +'EMP'  as ID " _
                         & "FROM Employee " _
-                        & "WHERE (((Employee.Status)<>'Active' OR (Employee.Status) Is NOT Null)) "
+                        & "WHERE (((Employee.Status)<>'Active' AND (Employee.Status) Is NOT Null)) "
                 End If
             End If
 
@@ -507,9 +507,9 @@ Public Class GetDataTables
 
                     If b_Use_EmpfromBudgetOnly Then
                         If pCallingPage = BQENUMS.BQWS_CallingPage.TimeCardPage Then
-                            s_Commandtext = " AND (EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) "
+                            s_Commandtext = " AND ((EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
                         Else
-                            s_Commandtext = " AND (EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetExpense INNER JOIN EmployeeGroupDetail ON BudgetExpense.EGID = EmployeeGroupDetail.EGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) "
+                            s_Commandtext = " AND ((EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetExpense INNER JOIN EmployeeGroupDetail ON BudgetExpense.EGID = EmployeeGroupDetail.EGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
                         End If
                         _ssql = _ssql + s_Commandtext
                     End If
@@ -574,6 +574,8 @@ Public Class GetDataTables
             strSQLStr = "SELECT " + _FieldNames + " AS ID FROM PROJECT WHERE "
             If _Status = BQENUMS.BQWS_Status.Active Then
                 strSQLStr = strSQLStr + " (ProjectStatus = 'Active')  AND ((PreventTEEL <> -1) OR (PreventEL <> -1))"
+            ElseIf _Status = BQENUMS.BQWS_Status.InActive Then
+                strSQLStr = strSQLStr + " (ProjectStatus = 'InActive')  AND ((PreventTEEL <> -1) OR (PreventEL <> -1))"
             ElseIf _Status = BQENUMS.BQWS_Status.All Then
                 strSQLStr = strSQLStr + " ((PreventTEEL <> -1) OR (PreventEL <> -1))"
             End If
@@ -615,6 +617,7 @@ Public Class GetDataTables
                 If _Status = BQENUMS.BQWS_Status.Active Then
                     _ssql = _ssql + "WHERE (ProjectStatus = 'Active') "
                 ElseIf _Status = BQENUMS.BQWS_Status.All Then
+                    _ssql = _ssql + "WHERE (1=1) "
                 ElseIf _Status = BQENUMS.BQWS_Status.InActive Then
                     _ssql = _ssql + "WHERE (ProjectStatus = 'InActive')  "
                 End If
@@ -630,6 +633,7 @@ Public Class GetDataTables
                 If _Status = BQENUMS.BQWS_Status.Active Then
                     _ssql = _ssql + " WHERE (ProjectStatus = 'Active')  "
                 ElseIf _Status = BQENUMS.BQWS_Status.All Then
+                    _ssql = _ssql + " WHERE (1=1) "
                 ElseIf _Status = BQENUMS.BQWS_Status.InActive Then
                     _ssql = _ssql + " WHERE (ProjectStatus = 'InActive') "
                 End If
@@ -817,7 +821,7 @@ Public Class GetDataTables
             End If
 
             If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
-                s_CommandText = "AND (ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) "
+                s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
                 _ssql = _ssql + s_CommandText
             ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
                 'Handling Expense Filters here
@@ -885,7 +889,7 @@ Public Class GetDataTables
             Else
                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
-                    _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID)  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
+                    _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
                     _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
@@ -941,7 +945,7 @@ Public Class GetDataTables
                         If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                             If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                 _ssql = "SELECT ActivityID, ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
-                                _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
+                                _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                                 _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                 _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
                             Else
@@ -952,7 +956,7 @@ Public Class GetDataTables
                         Else
                             If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                 _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
-                                _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID,ActivityGroupDetail.AGID"
+                                _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                                 _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                 _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
                             Else
@@ -966,7 +970,7 @@ Public Class GetDataTables
             End If
         End If
         If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
-            s_CommandText = " AND (ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))"
+            s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
             _ssql = _ssql + s_CommandText
         ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
             'Handling Activity Filters here
@@ -1008,7 +1012,7 @@ Public Class GetDataTables
         'Get Activities
         If Not _SkipEmployeeControl Then
             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
-                _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' &  '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate  &  ' |. ' & 'Activity' AS ID "
+                _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' &  '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate  &  ' |. ' & ' |. ' & 'Activity' AS ID "
                 _ssql = _ssql & " FROM Activity INNER JOIN EmployeeControl ON [EmployeeControl].[ControlID]=[Activity].[ActivityID]"
                 _ssql = _ssql & " WHERE [EmployeeControl].[ControlType]=2 And [EmployeeControl].[EmployeeID]='" + SqlValue(_CurrentUserLoggedIn) + "' AND (isInActive=0 OR isInActive Is Null)"
             Else
@@ -1252,7 +1256,7 @@ Public Class GetDataTables
 
             If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
 
-                s_CommandText = "AND (ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) "
+                s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
 
                 _ssql = _ssql + s_CommandText
             ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
@@ -1292,7 +1296,7 @@ Public Class GetDataTables
                 If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                     If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                         _ssql = "SELECT ActivityID, ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
-                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID FROM ActivityGroupDetail"
+                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID FROM ActivityGroupDetail"
                         _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                     Else
@@ -1303,7 +1307,7 @@ Public Class GetDataTables
                 Else
                     If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                         _ssql = "SELECT ActivityID, ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
-                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID)  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
+                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
                         _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                     Else
@@ -1389,7 +1393,7 @@ Public Class GetDataTables
             End If
             If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
 
-                s_CommandText = " AND (ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))"
+                s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
                 _ssql = _ssql + s_CommandText
             ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
                 'Handling Activity Filters here
@@ -1438,6 +1442,7 @@ Public Class GetDataTables
                         If _Status = BQENUMS.BQWS_Status.Active Then
                             _ssql = _ssql + "WHERE (ProjectStatus = 'Active') "
                         ElseIf _Status = BQENUMS.BQWS_Status.All Then
+                            _ssql = _ssql + "WHERE (1=1) "
                         ElseIf _Status = BQENUMS.BQWS_Status.InActive Then
                             _ssql = _ssql + "WHERE (ProjectStatus = 'InActive')  "
                         End If
@@ -1448,6 +1453,7 @@ Public Class GetDataTables
                         If _Status = BQENUMS.BQWS_Status.Active Then
                             _ssql = _ssql + " WHERE (ProjectStatus = 'Active')  "
                         ElseIf _Status = BQENUMS.BQWS_Status.All Then
+                            _ssql = _ssql + " WHERE (1=1) "
                         ElseIf _Status = BQENUMS.BQWS_Status.InActive Then
                             _ssql = _ssql + " WHERE (ProjectStatus = 'InActive') "
                         End If
