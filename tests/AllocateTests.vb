@@ -259,8 +259,8 @@ Public Class AllocateTests
         b.PostBack(New Dictionary(Of String, String) From {{"ImgNotifications.x", "3"}, {"ImgNotifications.y", "3"}})
         Assert.Contains("window.open('frmNotificationSubscribers.aspx?LineID=" & a.ToString() & "'", b.Html)
 
-        ' Update: the end moves onto the dependent task, the subscriber gets a mail and the user is asked to move it.
-        Post(b, "lnkUpdate", "txtEndDate", Us(mon.AddDays(3)), "txtAllocateMemo", "Longer")
+        ' Update (% complete cleared): the end moves onto the dependent task, the subscriber gets a mail and the user is asked to move it.
+        Post(b, "lnkUpdate", "txtEndDate", Us(mon.AddDays(3)), "txtAllocateMemo", "Longer", "txtPercentComplete", "")
         Assert.Contains("Data updated successfully", b.Html)
         Assert.Contains("hid_UpdateDependentTasks", b.Html)
         Assert.Equal(Tuple.Create(mon.AddDays(3), "Longer"), Tuple.Create(CDate(Scalar("SELECT EndDate FROM EmployeeProjectData WHERE LineID = @p0", a)), CStr(Scalar("SELECT TextMemo FROM EmployeeProjectData WHERE LineID = @p0", a))))
@@ -283,6 +283,39 @@ Public Class AllocateTests
         Assert.Contains("Data deleted successfully", b.Html)
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM EmployeeProjectData WHERE LineID = @p0", s)))
         Assert.Single(Rows(b.Html).FindAll(Function(x) x.Contains(d.P)))
+    End Sub
+
+    <Fact>
+    Public Sub DelayMovesARowWithoutEndDateAfterItsPredecessor()
+        Dim d = Seed()
+        Dim mon = New Date(2031, 10, 6)
+        Dim a = Alloc(d.P, d.E1, d.A, 8, mon, mon.AddDays(2))
+        Dim s = Alloc(d.P, d.E2, d.A, 4, mon.AddDays(3), mon, a)
+        Exec("UPDATE EmployeeProjectData SET EndDate = NULL WHERE LineID = @p0", s)
+        Dim b = Open()
+        Post(b, "txtProject", "txtProject", d.P)
+        Post(b, Target(b.Html, d.E1))
+        Post(b, Target(b.Html, d.E2))
+        Assert.Equal("", Field(b, "txtEndDate"))
+        ' Delay 2 after Wednesday: Friday, and with no end date the task lasts that one day.
+        Post(b, "lnkUpdate", "txtDelay", "2")
+        Assert.Contains("Data updated successfully", b.Html)
+        Dim row = Table("SELECT StartDate, EndDate FROM EmployeeProjectData WHERE LineID = @p0", s).Rows(0)
+        Assert.Equal(Tuple.Create(mon.AddDays(4), mon.AddDays(4)), Tuple.Create(CDate(row(0)), CDate(row(1))))
+    End Sub
+
+    <Fact>
+    Public Sub TasksThatAreEachOthersPredecessorCanBeSelectedAndMoved()
+        Dim d = Seed()
+        Dim mon = New Date(2031, 11, 3)
+        Dim a = Alloc(d.P, d.E1, d.A, 8, mon, mon.AddDays(2))
+        Exec("UPDATE EmployeeProjectData SET PredecessorTask = @p0 WHERE LineID = @p1", Alloc(d.P, d.E2, d.A, 4, mon.AddDays(3), mon.AddDays(4), a), a)
+        Dim b = Open()
+        Post(b, "txtProject", "txtProject", d.P)
+        Post(b, Target(b.Html, d.E1))
+        Assert.Equal(a.ToString(), Field(b, "lineid"))
+        Post(b, "", "hid_UpdateDependentTasks", "1")
+        Assert.Contains("id=""gridEmpControlData""", b.Html)
     End Sub
 
     <Fact>
@@ -325,6 +358,17 @@ Public Class AllocateTests
         Alloc(d.P, d.E1, d.A, 5, wed.AddDays(20), wed.AddDays(20))
         Post(b, "lnkRefresh")
         HasRow(Rows(b.Html, "gridCalview"), d.P & " Allocated project &nbsp; 0 3 15 10 5 0 0 0")
+        ' Weeks start on the day the WEEK_WEEKBEGINDAY setting names.
+        Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES ('WEEK_WEEKBEGINDAY', '', 'Monday')")
+        Try
+            Post(b, "ddInterval", "ddInterval", "Week")
+            Assert.Contains(Us(wed.AddDays(-2)) & " " & Us(wed.AddDays(5)), Rows(b.Html, "gridCalview")(0))
+        Finally
+            Exec("DELETE FROM Settings WHERE SettingID = 'WEEK_WEEKBEGINDAY'")
+        End Try
+        ' An emptied period moves on from today.
+        Post(b, "lnkNext7Weeks", "txtPeriodIncluding", "")
+        Assert.Equal(Us(Date.Today.AddDays(49)), Field(b, "txtPeriodIncluding"))
         Post(b, "lnkAllocationView")
         Assert.Contains("id=""gridEmpControlData""", b.Html)
         Assert.DoesNotContain("id=""gridCalview""", b.Html)
@@ -393,6 +437,12 @@ Public Class AllocateTests
         Post(b, "lnkUpdate", "txtAllocateMemo", "Notify")
         Assert.Single(MailsTo(Mail(d.E2)))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM Messages WHERE ToEmployeeID IN (@p0, @p1) AND MessageText LIKE 'Below Task has been updated%'", d.E1, d.E2)))
+        ' Completing it notifies its own subscribers, not those "on completion" of another allocation.
+        Exec("INSERT INTO NotificationMembers (EmployeeID, IsGroup, NotificationMethod, NotifyUpon, EntryType, LinkedRecordID) VALUES (@p0, 0, 1, 2, 0, @p1)", d.E1, Alloc(d.P2, d.E2, d.A, 1, mon, mon))
+        Post(b, Target(b.Html, d.E1))
+        Post(b, "lnkUpdate", "txtPercentComplete", "100")
+        Assert.Equal(2, MailsTo(Mail(d.E2)).Count)
+        Assert.Empty(MailsTo(Mail(d.E1)))
 
         ' Remove takes out the member of its row only.
         w.PostBack(New Dictionary(Of String, String), Nothing, Target(w.Html, "Remove"))

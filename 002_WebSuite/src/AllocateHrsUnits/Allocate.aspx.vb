@@ -131,7 +131,7 @@ Partial Public Class Project_AllocateHrsUnits
             Dim ln_DelayTxt As Integer
             Dim ln_DelayHdn As Integer
 
-            If IsDBNull(hdnDelay.Value) Then
+            If hdnDelay.Value.Trim = "" Then
                 ln_DelayHdn = 0
             Else
                 ln_DelayHdn = CInt(hdnDelay.Value)
@@ -148,12 +148,12 @@ Partial Public Class Project_AllocateHrsUnits
 
             If fn_DelayValue = 0 Then
                 fs_DelayChanged = False
+            Else
+                fs_DelayChanged = True
             End If
-
-            fs_DelayChanged = True
         End If
         If hdnPercentComplete.Value <> txtPercentComplete.Text.Trim Then
-            If Not IsDBNull((txtPercentComplete.Text.Trim)) Then
+            If txtPercentComplete.Text.Trim <> "" Then
                 ' Completion is flagged only when the percentage differs from the stored value and
                 ' is 100 or more.
                 If CDbl(txtPercentComplete.Text.Trim) >= 100 Then
@@ -366,7 +366,7 @@ Partial Public Class Project_AllocateHrsUnits
 #End Region
 
     ''' <summary>
-    ''' An empty pID leaves the drop-down as it was. Any error inside is caught and not shown to the
+    ''' An empty pID leaves the drop-down as it was. Any error inside is caught and shown to the
     ''' user.
     ''' </summary>
     Private Sub fp_fillPredecessorCombo(ByVal pID As String, Optional ByVal lb_OnNew As Boolean = False)
@@ -459,7 +459,7 @@ Partial Public Class Project_AllocateHrsUnits
                 ddPredecessorTask.DataBind()
             End If
         Catch ex As Exception
-
+            gp_ExceptionHandler(ex, True)
         Finally
             ' The drop-down has already copied its items during DataBind, so the table can be
             ' released.

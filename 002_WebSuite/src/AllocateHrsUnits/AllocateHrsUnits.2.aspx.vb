@@ -18,6 +18,7 @@ Partial Public Class Project_AllocateHrsUnits
     '******* SUBROUTINE USED IN THE CODE THIS IS THE MAIN Table ******
     Private Sub fp_fillCalViewByEmployee()
         fp_GetDefaults()
+        If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
 
         Dim ls_Interval As String
         Dim ls_PeriodIncluding As String = txtPeriodIncluding.Text.Trim
@@ -31,8 +32,8 @@ Partial Public Class Project_AllocateHrsUnits
                 ls_UserSelectDateQueryString = fp_GetDateFilter(CDate(ls_PeriodIncluding), ldt_FromDate, ldt_toDate, True)
             End If
         End If
-        ' If the period text is empty or not a date, ldt_FromDate keeps the default DateTime value
-        ' and the intervals are built from it.
+        ' A period text that is empty or not a date was replaced by today above, as on the first
+        ' load, so ldt_FromDate is always set here.
         fs_FromDateString = ldt_FromDate
         fs_FromDateString = MakeUSDATE(fs_FromDateString)
         ls_Interval = ddInterval.SelectedItem.Text

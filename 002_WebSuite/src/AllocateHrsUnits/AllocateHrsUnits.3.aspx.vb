@@ -25,9 +25,9 @@ Partial Public Class Project_AllocateHrsUnits
 
     fp_GetDefaults()
     'Set the filter dates based on the period entered
+    ' A period that is empty or not a date becomes today, as on the first load.
+    If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
     ls_ToPeriod = txtPeriodIncluding.Text.Trim
-    ' If the text is empty or not a date, fp_GetDateFilter is skipped and ldt_FromPeriod keeps the
-    ' default DateTime value.
     If ls_ToPeriod <> "" AndAlso IsDate(ls_ToPeriod) Then
       ls_Isoracle = fp_GetDateFilter(ls_ToPeriod, ldt_FromPeriod, ldt_ToPeriod)
     End If
@@ -266,7 +266,8 @@ Partial Public Class Project_AllocateHrsUnits
     Dim ls_NewStartDate As DateTime
     Dim ls_StartDate As String
 
-    ' The text must parse as a date in the current culture, or this conversion raises an error.
+    ' A period that is empty or not a date becomes today, as on the first load.
+    If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
     ldt_PeriodIncluding = txtPeriodIncluding.Text
     ls_StartDate = gf_ConvertDateToString(CStr(ldt_PeriodIncluding.Day), CStr(ldt_PeriodIncluding.Month), CStr(ldt_PeriodIncluding.Year))
     ' 49 days is seven weeks, and the shift is the same in Month mode. The date goes through
@@ -285,6 +286,7 @@ Partial Public Class Project_AllocateHrsUnits
     Dim ls_NewStartDate As DateTime
     Dim ls_StartDate As String
 
+    If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
     ldt_PeriodIncluding = txtPeriodIncluding.Text
     ls_StartDate = gf_ConvertDateToString(CStr(ldt_PeriodIncluding.Day), CStr(ldt_PeriodIncluding.Month), CStr(ldt_PeriodIncluding.Year))
     ls_NewStartDate = DateAdd(DateInterval.Day, -49, DateValue(ls_StartDate))
@@ -368,7 +370,8 @@ Partial Public Class Project_AllocateHrsUnits
     If Trim(Session("FirstDayOfWeek")) = "" Then
       fs_FirstDayStr = DayNames(0)
     Else
-      fs_FirstDayStr = Session("FirstDayOfWeek")
+      ' FirstDayOfWeek holds the weekday number (Sunday = 1), so it is turned back into its day name.
+      fs_FirstDayStr = DayNames(CInt(Session("FirstDayOfWeek")) - 1)
     End If
 
     caseVar = fs_FirstDayStr.ToLower

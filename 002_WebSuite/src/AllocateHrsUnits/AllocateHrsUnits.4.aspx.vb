@@ -20,7 +20,7 @@ Namespace AllocateHrsUnits
         ''' Pushes forward every task that depends, directly or through a chain, on the task in
         ''' ViewState("lineID"). A dependent starts Delay + 1 days after its predecessor's end, is
         ''' moved off a weekend, and keeps its previous length in calendar days. Any exception ends
-        ''' the pass silently, and updates already executed stay in place.
+        ''' the pass and is shown to the user; updates already executed stay in place.
         ''' </summary>
         Private Sub fp_ChangePredecessorTask()
             Dim dt As DataTable
@@ -172,7 +172,7 @@ Namespace AllocateHrsUnits
                     End If
                 Next
             Catch ex As Exception
-
+                gp_ExceptionHandler(ex, True)
             Finally
                 If dt IsNot Nothing Then
                     dt.Dispose()
@@ -186,8 +186,8 @@ Namespace AllocateHrsUnits
         ''' <summary>
         ''' Appends to ls_DependentList (ByRef) the formatted LineIDs of all tasks whose
         ''' PredecessorTask is in ID, then repeats for those tasks. It stops at the first level with
-        ''' no dependents. A task reachable along two paths is listed once per path. Callers read
-        ''' ls_DependentList; the return value differs by exit path.
+        ''' no dependents not already listed, so a cycle of predecessors ends. Callers read
+        ''' ls_DependentList; a failed query is raised to the caller.
         ''' </summary>
         Private Function fp_GetTaskIDsRecursively(ByVal ID As String, ByRef ls_DependentList As String) As String
             Dim dr As DataRow()
@@ -206,6 +206,8 @@ Namespace AllocateHrsUnits
                 dt.Rows.CopyTo(dr, 0)
                 ReDim la_IDs(dt.Rows.Count - 1)
                 la_IDs = Array.ConvertAll(dr, New Converter(Of DataRow, String)(AddressOf GetDataColumn))
+                Dim ls_Listed As String = "," & ls_DependentList & ","
+                la_IDs = Array.FindAll(la_IDs, Function(ls_TaskID) Not ls_Listed.Contains("," & ls_TaskID & ","))
                 ls_Dlist = String.Join(",", la_IDs)
 
                 If ls_Dlist = "" Then Return ls_DependentList
@@ -220,9 +222,8 @@ Namespace AllocateHrsUnits
                 'Call self
                 fp_GetTaskIDsRecursively(ls_Dlist, ls_DependentList)
             Catch ex As Exception
-                ' When the query fails, the list gathered so far is kept as it stands and the
-                ' input ID is returned.
-                Return ID
+                ' A failed query is passed on, so the caller does not go on with a partial list.
+                Throw
             End Try
         End Function
 

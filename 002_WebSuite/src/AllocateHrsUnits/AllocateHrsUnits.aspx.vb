@@ -348,7 +348,7 @@ Partial Public Class Project_AllocateHrsUnits
                 ' notified on allocation.
                 ls_SqlStmt = ls_SqlStmt & "WHERE (EntryType = " & 0 & ") "
                 ls_SqlStmt = ls_SqlStmt & "AND (LinkedRecordID = '" & pLineID.Replace("'", "''") & "') "
-                ls_SqlStmt = ls_SqlStmt & " AND NotifyUpon=1"
+                ls_SqlStmt = ls_SqlStmt & " AND (NotifyUpon=1"
 
                 ' NotifyUpon 2 recipients are added only when the task is completed. The flag is
                 ' cleared so the next call does not include them.
@@ -356,7 +356,7 @@ Partial Public Class Project_AllocateHrsUnits
                     ls_SqlStmt = ls_SqlStmt & " OR NotifyUpon=2"
                     fb_TaskCompleted = False
                 End If
-                ls_SqlStmt = ls_SqlStmt & ";"
+                ls_SqlStmt = ls_SqlStmt & ");"
                 lo_dt2 = gf_GetDataTable2(Session.Item("cnGlobal"), ls_SqlStmt, True)
 
                 ' fp_Send is called only when at least one member matched.

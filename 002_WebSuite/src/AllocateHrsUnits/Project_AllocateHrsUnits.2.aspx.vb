@@ -278,18 +278,24 @@ Partial Public Class Project_AllocateHrsUnits
            gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Start Date")).Text.Trim <> "&nbsp;" Then
             Ldate = CDate(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Start Date")).Text)
             txtStartDate.Text = Ldate
+        Else
+            txtStartDate.Text = ""
         End If
         If Not IsDBNull(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text) AndAlso _
            gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text.Trim <> "&nbsp;" Then
             ltempDate = CDate(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text)
             txtEndDate.Text = ltempDate
+        Else
+            txtEndDate.Text = ""
         End If
         ' When the End Date cell is blank, ltempDate keeps Date's default value and that is what
         ' is stored here.
         hdnEndDate.Value = ltempDate
-        If Not IsDBNull(Ldate) Or IsDBNull(ltempDate) Then
+        If Ldate <> Nothing And ltempDate <> Nothing Then
             ' Duration counts both end days. Example: 1 Mar to 3 Mar gives 3.
             Me.ViewState("Duration") = DateDiff(DateInterval.Day, Ldate, ltempDate) + 1
+        Else
+            Me.ViewState("Duration") = Nothing
         End If
         lineid.Value = gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("LineID")).Text
         Me.ViewState("lineID") = lineid.Value

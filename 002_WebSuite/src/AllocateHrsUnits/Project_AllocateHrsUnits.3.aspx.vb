@@ -297,12 +297,13 @@ Partial Public Class Project_AllocateHrsUnits
         ' Drops the final separator so the list is plain comma-separated addresses.
         If ls_To2.EndsWith(",") Then ls_To2 = ls_To2.Substring(0, ls_To2.Length - 1)
         If ls_To.EndsWith(",") Then ls_To = ls_To.Substring(0, ls_To.Length - 1)
-        ' With no sender address, SUPERVISOR gets a mail-settings alert and the method stops.
-        ' Other users get an alert, but sending continues with an empty From.
+        ' With no sender address, SUPERVISOR gets a mail-settings alert, other users an alert
+        ' about their own address, and the method stops.
         If ls_From = "" And _
             (ls_To2 <> "" Or ls_To <> "") Then
             If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
                 ClientScript.RegisterClientScriptBlock(GetType(SubmitForm), "Warning!", "<script language=Javascript> alert('Your email address is blank in the Employee screen and therefore cannot send email.'); </script>")
+                Exit Sub
             Else
                 ClientScript.RegisterClientScriptBlock(GetType(SubmitForm), "Warning!", "<script language=Javascript> alert('Please specify an Outgoing Email Address in Mail Settings.'); </script>")
                 Exit Sub
