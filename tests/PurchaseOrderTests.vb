@@ -278,15 +278,19 @@ Public Class PurchaseOrderTests
         Assert.NotEqual(number, Value(b, "TxtBxAjxListPON"))
     End Sub
 
-    ' J9, J10: View Previous POs shows a stored PO; a number picked from the type-ahead, or typed, opens that PO.
+    ' J9, J10: View Previous POs shows the first stored PO by number; a number picked from the type-ahead, or typed, opens that PO.
     <Fact>
     Public Sub ViewPreviousThenOpenAChosenPO()
         Dim d = Seed(), b = Open()
-        Dim number = CreatePO(b, d)
+        Dim number = CreatePO(b, d), low = Unique("0"), high = Unique("Y")
+        For Each n In {high, low}
+            Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ShipToType, PODate) VALUES (@p0, @p1, 'X', 3, @p2)", Guid.NewGuid(), n, Today)
+        Next
         b = Open()
         b.PostBack(New Dictionary(Of String, String), eventTarget:="LnkBtnViewPO")
         Assert.Contains(">Create New PO</a>", b.Html)
-        Assert.NotNull(Value(b, "TxtBxAjxListPON"))
+        Assert.Equal(low, Value(b, "TxtBxAjxListPON"))
+        Exec("DELETE FROM PurchaseOrder WHERE PONumber IN (@p0, @p1)", low, high)
         Assert.Equal(POID(number).ToString().ToUpper() & " |. " & number & " | " & d.Vendor, Rows(b, "POIDTableAjax", number, 1).Single().ToUpper())
         OpenPO(b, number)
         Assert.Equal(d.Vendor, Value(b, "TxtAjxVendor"))
@@ -311,9 +315,11 @@ Public Class PurchaseOrderTests
         Assert.Equal(10, Regex.Matches(b.Html, "name=""[^""]*HdnApprovalSatusValue""").Count)
         b.PostBack(New Dictionary(Of String, String), eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(gridPreviousPO[^&]*)&#39;,&#39;&#39;\)"">PO Number").Groups(1).Value)
         Assert.Matches(prefix & "12</a>.*" & prefix & "03</a>", b.Html.Replace(vbLf, " "))
+        Assert.Equal(10, Regex.Matches(b.Html, "Buttons/2\.png").Count)
         b.PostBack(New Dictionary(Of String, String), eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(gridPreviousPO[^&]*)&#39;,&#39;&#39;\)"">2</a>").Groups(1).Value)
         Assert.Contains(prefix & "02</a>", b.Html)
         Assert.DoesNotContain(prefix & "12</a>", b.Html)
+        Assert.True(Regex.Matches(b.Html, "Buttons/2\.png").Count >= 2)
         Dim id = Regex.Match(b.Html, "HiddenFieldPOID'\).value='([^']*)';__doPostBack\('lnkViewGeneralPOTab',''\);"">" & prefix & "02<").Groups(1).Value
         b.PostBack(F("HiddenFieldPOID", id), eventTarget:="lnkViewGeneralPOTab")
         Assert.Equal(prefix & "02", Value(b, "TxtBxAjxListPON"))
@@ -410,6 +416,8 @@ Public Class PurchaseOrderTests
         OpenPO(b, number)
         Click(b, RowButton(b, d.Activity, "imgEditButton"))
         Assert.Contains("MsgInCaseChangedToInactivePO(", b.Html)
+        b.PostBack(F("HiddenInActivePO", "1", "ChkIsActive", "on", "TxtMemmo", "still active"), eventTarget:="lnkUpdate")
+        Assert.Equal("still active", Scalar("SELECT POMemo FROM PurchaseOrder WHERE PONumber = @p0", number))
     End Sub
 
     ' J26: Return leaves the line view for the grid; Close then leaves the page.
@@ -461,6 +469,7 @@ Public Class PurchaseOrderTests
         Dim id = Guid.NewGuid()
         Exec("INSERT INTO PurchaseOrder (POID, PONumber, VendorID, ClientID, ShipToType, PODate) VALUES (@p0, @p1, @p2, @p3, 0, @p4)", id, number, d.Vendor, d.Client, Today)
         Exec("INSERT INTO PurchaseOrderDetail (PODetailID, POID, ItemID, ItemType, ProjectID, Units, Rate) VALUES (@p0, @p1, @p2, 1, @p3, 1, 1)", Guid.NewGuid(), id, d.Activity, d.Project)
+        Exec("INSERT INTO PurchaseOrderDetail (PODetailID, POID, ItemID, ItemType, ProjectID, Rate) VALUES (@p0, @p1, @p2, 1, @p3, 1)", Guid.NewGuid(), id, d.OtherActivity, d.Project)
         Exec("UPDATE Miscellaneous SET SecurityOn = -1")
         Dim b As Browser
         Try
@@ -472,6 +481,9 @@ Public Class PurchaseOrderTests
         OpenPO(b, number)
         Assert.DoesNotContain("id=""lnkDelete""", b.Html)
         Assert.Contains("Delete disabled due to security reason", b.Html)
+        ' A line without units still shows, with its delete also disabled.
+        Dim row = Regex.Matches(b.Html, "<tr\b.*?</tr>", RegexOptions.Singleline).Cast(Of Match)().Single(Function(m) m.Value.Contains(d.OtherActivity)).Value
+        Assert.Contains("Delete disabled due to security reason", row)
     End Sub
 
     ' J15-J21, J27: the jobs handed to other pages go to the URL the page builds, with this PO's values.

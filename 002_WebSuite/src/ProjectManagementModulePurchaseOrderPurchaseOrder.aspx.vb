@@ -241,8 +241,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             End With
 
         Catch exp As Exception
+            Call gp_ExceptionHandler(exp, True)
         Finally
-            lobj_Adp.Dispose()
+            If lobj_Adp IsNot Nothing Then lobj_Adp.Dispose()
             'Release the object variables
         End Try
 

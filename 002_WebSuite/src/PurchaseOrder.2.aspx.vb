@@ -290,7 +290,12 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 End If
 
             End If
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+            ' Flags that could not be read grant nothing: the page ends as without read permission.
+            gp_ExceptionHandler(ex, False)
+            MaintainScrollPositionOnPostBack = False
+            Response.Write(gs_SecurityPermissionMessage)
+            Response.End()
         End Try
     End Function
 
@@ -351,7 +356,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             ' The total covers only the rows returned by gf_GetDataTable for this call.
             Session("TotAmtPO") = 0
             For i = 0 To dtPoDet.Rows.Count - 1
-                Session("TotAmtPO") += dtPoDet.Rows(i)("Amount")
+                If Not IsDBNull(dtPoDet.Rows(i)("Amount")) Then Session("TotAmtPO") += dtPoDet.Rows(i)("Amount")
             Next
 
             lblTotAmt.Text = "Total Amount: " & Format(Session("TotAmtPO"), "C")
@@ -375,6 +380,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             ' needed after DataBind.
             dtPoDet.Clear()
         Catch ex As Exception
+            gp_ExceptionHandler(ex, True)
         End Try
     End Sub
 

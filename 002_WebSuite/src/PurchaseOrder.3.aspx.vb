@@ -146,7 +146,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         Me.cmdSubmit.Visible = Me.cmdSubmit.Enabled
         Me.lnkSubmit.Visible = Me.cmdSubmit.Enabled
         Me.cmdDelete.Visible = Me.cmdDelete.Enabled
-        Me.lnkDelete.Visible = Me.lnkDelete.Enabled
+        Me.lnkDelete.Visible = Me.cmdDelete.Enabled
         Me.CmdClone.Visible = Me.CmdClone.Enabled
         Me.LnkClone.Visible = Me.CmdClone.Enabled
         Me.cmdCancel.Visible = Me.cmdCancel.Enabled

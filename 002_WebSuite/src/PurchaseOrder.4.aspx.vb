@@ -108,8 +108,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         If txtProjectIDajxForPoDet.Text.Trim <> "" And txtItemIDajxForPoDet.Text.Trim <> "" Then
             fp_HandleSFS_EFSRates()
             TxtDescription.Focus()
+        Else
+            txtUnits.Focus()
         End If
-        txtUnits.Focus()
     End Sub
     Private Sub fp_HandleSFS_EFSRates()
         Dim bIsItemIDExists As Boolean = False
@@ -189,9 +190,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     Protected Sub GridPODetail_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles GridPODetail.ItemDataBound
         Try
             If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.EditItem Or e.Item.ItemType = ListItemType.AlternatingItem Then
-                If Not IsNothing(e.Item.Cells(10).Text.Trim) Then
-                    ' Any exception here, for example from a non-numeric amount cell, is
-                    ' swallowed, and the delete-button rules below are then skipped for that row.
+                If IsNumeric(e.Item.Cells(10).Text.Trim) Then
+                    ' A blank or non-numeric amount cell is left as it is, so the delete-button
+                    ' rules below still apply to that row.
                     e.Item.Cells(10).Text = FormatCurrency(e.Item.Cells(10).Text.Trim, Session("No_Decimals"))
                 End If
             End If
@@ -368,7 +369,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                     dblRate = CDec(gf_ConvertUSNumToGlobalDecimal(gf_ConvertNumToUSDecimal(txtrate.Text)))
                 End If
                 txtAmount.Text = dblUnits * dblRate
-                TxtLineItemMemo.Text = CRTF2Text(CStr(drPODetailGrid("PODMemo"))) & ""
+                TxtLineItemMemo.Text = CRTF2Text(drPODetailGrid("PODMemo") & "")
                 txtAmount.Text = FormatCurrency(txtAmount.Text, gs_DecimalPlacesForAmounts)
             End If
             gp_CloseReader(drPODetailGrid)

@@ -75,7 +75,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             ls_SQLstring = ls_SQLstring & "POMemo = '" & gf_CleanString(Me.TxtMemmo.Text) & "', "
             If Request.Form("HiddenInActivePO") = 1 And ChkIsActive.Checked = False Then
                 ls_SQLstring = ls_SQLstring & "IsInActive = '" & IIf(ChkIsActive.Checked = True, 0, -1) & "' "
-            ElseIf Request.Form("HiddenInActivePO") = 0 Then
+            Else
                 ls_SQLstring = ls_SQLstring & "IsInActive = '" & IIf(ChkIsActive.Checked = True, 0, -1) & "' "
             End If
 

@@ -73,7 +73,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             gp_ChangeIDHistoryAddRecord(1, "PurchaseOrderDetail", GridPODetail.SelectedItem.Cells(1).Text, GridPODetail.SelectedItem.Cells(1).Text, Session("gs_UserID").ToString())
 
         Catch ex As Exception
-
+            ' The caller must not go on as if the lines were deleted.
+            gp_ExceptionHandler(ex, False)
+            Throw
         End Try
     End Sub
 
@@ -119,6 +121,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
             cmbShipTo.Focus()
         Catch ex As Exception
+            gp_ExceptionHandler(ex, True)
         End Try
     End Sub
 
@@ -225,7 +228,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     ''' <summary>
     ''' Returns 1 if any received rows exist, 0 if none, and -1 on any failure, so callers must
-    ''' handle -1 apart from 0. The JET branch wraps the ID in braces and the SQL branch does not.
+    ''' handle -1 apart from 0. Both branches wrap the ID in braces.
     ''' </summary>
     Private Function fp_chkIfItemsReceived(ByVal POID As String) As Integer
         Dim sSQL, sMsg As String
@@ -234,7 +237,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             If UCase(Session("gs_DataProvider")) = "JET" Then
                 sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(POID) & "}'"
             Else
-                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='" & fp_SqlQuote(POID) & "'"
+                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(POID) & "}'"
             End If
             sMsg = ""
             iCount = CInt(gf_ExecuteQueryScalar(sSQL, Session("cnGlobal")))

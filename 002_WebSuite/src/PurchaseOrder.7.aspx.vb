@@ -135,7 +135,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 Session("FROM_PO") = True
                 ' ViewState("SubmittedBy"), ("ApprovedBy") and ("POClientManager") must already be
                 ' set, because ToString on a missing entry throws.
-                Response.Redirect("../TimeExpense/SubmitForm.aspx?pPOID=" & Me.ViewState("POID") & "&pPO_ApprovalStatus=" & Me.ViewState("ApprovalStatus") & "&pPO_SubmittedBy=" & Server.UrlEncode(Me.ViewState("SubmittedBy").ToString()) & "&pPO_ApprovedBy=" & Server.UrlEncode(Me.ViewState("ApprovedBy").ToString()) & "&pShipToAdres_ProjCliOrCliCon=" & Me.ViewState("ShipToAdres_ProjCliOrCliCon") & "&pShipToAdressTO=" & Me.ViewState("ShipToAdressTO") & "&pPO_ClientMngr=" & Server.UrlEncode(Me.ViewState("POClientManager").ToString()) & " &pCalledFrmPO=PO&pVendorIDPO=" & Server.UrlEncode(Me.TxtAjxVendor.Text.Trim()) & "&pClientID=" & Me.ViewState("pClientID") & "&pProjectID=" & Me.ViewState("pProjectID") & "")
+                Response.Redirect("../TimeExpense/SubmitForm.aspx?pPOID=" & Me.ViewState("POID") & "&pPO_ApprovalStatus=" & Me.ViewState("ApprovalStatus") & "&pPO_SubmittedBy=" & Server.UrlEncode(Me.ViewState("SubmittedBy").ToString()) & "&pPO_ApprovedBy=" & Server.UrlEncode(Me.ViewState("ApprovedBy").ToString()) & "&pShipToAdres_ProjCliOrCliCon=" & Me.ViewState("ShipToAdres_ProjCliOrCliCon") & "&pShipToAdressTO=" & Me.ViewState("ShipToAdressTO") & "&pPO_ClientMngr=" & Server.UrlEncode(Me.ViewState("POClientManager").ToString()) & "&pCalledFrmPO=PO&pVendorIDPO=" & Server.UrlEncode(Me.TxtAjxVendor.Text.Trim()) & "&pClientID=" & Me.ViewState("pClientID") & "&pProjectID=" & Me.ViewState("pProjectID") & "")
             Else
                 Me.Page.ClientScript.RegisterClientScriptBlock(GetType(PurchaseOrder_PurchaseOrder), "Close Window", "<script language=Javascript> alert('Cannot submit Inactive " & Session("PurchaseOrder_CustomLabel") & "!.'); </script>")
             End If
@@ -160,7 +160,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 Session("FROM_PO") = True
                 ' Response.Redirect ends the current response, so nothing after it runs on this
                 ' path.
-                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + lStr + " &ParamchkShowAll=True")
+                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + Server.UrlEncode(lStr) + "&ParamchkShowAll=True")
             Else
                 cmdRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"
                 LinkBtnRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"
@@ -415,7 +415,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             If lintHoldPos = 9999 Then
                 ' there are no delimiters, so just add them
                 ' ONLY FOR GETTING A PO NUMBER
-                pLastPONum = "{" + CStr(Val(pLastPONum)) + "}"
+                pLastPONum = "{" + lstrNoSpaces + "}"
             Else
                 ' Starting with a digit, the number runs up to the first letter or symbol, e.g.
                 ' "1000-A" gives "{1000}-A". Otherwise the prefix runs up to the first digit, e.g.
@@ -582,6 +582,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' Handles the page index changed event for the previous PO grid
         gridPreviousPO.CurrentPageIndex = e.NewPageIndex
         fpBindPreviousPOGrid(e.NewPageIndex)
+        fp_BindSubmitImages()
     End Sub
     Private Sub gridPreviousPO_SortCommand(ByVal source As Object, ByVal e As DataGridSortCommandEventArgs) Handles gridPreviousPO.SortCommand
         ' Handles the sort command for the previous PO grid
@@ -599,6 +600,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 Session("SortPOorder") = "ASC"
             End If
             fpBindPreviousPOGrid(0)
+            fp_BindSubmitImages()
         Catch ex As Exception
         End Try
 

@@ -160,7 +160,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             If cmbShipTo.SelectedIndex = 0 And txtShipToAjx.Text.Trim <> "" Then
 
                 If UCase(Session("gs_DataProvider")) = "JET" Then
-                    lsTmp = "Select Client.ClientStreet & IIF(ISNULL(Client.ClientStreet2),'',Client.ClientStreet2 & ' ') & IIF(ISNULL(Client.ClientCity),'',Client.ClientCity & ' ')  &  IIF(ISNULL(Client.ClientState),'',Client.ClientState & ' ') &  IIF(ISNULL(Client.ClientZip),'',Client.ClientZip)"
+                    lsTmp = "Select IIF(ISNULL(Client.ClientStreet),'',Client.ClientStreet & ' ') & IIF(ISNULL(Client.ClientStreet2),'',Client.ClientStreet2 & ' ') & IIF(ISNULL(Client.ClientCity),'',Client.ClientCity & ' ')  &  IIF(ISNULL(Client.ClientState),'',Client.ClientState & ' ') &  IIF(ISNULL(Client.ClientZip),'',Client.ClientZip)"
                     lsTmp &= " FROM Client WHERE Client.ClientID='" & Replace(txtShipToAjx.Text.Trim, "'", "''") & "';"
                 Else
 
@@ -179,7 +179,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
             If cmbShipTo.SelectedIndex = 1 And txtShipToAjx.Text.Trim <> "" Then
                 If UCase(Session("gs_DataProvider")) = "JET" Then
-                    lsTmp = "Select ClientContact.CliConCompany & IIF(ISNULL(ClientContact.CliConStreet),'',ClientContact.CliConStreet & ' ') & IIF(ISNULL(ClientContact.CliConStreet2),'',ClientContact.CliConStreet2 & ' ') & IIF(ISNULL(ClientContact.CliConCity),'',ClientContact.CliConCity & ' ')  &  IIF(ISNULL(ClientContact.CliConState),'',ClientContact.CliConState & ' ') &  IIF(ISNULL(ClientContact.CliConZip),'',ClientContact.CliConZip)"
+                    lsTmp = "Select IIF(ISNULL(ClientContact.CliConCompany),'',ClientContact.CliConCompany & ' ') & IIF(ISNULL(ClientContact.CliConStreet),'',ClientContact.CliConStreet & ' ') & IIF(ISNULL(ClientContact.CliConStreet2),'',ClientContact.CliConStreet2 & ' ') & IIF(ISNULL(ClientContact.CliConCity),'',ClientContact.CliConCity & ' ')  &  IIF(ISNULL(ClientContact.CliConState),'',ClientContact.CliConState & ' ') &  IIF(ISNULL(ClientContact.CliConZip),'',ClientContact.CliConZip)"
                     lsTmp &= " FROM ClientContact WHERE ClientContact.CliConID='" & Replace(txtShipToAjx.Text.Trim, "'", "''") & "';"
                 Else
 
@@ -196,7 +196,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
             If cmbShipTo.SelectedIndex = 2 And txtShipToAjx.Text.Trim <> "" Then
                 If UCase(Session("gs_DataProvider")) = "JET" Then
-                    lsTmp = "Select Project.ProjectStreet & IIF(ISNULL(Project.ProjectStreet2),'',Project.ProjectStreet2 & ' ') & IIF(ISNULL(Project.ProjectCity),'',Project.ProjectCity & ' ')  &  IIF(ISNULL(Project.ProjectState),'',Project.ProjectState & ' ') &  IIF(ISNULL(Project.ProjectZip),'',Project.ProjectZip)"
+                    lsTmp = "Select IIF(ISNULL(Project.ProjectStreet),'',Project.ProjectStreet & ' ') & IIF(ISNULL(Project.ProjectStreet2),'',Project.ProjectStreet2 & ' ') & IIF(ISNULL(Project.ProjectCity),'',Project.ProjectCity & ' ')  &  IIF(ISNULL(Project.ProjectState),'',Project.ProjectState & ' ') &  IIF(ISNULL(Project.ProjectZip),'',Project.ProjectZip)"
                     lsTmp &= " FROM Project WHERE Project.ProjectID='" & Replace(txtShipToAjx.Text.Trim, "'", "''") & "';"
                 Else
 
@@ -234,7 +234,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
             Exit Try
         Catch ex As Exception
-
+            gp_ExceptionHandler(ex, True)
         End Try
 
 

@@ -98,9 +98,9 @@ Partial Class PurchaseOrder_PurchaseOrder
                 ' The client ID is URL-encoded for the query string and then JavaScript-encoded,
                 ' because it sits inside a single-quoted script literal within the onclick
                 ' attribute.
-                ImgListprojectForPoDet.Attributes.Add("onclick", "javascript:var Nwnd= window.open('../TimeExpense/frmList.aspx?txtBx=1&ReqObj=1&reqtextbxName=txtProjectIDajxForPoDet&flts=True&CLPS=True&ClntID=" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(sClientID)) & " &SkipEmployeeControl=" & Session("giPO_SkipEmployeeControl") & "','List_Form','status=0,top=20,left=70,toolbar=0,width=530,height=620,scrollbars=1,resizable=0');Nwnd.focus();document.getElementById('HiddencDoPostBackProject').value=1;")
+                ImgListprojectForPoDet.Attributes.Add("onclick", "javascript:var Nwnd= window.open('../TimeExpense/frmList.aspx?txtBx=1&ReqObj=1&reqtextbxName=txtProjectIDajxForPoDet&flts=True&CLPS=True&ClntID=" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(sClientID)) & "&SkipEmployeeControl=" & Session("giPO_SkipEmployeeControl") & "','List_Form','status=0,top=20,left=70,toolbar=0,width=530,height=620,scrollbars=1,resizable=0');Nwnd.focus();document.getElementById('HiddencDoPostBackProject').value=1;")
             Else
-                ImgListprojectForPoDet.Attributes.Add("onclick", "javascript:var Nwnd= window.open('../TimeExpense/frmList.aspx?txtBx=1&ReqObj=1&reqtextbxName=txtProjectIDajxForPoDet&flts=False&CLPS=True&ClntID=" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(sClientID)) & " &SkipEmployeeControl=" & Session("giPO_SkipEmployeeControl") & "','List_Form','status=0,top=20,left=70,toolbar=0,width=530,height=620,scrollbars=1,resizable=0');Nwnd.focus();document.getElementById('HiddencDoPostBackProject').value=1;")
+                ImgListprojectForPoDet.Attributes.Add("onclick", "javascript:var Nwnd= window.open('../TimeExpense/frmList.aspx?txtBx=1&ReqObj=1&reqtextbxName=txtProjectIDajxForPoDet&flts=False&CLPS=True&ClntID=" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(sClientID)) & "&SkipEmployeeControl=" & Session("giPO_SkipEmployeeControl") & "','List_Form','status=0,top=20,left=70,toolbar=0,width=530,height=620,scrollbars=1,resizable=0');Nwnd.focus();document.getElementById('HiddencDoPostBackProject').value=1;")
             End If
 
         End If
@@ -110,6 +110,9 @@ Partial Class PurchaseOrder_PurchaseOrder
             Session("cProjectTableAjaxForPoDetails") = dt
 
         Catch ex As Exception
+            ' No list is better than the list of an earlier client.
+            Session("cProjectTableAjaxForPoDetails") = Nothing
+            gp_ExceptionHandler(ex, True)
         Finally
             ' Only the page field is cleared. The table stays reachable through Session.
             dt = Nothing
@@ -211,7 +214,7 @@ Partial Class PurchaseOrder_PurchaseOrder
                 TxtBxAjxListPON.Text = oPONumber
             Else
                 If DDPONo.SelectedValue <> "" Then
-                    sPOID = gf_ExecuteQueryScalar("SELECT TOP 1 POID FROM PurchaseOrder ", Session("cnGlobal")).ToString()
+                    sPOID = DDPONo.SelectedValue
                     Session("POID") = sPOID
                     Dim sSql As String
 
@@ -246,6 +249,7 @@ Partial Class PurchaseOrder_PurchaseOrder
             PanelEditPOdetail.Enabled = True
             HideControls("Hide Edit Panel")
         Catch ex As Exception
+            gp_ExceptionHandler(ex, True)
             Return False
         End Try
         Return True

@@ -184,7 +184,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
         OldPNum = gf_GetSettings(Session("cnGlobal"), "LASTPONUM", " ", False, "")
 
-        If OldPNum Is String.Empty Then
+        If Trim(OldPNum) = "" Then
             ' With no stored value, the counter is seeded at 1000 and saved, so the first number
             ' offered is 1001.
             OldPNum = 1000
@@ -309,7 +309,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         Catch oerror
             lbexecute = False
         Finally
-            ldar.Dispose()
+            If ldar IsNot Nothing Then ldar.Dispose()
         End Try
         Return lbexecute
     End Function
