@@ -24,14 +24,14 @@ Public Class BQOService
         Dim ExpSec As String
         Dim TESec As String
         Dim connStr As String
-        Dim accStrArray As ValidateUser
+        Dim loginResult As ValidateUser
 
         'Validate input arguments
         If (pUserID Is Nothing) OrElse (pPassword Is Nothing) Then
             Throw New ArgumentNullException()
         End If
 
-        accStrArray = New ValidateUser
+        loginResult = New ValidateUser
 
         If pBaseUrl = "" Then
             Dim BQOHostWebService = New BQOHostWebServices.BQOHostWebServices()
@@ -49,7 +49,7 @@ Public Class BQOService
 
             If conn.Message.Equals(String.Empty) = True Then
 
-                accStrArray.UserID = pUserID
+                loginResult.UserID = pUserID
 
                 'TokenString is concatenated string created using server, dbfile, user and password.
                 '   All of these individual components are concatenated with a delimiter and then both concatenated string are encoded to be sent over multiple web services. 
@@ -63,14 +63,14 @@ Public Class BQOService
                 Try
                     cn.Open()
                 Catch ex As Exception
-                    accStrArray.StatusMessage = "The application encountered problem when trying to open your database. "
-                    Return accStrArray
+                    loginResult.StatusMessage = "The application encountered problem when trying to open your database. "
+                    Return loginResult
                 End Try
 
                 EmpID = String.Empty
                 EmpID = GetEmpID(pUserID, conn.CompanyName, conn.AccountID, cn)
 
-                accStrArray.EmployeeID = HttpUtility.UrlEncode(EmpID)
+                loginResult.EmployeeID = HttpUtility.UrlEncode(EmpID)
 
                 isSecOn = CheckIsSecurityOn(cn)
 
@@ -81,20 +81,20 @@ Public Class BQOService
                     TESec = getDefaultSecuritySettings(8)
                     ExpSec = getDefaultSecuritySettings(10)
                 End If
-                accStrArray.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
-                accStrArray.StatusMessage = "Successful"
+                loginResult.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                loginResult.StatusMessage = "Successful"
                 cn.Close()
 
             ElseIf conn.Message.Equals(String.Empty) = False And conn.HasMultipleDB Then
-                accStrArray.StatusMessage = "Multiple Datafiles"
+                loginResult.StatusMessage = "Multiple Datafiles"
                 Dim stingReader As StringReader = New StringReader(conn.Message)
                 Dim ds As DataSet = New DataSet()
                 ds.ReadXml(stingReader)
                 Dim dataFileList As String = GetJSONString(ds.Tables("WS"))
-                accStrArray.TokenString = dataFileList
+                loginResult.TokenString = dataFileList
             Else
                 'Validate User has returned an error message
-                accStrArray.StatusMessage = conn.Message
+                loginResult.StatusMessage = conn.Message
             End If
         Else
             'BQApp is running as a client on the same server, so alternate method is used to extract and authenticate user 
@@ -106,8 +106,8 @@ Public Class BQOService
             appMode = ff_GetSettings("APPSETTINGS", "BQAPPMODE", iniFile) 'Change this INI file name if you do not have directory ...\Setting\
 
             If appMode = "" Or appMode.ToUpper.Contains("NEW") Then
-                accStrArray.StatusMessage = "Error: There is no information about the datafile in ini file. File Path: " & iniFile
-                Return accStrArray
+                loginResult.StatusMessage = "Error: There is no information about the datafile in ini file. File Path: " & iniFile
+                Return loginResult
             End If
 
             'check if datasource is for SQL
@@ -138,8 +138,8 @@ Public Class BQOService
                 Try
                     cn.Open()
                 Catch ex As Exception
-                    accStrArray.StatusMessage = "The application encountered problem when trying to open your database. "
-                    Return accStrArray
+                    loginResult.StatusMessage = "The application encountered problem when trying to open your database. "
+                    Return loginResult
                 End Try
 
                 Dim strMsg As String
@@ -147,7 +147,7 @@ Public Class BQOService
 
                 If IsWebUser(pUserID, prodCode, strMsg, cn) Then
                     If IsValidBQPassword(pUserID, pPassword, strMsg, cn) Then
-                        accStrArray.EmployeeID = HttpUtility.UrlEncode(pUserID)
+                        loginResult.EmployeeID = HttpUtility.UrlEncode(pUserID)
                         isSecOn = CheckIsSecurityOn(cn)
 
                         If isSecOn Then
@@ -157,25 +157,25 @@ Public Class BQOService
                             TESec = getDefaultSecuritySettings(8)
                             ExpSec = getDefaultSecuritySettings(10)
                         End If
-                        accStrArray.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
-                        accStrArray.StatusMessage = "Successful"
+                        loginResult.TokenString = tokenString + CStr(Convert.ToInt32(isSecOn)) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(TESec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) + HttpUtility.UrlEncode(ExpSec, System.Text.Encoding.UTF8) + HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                        loginResult.StatusMessage = "Successful"
                     Else
-                        accStrArray.StatusMessage = strMsg
+                        loginResult.StatusMessage = strMsg
                     End If
                 Else
                     'username or password is incorrect
-                    accStrArray.StatusMessage = strMsg
+                    loginResult.StatusMessage = strMsg
                     cn.Close()
-                    Return accStrArray
+                    Return loginResult
                 End If
                 cn.Close()
             Else
-                accStrArray.StatusMessage = "Error: This application can only work with SQL data file."
-                Return accStrArray
+                loginResult.StatusMessage = "Error: This application can only work with SQL data file."
+                Return loginResult
             End If
         End If
 
-        Return accStrArray
+        Return loginResult
 
     End Function
 
