@@ -250,12 +250,12 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim activity As ActivityData
         Dim activityColl As New List(Of ActivityData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isSecurityOn As Boolean
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -302,12 +302,12 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim expense As ExpenseData
         Dim expenseColl As New List(Of ExpenseData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isSecurityOn As Boolean
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -355,12 +355,12 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim project As ProjectData
         Dim projectColl As New List(Of ProjectData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isSecurityOn As Boolean
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -410,11 +410,11 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim employee As EmployeeData
         Dim employeeColl As New List(Of EmployeeData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -457,13 +457,13 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim timeEntry As TimeEntryData
         Dim timeEntryColl As New List(Of TimeEntryData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isDecimalValid As Boolean
         Dim strError As String = String.Empty
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -519,13 +519,13 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim expenseLog As ExpenseLogData
         Dim expenseLogColl As New List(Of ExpenseLogData)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isValid As Boolean
         Dim strError As String = String.Empty
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -578,7 +578,7 @@ Public Class BQOService
     End Function
 
     Public Function SaveTimeEntryData(ByVal pTokenID As String, ByVal pEmployeeID As String, ByVal pTimeEntryList As System.Collections.Generic.List(Of SaveTimeEntry)) As System.Collections.Generic.List(Of ReturnStatus) Implements IBQOService.SaveTimeEntryData
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim sSQL As String
         Dim cm As SqlCommand
@@ -586,8 +586,8 @@ Public Class BQOService
 
         Dim returnStatusColl As New List(Of ReturnStatus)
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
 
         Try
             cnEntity.Open()
@@ -780,15 +780,15 @@ Public Class BQOService
     End Function
 
     Public Function SaveExpenseEntryData(ByVal pTokenID As String, ByVal pEmployeeID As String, ByVal pExpenseEntryList As System.Collections.Generic.List(Of SaveExpenseEntry)) As System.Collections.Generic.List(Of ReturnStatus) Implements IBQOService.SaveExpenseEntryData
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim sSQL As String
         Dim cm As SqlCommand
         Dim webSuiteVersion As Integer = 12
         Dim returnStatusColl As New List(Of ReturnStatus)
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
 
         Try
             cnEntity.Open()
@@ -981,12 +981,12 @@ Public Class BQOService
     End Function
 
     Public Function DownloadFile(ByVal pTokenID As String, ByVal pEmployeeID As String, ByVal pLinkedFileID As String, ByVal pBaseUrl As String) As System.IO.Stream Implements IBQOService.DownloadFile
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim filePath As String
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -1044,13 +1044,13 @@ Public Class BQOService
         Dim dtReturnTable As New DataTable
         Dim fileEntry As LinkedFile
         Dim linkedFileColl As New List(Of LinkedFile)
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim isValid As Boolean
         Dim strError As String = String.Empty
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
         Try
             cnEntity.Open()
         Catch
@@ -1100,13 +1100,13 @@ Public Class BQOService
     End Function
 
     Public Function GetGlobalSettings(ByVal pTokenID As String, ByVal pParamID As String, ByVal pDefaultValue As String) As System.Collections.Generic.List(Of ReturnStatus) Implements IBQOService.GetGlobalSettings
-        Dim accessStrArray As String
+        Dim connStr As String
         Dim cnEntity As SqlConnection
         Dim retStatusColl As New List(Of ReturnStatus)
         Dim rs As New ReturnStatus
 
-        accessStrArray = ValidateToken(pTokenID, False)
-        cnEntity = New SqlConnection(accessStrArray)
+        connStr = ValidateToken(pTokenID, False)
+        cnEntity = New SqlConnection(connStr)
 
         Try
             cnEntity.Open()
