@@ -276,7 +276,7 @@ Public Class BQOService
                     activity.ActID = dr("ActivityID").ToString
                     activity.ActDesc = dr("ActivityDescription").ToString
 
-                    Dim isValid As Boolean = Int32.TryParse(dr("ActivityBillable").ToString, activity.ActBillable)
+                    Int32.TryParse(dr("ActivityBillable").ToString, activity.ActBillable)
 
                     activity.Message = String.Empty
                     activityColl.Add(activity)
@@ -329,7 +329,7 @@ Public Class BQOService
                     expense.ExpID = dr("ExpID").ToString
                     expense.ExpDesc = dr("ExpDescription").ToString
 
-                    Dim isValid As Boolean = Int16.TryParse(dr("ExpBillable").ToString, expense.ExpBillable)
+                    Int16.TryParse(dr("ExpBillable").ToString, expense.ExpBillable)
                     expense.ExpReimbursable = (CInt(dr("Reimbursable")) <> 0)
 
                     expenseColl.Add(expense)
@@ -431,8 +431,8 @@ Public Class BQOService
                     employee.EmpLName = dr("EmpLName").ToString
                     employee.EmpFName = dr("EmpFName").ToString
 
-                    Dim isValid As Boolean = Decimal.TryParse(dr("EmpBillRate").ToString, employee.EmpBillRate)
-                    isValid = Decimal.TryParse(dr("EmpCostRate").ToString, employee.EmpCostRate)
+                    Decimal.TryParse(dr("EmpBillRate").ToString, employee.EmpBillRate)
+                    Decimal.TryParse(dr("EmpCostRate").ToString, employee.EmpCostRate)
 
                     employeeColl.Add(employee)
                 Next
@@ -459,8 +459,6 @@ Public Class BQOService
         Dim timeEntryColl As New List(Of TimeEntryData)
         Dim connStr As String
         Dim cnEntity As SqlConnection
-        Dim isDecimalValid As Boolean
-        Dim strError As String = String.Empty
 
         connStr = ValidateToken(pTokenID, False)
         cnEntity = New SqlConnection(connStr)
@@ -482,9 +480,9 @@ Public Class BQOService
                     timeEntry.EmployeeID = dr("EmployeeID").ToString
                     timeEntry.ProjectID = dr("ProjectID").ToString
                     timeEntry.ActivityID = dr("ActivityID").ToString
-                    isDecimalValid = Decimal.TryParse(dr("TEHours").ToString, timeEntry.TEHours)
+                    Decimal.TryParse(dr("TEHours").ToString, timeEntry.TEHours)
                     timeEntry.TEDescription = dr("TEDescription").ToString
-                    isDecimalValid = DateTime.TryParse(dr("TEDate").ToString, timeEntry.TEDate)
+                    DateTime.TryParse(dr("TEDate").ToString, timeEntry.TEDate)
 
                     timeEntry.TEDate = DateTime.SpecifyKind(timeEntry.TEDate, DateTimeKind.Utc)
 
@@ -496,7 +494,7 @@ Public Class BQOService
                     timeEntry.TEMemo = CRTF2Text(dr("TEMemo").ToString)
                     Int32.TryParse(dr("HasLinkedFiles").ToString, timeEntry.HasLinkedFiles)
                     timeEntry.TEApprovedBy = dr("ApprovedBy").ToString
-                    isDecimalValid = Decimal.TryParse(dr("aHours").ToString, timeEntry.AHours)
+                    Decimal.TryParse(dr("aHours").ToString, timeEntry.AHours)
 
                     timeEntryColl.Add(timeEntry)
                 Next
@@ -521,8 +519,6 @@ Public Class BQOService
         Dim expenseLogColl As New List(Of ExpenseLogData)
         Dim connStr As String
         Dim cnEntity As SqlConnection
-        Dim isValid As Boolean
-        Dim strError As String = String.Empty
 
         connStr = ValidateToken(pTokenID, False)
         cnEntity = New SqlConnection(connStr)
@@ -540,16 +536,16 @@ Public Class BQOService
                     expenseLog = New ExpenseLogData
 
                     expenseLog.ELID = CType(dr("ELID"), Guid)
-                    isValid = Date.TryParse(dr("ELDate").ToString, expenseLog.ELDate)
+                    Date.TryParse(dr("ELDate").ToString, expenseLog.ELDate)
                     expenseLog.ELDate = DateTime.SpecifyKind(expenseLog.ELDate, DateTimeKind.Utc)
                     expenseLog.EmployeeID = dr("EmployeeID").ToString
                     expenseLog.ProjectID = dr("ProjectID").ToString
                     expenseLog.ExpID = dr("ExpID").ToString
-                    isValid = Decimal.TryParse(dr("ELUnits").ToString, expenseLog.ELUnits)
-                    isValid = Decimal.TryParse(dr("ELCost").ToString, expenseLog.ELCost)
-                    isValid = Decimal.TryParse(dr("ELCostAmt").ToString, expenseLog.ELCostAmt)
-                    isValid = Decimal.TryParse(dr("ELMarkup").ToString, expenseLog.ELMarkup)
-                    isValid = Decimal.TryParse(dr("ELChgAmt").ToString, expenseLog.ELChgAmt)
+                    Decimal.TryParse(dr("ELUnits").ToString, expenseLog.ELUnits)
+                    Decimal.TryParse(dr("ELCost").ToString, expenseLog.ELCost)
+                    Decimal.TryParse(dr("ELCostAmt").ToString, expenseLog.ELCostAmt)
+                    Decimal.TryParse(dr("ELMarkup").ToString, expenseLog.ELMarkup)
+                    Decimal.TryParse(dr("ELChgAmt").ToString, expenseLog.ELChgAmt)
                     expenseLog.ELDescription = dr("ELDescription").ToString
                     expenseLog.ELBillable = (CInt(dr("ELbillable")) <> 0)
                     Int32.TryParse(dr("ELPosted").ToString, expenseLog.IsApproved)
@@ -636,8 +632,6 @@ Public Class BQOService
                     Dim insertSuccessful As Boolean
                     Dim updateSuccessful As Boolean
 
-                    Dim isDataValid As Boolean
-
                     If cm.ExecuteScalar() = "0" Then 'create new time entry
 
                         te.TEID = pTimeEntryList(i).TEID.ToString()
@@ -660,7 +654,7 @@ Public Class BQOService
                             te.IncomeAccountID = te.ActivityTable.Rows(0)("IncomeAccountID") & ""
                             te.ExpenseAccountID = te.ActivityTable.Rows(0)("ExpenseAccountID") & ""
                         End If
-                        isDataValid = Integer.TryParse(pTimeEntryList(i).TEApprovalStatus.ToString, te.ApprovalStatus)
+                        Integer.TryParse(pTimeEntryList(i).TEApprovalStatus.ToString, te.ApprovalStatus)
                         te.Memo = pTimeEntryList(i).TEMemo
                         insertSuccessful = te.InsertTimeEntry()
 
@@ -744,7 +738,7 @@ Public Class BQOService
                                     te.Other3 = ""
                                 End If
                             End If
-                            isDataValid = Integer.TryParse(pTimeEntryList(i).TEApprovalStatus.ToString, te.ApprovalStatus)
+                            Integer.TryParse(pTimeEntryList(i).TEApprovalStatus.ToString, te.ApprovalStatus)
                             Dim dtbmemo As String = ""
                             dtbmemo = CRTF2Text(te.Memo)
                             If Not (dtbmemo = pTimeEntryList(i).TEMemo OrElse dtbmemo.Replace(vbCr, vbLf) = pTimeEntryList(i).TEMemo) Then
@@ -834,8 +828,6 @@ Public Class BQOService
                     Dim insertSuccessful As Boolean
                     Dim updateSuccessful As Boolean
 
-                    Dim isDataValid As Boolean
-
                     If cm.ExecuteScalar() = "0" Then 'create new expense entry 
                         el.ELID = pExpenseEntryList(i).ELID.ToString()
                         el.EmployeeID = HttpUtility.UrlDecode(pExpenseEntryList(i).EmployeeID)
@@ -844,7 +836,7 @@ Public Class BQOService
                         el.Description = pExpenseEntryList(i).ELDescription
                         el.ELDate = pExpenseEntryList(i).ELDate
                         el.ELDate = fp_ConvertToSourceDate(pExpenseEntryList(i).ELDate)
-                        isDataValid = Decimal.TryParse(pExpenseEntryList(i).ELUnits.ToString, el.Units)
+                        Decimal.TryParse(pExpenseEntryList(i).ELUnits.ToString, el.Units)
                         '=========================================================
                         ' Recalculate Cost per unit
                         '=========================================================
@@ -856,14 +848,14 @@ Public Class BQOService
                         If cUnits = 0 Then
                             cUnits = 1
                         End If
-                        isDataValid = Decimal.TryParse(pExpenseEntryList(i).ELCostAmt.ToString, cCostAmt)
+                        Decimal.TryParse(pExpenseEntryList(i).ELCostAmt.ToString, cCostAmt)
 
                         If cCostAmt > 0 AndAlso cUnits > 0 Then
                             cCost = cCostAmt / cUnits
                         End If
                         el.ELCost = CDbl(cCost)
 
-                        isDataValid = Decimal.TryParse(pExpenseEntryList(i).ELMarkup.ToString, el.Markup)
+                        Decimal.TryParse(pExpenseEntryList(i).ELMarkup.ToString, el.Markup)
                         el.Billable = CInt(pExpenseEntryList(i).ELBillable)
                         el.ShowMemoOnInvoice = True
                         el.ShowMemoOnJournal = False
@@ -882,7 +874,7 @@ Public Class BQOService
                             End If
                         End If
 
-                        isDataValid = Integer.TryParse(pExpenseEntryList(i).ELApprovalStatus.ToString, el.ApprovalStatus)
+                        Integer.TryParse(pExpenseEntryList(i).ELApprovalStatus.ToString, el.ApprovalStatus)
 
                         el.Memo = pExpenseEntryList(i).ELMemo
                         el.Reimbursable = CInt(pExpenseEntryList(i).ELReimbursable)
@@ -916,7 +908,7 @@ Public Class BQOService
                             el.ExpenseID = pExpenseEntryList(i).ExpID
                             el.Description = pExpenseEntryList(i).ELDescription
                             el.ELDate = fp_ConvertToSourceDate(pExpenseEntryList(i).ELDate)
-                            isDataValid = Decimal.TryParse(pExpenseEntryList(i).ELUnits.ToString, el.Units)
+                            Decimal.TryParse(pExpenseEntryList(i).ELUnits.ToString, el.Units)
                             '=========================================================
                             ' Recalculate Cost per unit
                             '=========================================================
@@ -928,7 +920,7 @@ Public Class BQOService
                             If cUnits = 0 Then
                                 cUnits = 1
                             End If
-                            isDataValid = Decimal.TryParse(pExpenseEntryList(i).ELCostAmt.ToString, cCostAmt)
+                            Decimal.TryParse(pExpenseEntryList(i).ELCostAmt.ToString, cCostAmt)
                             If cCostAmt > 0 AndAlso cUnits > 0 Then
                                 cCost = cCostAmt / cUnits
                             End If
@@ -944,7 +936,7 @@ Public Class BQOService
                                 el.ExpenseAccountID = el.ExpenseTable.Rows(0)("ExpenseAccountID") & ""
                             End If
 
-                            isDataValid = Integer.TryParse(pExpenseEntryList(i).ELApprovalStatus.ToString, el.ApprovalStatus)
+                            Integer.TryParse(pExpenseEntryList(i).ELApprovalStatus.ToString, el.ApprovalStatus)
                             Dim dblmemo As String = ""
                             dblmemo = CRTF2Text(el.Memo)
                             If Not (dblmemo = pExpenseEntryList(i).ELMemo OrElse dblmemo.Replace(vbCr, vbLf) = pExpenseEntryList(i).ELMemo) Then
@@ -1046,8 +1038,6 @@ Public Class BQOService
         Dim linkedFileColl As New List(Of LinkedFile)
         Dim connStr As String
         Dim cnEntity As SqlConnection
-        Dim isValid As Boolean
-        Dim strError As String = String.Empty
 
         connStr = ValidateToken(pTokenID, False)
         cnEntity = New SqlConnection(connStr)
@@ -1071,7 +1061,7 @@ Public Class BQOService
                     fileEntry.LinkedRecordID = dr("LinkedRecordID").ToString
                     fileEntry.FileURL = dr("FileURL").ToString
                     fileEntry.Description = dr("Description").ToString
-                    isValid = DateTime.TryParse(dr("LastUpdated").ToString, fileEntry.LastUpdated)
+                    DateTime.TryParse(dr("LastUpdated").ToString, fileEntry.LastUpdated)
 
                     linkedFileColl.Add(fileEntry)
                 Next
