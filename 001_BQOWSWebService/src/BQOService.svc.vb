@@ -1128,16 +1128,12 @@ Public Class BQOService
 #Region "Member Functions"
     Private Function ValidateToken(ByVal pTokenID As String, Optional ByVal pDecode As Boolean = True) As String
 
-        Dim pServer As String = String.Empty
-        Dim pDatabase As String = String.Empty
-        Dim pUID As String = String.Empty
-        Dim pPWD As String = String.Empty
-        Dim resultString As String
+        Dim svrName As String = String.Empty
+        Dim dbName As String = String.Empty
+        Dim uid As String = String.Empty
+        Dim pwd As String = String.Empty
         Dim encryptedArray As String()
         Dim connStr As String = String.Empty
-        Dim pMainConnection As String = String.Empty
-
-        resultString = String.Empty
 
         Try
             If pDecode Then
@@ -1146,16 +1142,15 @@ Public Class BQOService
 
             encryptedArray = pTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
 
-            pServer = DecryptData(encryptedArray(0))
-            pDatabase = DecryptData(encryptedArray(1))
-            pUID = DecryptData(encryptedArray(2))
-            pPWD = DecryptData(encryptedArray(3))
+            svrName = DecryptData(encryptedArray(0))
+            dbName = DecryptData(encryptedArray(1))
+            uid = DecryptData(encryptedArray(2))
+            pwd = DecryptData(encryptedArray(3))
             GlobalProc.maxNumberOfRecords = My.MySettings.Default.NumberOfRecords
         Catch ex As Exception
 
         End Try
-        pMainConnection = "Data Source=" & pServer & ";Initial Catalog=" & pDatabase & ";User ID=" & pUID & ";Password=" & pPWD & ";"
-        connStr = pMainConnection
+        connStr = "Data Source=" & svrName & ";Initial Catalog=" & dbName & ";User ID=" & uid & ";Password=" & pwd & ";"
 
         Return connStr
     End Function
