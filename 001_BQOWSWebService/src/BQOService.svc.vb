@@ -18,7 +18,6 @@ Public Class BQOService
 
     Public Function ValidateUser(ByVal pUserID As String, ByVal pPassword As String, Optional ByVal pBaseUrl As String = "", Optional ByVal pDataFileID As String = "") As ValidateUser Implements IBQOService.ValidateUser
 
-        Dim logMessage As String = "Login Failed"
         Dim isSecOn As Boolean
         Dim EmpID As String
         Dim ExpSec As String
@@ -67,7 +66,6 @@ Public Class BQOService
                     Return loginResult
                 End Try
 
-                EmpID = String.Empty
                 EmpID = GetEmpID(pUserID, conn.CompanyName, conn.AccountID, cn)
 
                 loginResult.EmployeeID = HttpUtility.UrlEncode(EmpID)
@@ -102,7 +100,6 @@ Public Class BQOService
             Dim appMode As String
             iniFile = Directory.GetParent(System.Web.Hosting.HostingEnvironment.ApplicationPhysicalPath).Parent.FullName & "\Setting\" & "BQWEBIS2013.ini"
 
-            appMode = String.Empty
             appMode = ff_GetSettings("APPSETTINGS", "BQAPPMODE", iniFile) 'Change this INI file name if you do not have directory ...\Setting\
 
             If appMode = "" Or appMode.ToUpper.Contains("NEW") Then
@@ -111,8 +108,7 @@ Public Class BQOService
             End If
 
             'check if datasource is for SQL
-            Dim dataProvider As String = String.Empty
-            dataProvider = ff_GetSettings("APPSETTINGS", "DataProvider", iniFile)
+            Dim dataProvider As String = ff_GetSettings("APPSETTINGS", "DataProvider", iniFile)
             If dataProvider.Equals("SQL") Then
 
                 Dim svrName As String
