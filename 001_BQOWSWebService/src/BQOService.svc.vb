@@ -735,9 +735,8 @@ Public Class BQOService
                                 End If
                             End If
                             Integer.TryParse(pTimeEntryList(i).TEApprovalStatus.ToString, te.ApprovalStatus)
-                            Dim dtbmemo As String = ""
-                            dtbmemo = CRTF2Text(te.Memo)
-                            If Not (dtbmemo = pTimeEntryList(i).TEMemo OrElse dtbmemo.Replace(vbCr, vbLf) = pTimeEntryList(i).TEMemo) Then
+                            Dim oldMemo As String = CRTF2Text(te.Memo)
+                            If Not (oldMemo = pTimeEntryList(i).TEMemo OrElse oldMemo.Replace(vbCr, vbLf) = pTimeEntryList(i).TEMemo) Then
                                 te.Memo = pTimeEntryList(i).TEMemo
                             End If
                             updateSuccessful = te.UpdateTimeEntry(oldHours)
@@ -897,7 +896,7 @@ Public Class BQOService
                         End If
                         updateSuccessful = False
 
-                        Dim oldActID As String = el.ExpenseID
+                        Dim oldExpID As String = el.ExpenseID
                         If canUpdate Then
                             el.EmployeeID = HttpUtility.UrlDecode(pExpenseEntryList(i).EmployeeID)
                             el.ProjectID = pExpenseEntryList(i).ProjectID
@@ -927,15 +926,14 @@ Public Class BQOService
                             el.EmployeeTable = el.GetDataTable(cnEntity, "Select Employee.* from Employee WHERE Employee.EmployeeID='" & Replace(el.EmployeeID, "'", "''") & "'", CType(QueryType.QueryString, Int16), CType(UsingDataSet.UseSENTable, Int16), 0, True)
                             el.ProjectTable = el.GetDataTable(cnEntity, "Select Project.* from Project WHERE Project.ProjectID='" & Replace(el.ProjectID, "'", "''") & "'", CType(QueryType.QueryString, Int16), CType(UsingDataSet.UseSENTable, Int16), 0, True)
                             el.ExpenseTable = el.GetDataTable(cnEntity, "Select Expense.* from Expense WHERE Expense.ExpID='" & Replace(el.ExpenseID, "'", "''") & "'", CType(QueryType.QueryString, Int16), CType(UsingDataSet.UseSENTable, Int16), 0, True)
-                            If webSuiteVersion > 12 AndAlso pExpenseEntryList(i).ExpID <> oldActID AndAlso el.ExpenseTable IsNot Nothing AndAlso el.ExpenseTable.Rows.Count > 0 Then
+                            If webSuiteVersion > 12 AndAlso pExpenseEntryList(i).ExpID <> oldExpID AndAlso el.ExpenseTable IsNot Nothing AndAlso el.ExpenseTable.Rows.Count > 0 Then
                                 el.IncomeAccountID = el.ExpenseTable.Rows(0)("IncomeAccountID") & ""
                                 el.ExpenseAccountID = el.ExpenseTable.Rows(0)("ExpenseAccountID") & ""
                             End If
 
                             Integer.TryParse(pExpenseEntryList(i).ELApprovalStatus.ToString, el.ApprovalStatus)
-                            Dim dblmemo As String = ""
-                            dblmemo = CRTF2Text(el.Memo)
-                            If Not (dblmemo = pExpenseEntryList(i).ELMemo OrElse dblmemo.Replace(vbCr, vbLf) = pExpenseEntryList(i).ELMemo) Then
+                            Dim oldMemo As String = CRTF2Text(el.Memo)
+                            If Not (oldMemo = pExpenseEntryList(i).ELMemo OrElse oldMemo.Replace(vbCr, vbLf) = pExpenseEntryList(i).ELMemo) Then
                                 el.Memo = pExpenseEntryList(i).ELMemo
                             End If
                             el.Reimbursable = CInt(pExpenseEntryList(i).ELReimbursable)
