@@ -635,8 +635,8 @@ Public Class BQOService
                         te.ProjectID = pTimeEntryList(i).ProjectID
                         te.ActivityID = pTimeEntryList(i).ActivityID
                         te.Description = pTimeEntryList(i).TEDescription
-                        te.TEHours = CDec(pTimeEntryList(i).TEHours)
-                        te.aHours = CDec(pTimeEntryList(i).AHours)
+                        te.TEHours = pTimeEntryList(i).TEHours
+                        te.aHours = pTimeEntryList(i).AHours
                         te.TEDate = fp_ConvertToSourceDate(pTimeEntryList(i).TEDate)
                         te.Billable = CInt(pTimeEntryList(i).TEBill)
                         te.IsOverTime = pTimeEntryList(i).TEOT
@@ -685,8 +685,8 @@ Public Class BQOService
                             te.ProjectID = pTimeEntryList(i).ProjectID
                             te.ActivityID = pTimeEntryList(i).ActivityID
                             te.Description = pTimeEntryList(i).TEDescription
-                            te.TEHours = CDec(pTimeEntryList(i).TEHours)
-                            te.aHours = CDec(pTimeEntryList(i).AHours)
+                            te.TEHours = pTimeEntryList(i).TEHours
+                            te.aHours = pTimeEntryList(i).AHours
                             te.TEDate = fp_ConvertToSourceDate(pTimeEntryList(i).TEDate)
                             te.Billable = CInt(pTimeEntryList(i).TEBill)
                             te.IsOverTime = pTimeEntryList(i).TEOT
