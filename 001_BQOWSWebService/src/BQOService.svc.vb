@@ -993,19 +993,19 @@ Public Class BQOService
                 Dim byteBuffer As Byte()
 
                 Dim fs As FileStream
-                Dim bytesString As Integer
+                Dim fileLength As Integer
                 System.ServiceModel.Web.WebOperationContext.Current.OutgoingResponse.ContentType = "image/jpeg"
 
                 fs = New FileStream(filePath, FileMode.Open)
-                bytesString = CInt(fs.Length)
-                System.ServiceModel.Web.WebOperationContext.Current.OutgoingResponse.ContentLength = bytesString
-                byteBuffer = New Byte((bytesString) - 1) {}
+                fileLength = CInt(fs.Length)
+                System.ServiceModel.Web.WebOperationContext.Current.OutgoingResponse.ContentLength = fileLength
+                byteBuffer = New Byte((fileLength) - 1) {}
 
                 Dim bytesRead As Integer = 0
-                bytes = fs.Read(byteBuffer, bytesRead, (bytesString - bytesRead))
+                bytes = fs.Read(byteBuffer, bytesRead, (fileLength - bytesRead))
                 Do While bytes > 0
                     bytesRead = (bytesRead + bytes)
-                    bytes = fs.Read(byteBuffer, bytesRead, (bytesString - bytesRead))
+                    bytes = fs.Read(byteBuffer, bytesRead, (fileLength - bytesRead))
                 Loop
 
                 fs.Close()
