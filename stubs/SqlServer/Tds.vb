@@ -347,7 +347,7 @@ Class TdsSession
 
     ' Reads one TYPE_INFO and value; returns a .NET value (DBNull for NULL).
     Shared Function ReadParam(m As Byte(), ByRef p As Integer) As Object
-        Dim t = m(p), len As Integer, prec = 0, scale = 0, maxLen = 0
+        Dim t = m(p), len As Integer, scale = 0, maxLen = 0
         p += 1
         Select Case t
             Case &H30, &H32 : len = 1
@@ -358,7 +358,7 @@ Class TdsSession
             Case &H24, &H26, &H68, &H6D, &H6E, &H6F
                 p += 1 : len = m(p) : p += 1
             Case &H6A, &H6C
-                prec = m(p + 1) : scale = m(p + 2) : p += 3 : len = m(p) : p += 1
+                scale = m(p + 2) : p += 3 : len = m(p) : p += 1
             Case &H28
                 len = m(p) : p += 1
             Case &H29, &H2A, &H2B
