@@ -587,7 +587,7 @@ Public Class GetDataTables
 
     End Function
 
-    Private Function GetProjects(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetProjects(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         _ssql = GenerateQueryForProject()
 
         'Make sure that the user does not have a control in place. 
@@ -674,7 +674,7 @@ Public Class GetDataTables
 
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
     End Function
-    Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
         Dim s_CurrentProjectBudgetID_String As String = String.Empty
         Dim b_Use_ECfromBudgetOnly As Boolean
@@ -851,7 +851,7 @@ Public Class GetDataTables
             End If
         End Try
     End Function
-    Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
         Dim s_CurrentProjectBudgetID_String As String = String.Empty
         Dim b_Use_ACfromBudgetOnly As Boolean = False
@@ -990,7 +990,7 @@ Public Class GetDataTables
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
     End Function
 
-    Private Function GetIncomeExpenseAccount(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetIncomeExpenseAccount(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
 
         If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
             _ssql = "SELECT AccountID & ' . ' & AccountName & ' . ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
@@ -1119,7 +1119,7 @@ Public Class GetDataTables
 
     End Function
 
-    Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
         Dim s_CurrentProjectBudgetID_String As String = String.Empty
         Dim b_Use_ECfromBudgetOnly As Boolean
@@ -1282,7 +1282,7 @@ Public Class GetDataTables
             End If
         End Try
     End Function
-    Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
         Dim s_CurrentProjectBudgetID_String As String = String.Empty
         Dim b_Use_ACfromBudgetOnly As Boolean = False

@@ -2,7 +2,7 @@
 Namespace BQENUMS
 
     ' The page a lookup list is built for. None (100) means "not given"; the private GetDataTables
-    ' methods default to 100 and the value goes through CInt and back, so it must stay Integer-backed.
+    ' methods default to None and the value goes through CInt and back, so it must stay Integer-backed.
     Public Enum BQWS_CallingPage As Integer
         TimeCardPage = 1
         ExpenseLogPage = 2
