@@ -676,12 +676,12 @@ Public Class GetDataTables
     End Function
     Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String = String.Empty
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
         s_CommandText = String.Empty
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
 
             ' Use_ECfromBudgetOnly() If ExpenseControl From Budget Only Condition is True then to List all the EXpenses associated with Budget wHich are available in ProjectControl, other wise List all the ExpenseControl Associated with Project.
@@ -698,8 +698,8 @@ Public Class GetDataTables
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=3)) "
                     Else
                         If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                            If s_CurrentProjectBudgetID_String <> "0" Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            If s_ControlCount <> "0" Then
                                 _ssql = "SELECT [Expense].[ExpID] & ' |. ' & [Expense].[ExpDescription]& ' |. ' & (IIf([EmployeeControl].[Billable]=-1,'B','NB')) & ' |. '& [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' & (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID"
                                 _ssql = _ssql & " FROM (Expense "
                                 _ssql = _ssql & " INNER JOIN EmployeeControl ON EmployeeControl.ControlID = Expense.ExpID)"
@@ -726,8 +726,8 @@ Public Class GetDataTables
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=3)) "
                     Else
                         If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                            If s_CurrentProjectBudgetID_String <> "0" Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            If s_ControlCount <> "0" Then
                                 _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN EmployeeControl.Billable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + CAST(ExpCost as varchar) + ' |. ' + CAST(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID "
                                 _ssql = _ssql & " FROM (Expense "
                                 _ssql = _ssql & " INNER JOIN EmployeeControl ON EmployeeControl.ControlID = Expense.ExpID)"
@@ -781,13 +781,13 @@ Public Class GetDataTables
                             & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
                     End If
                 End If
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then 'this is for ProjectControl 
                     'When ProjectControl is true and the project is not null then check if for the selected project if any Expense is assigned or not.
                     If Not _CurrentProjectID = String.Empty Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
 
-                        If (s_CurrentProjectBudgetID_String <> "0") Then
+                        If (s_ControlCount <> "0") Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                     _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
@@ -820,10 +820,10 @@ Public Class GetDataTables
                 End If
             End If
 
-            If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
+            If s_ControlCount = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
                 s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
+            ElseIf s_ControlCount = 0 And _FiltersONOFF Then
                 'Handling Expense Filters here
                 _FilterList = gf_GetSettings(_Connection, "EXPENSE_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
@@ -853,11 +853,11 @@ Public Class GetDataTables
     End Function
     Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String = String.Empty
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
 
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         If Not _SkipEmployeeControl Then
             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
@@ -867,8 +867,8 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
                     If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If s_ControlCount <> "0" Then
                             _ssql = "SELECT Activity.ActivityID & ' |. ' & Activity.ActivityDescription & ' |. ' & (IIf(EmployeeControl.Billable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID "
                             _ssql = _ssql & " FROM (Activity INNER JOIN EmployeeControl ON Activity.ActivityID = EmployeeControl.ControlID) "
                             _ssql = _ssql & " INNER JOIN ProjectControl ON Activity.ActivityID = ProjectControl.ControlID "
@@ -894,8 +894,8 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
                     If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If s_ControlCount <> "0" Then
                             _ssql = "SELECT Activity.ActivityID + ' |. ' + Activity.ActivityDescription + ' |. ' + (CASE WHEN EmployeeControl.Billable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' +  cast(AC_MinHours as varchar) AS ID "
                             _ssql = _ssql & " FROM (Activity INNER JOIN EmployeeControl ON Activity.ActivityID = EmployeeControl.ControlID) "
                             _ssql = _ssql & " INNER JOIN ProjectControl ON Activity.ActivityID = ProjectControl.ControlID "
@@ -937,11 +937,11 @@ Public Class GetDataTables
                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  WHERE IsInActive<>-1"
                 End If
             End If
-            s_CurrentProjectBudgetID_String = "0"
+            s_ControlCount = "0"
             If _ProjectControl Then
                 If Not _CurrentProjectID = String.Empty Then
-                    s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                    If s_CurrentProjectBudgetID_String <> "0" Then
+                    s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                    If s_ControlCount <> "0" Then
                         If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                             If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                 _ssql = "SELECT ActivityID, ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
@@ -969,10 +969,10 @@ Public Class GetDataTables
                 End If
             End If
         End If
-        If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
+        If s_ControlCount = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
             s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
             _ssql = _ssql + s_CommandText
-        ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
+        ElseIf s_ControlCount = "0" And _FiltersONOFF Then
             'Handling Activity Filters here
             _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn)
             If _FilterList.Length <> 0 Then
@@ -1007,8 +1007,8 @@ Public Class GetDataTables
     End Function
 
     Private Function GetItems() As DataTable
-        Dim s_CurrentProjectControlID As String
-        Dim s_CurrentProjectControlIDExp As String
+        Dim s_ActivityControlCount As String
+        Dim s_ExpenseControlCount As String
         'Get Activities
         If Not _SkipEmployeeControl Then
             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
@@ -1021,9 +1021,9 @@ Public Class GetDataTables
                 _ssql = _ssql & " WHERE [EmployeeControl].[ControlType]=2 And [EmployeeControl].[EmployeeID]='" + SqlValue(_CurrentUserLoggedIn) + "' AND (isInActive=0 OR isInActive Is Null)"
             End If
         Else
-            s_CurrentProjectControlID = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+            s_ActivityControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
             'ASK IF EMPLOYEE CONTROL IS BEING USED If a project control is in place
-            If Not _CurrentProjectID = "" And _ProjectControl And Not s_CurrentProjectControlID = "0" Then
+            If Not _CurrentProjectID = "" And _ProjectControl And Not s_ActivityControlCount = "0" Then
                 'Project control is IN place
                 If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                     _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' &  '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate  &  ' |. ' & ' |. ' & 'Activity' AS ID "
@@ -1072,9 +1072,9 @@ Public Class GetDataTables
                 _ssql = _ssql & " WHERE [EmployeeControl].[ControlType]=3 And [EmployeeControl].[EmployeeID]='" + SqlValue(_CurrentUserLoggedIn) + "' AND (isInActive=0 OR isInActive Is Null) "
             End If
         Else
-            s_CurrentProjectControlIDExp = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+            s_ExpenseControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
 
-            If Not _CurrentProjectID = "" And _ProjectControl And Not s_CurrentProjectControlIDExp = "0" Then
+            If Not _CurrentProjectID = "" And _ProjectControl And Not s_ExpenseControlCount = "0" Then
                 If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                     _ssql = _ssql & "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' &  '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' &  'Expense' AS ID "
                     _ssql = _ssql & " FROM Expense INNER JOIN ProjectControl ON [ProjectControl].[ControlID]=[Expense].[ExpID]"
@@ -1121,12 +1121,12 @@ Public Class GetDataTables
 
     Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String = String.Empty
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
         s_CommandText = String.Empty
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
             'When Expense Control is From Budget Only True then to List all the Expenses associated with Budget else List all the expenses.
             If Not _SkipEmployeeControl Then
@@ -1191,17 +1191,17 @@ Public Class GetDataTables
                 End If
 
 
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then
                     ''If _CurrentProjectID is not null Then check for controls
                     If Not _CurrentProjectID = String.Empty Then
                         If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 3 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 3 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
-                        If (s_CurrentProjectBudgetID_String <> "0") Then
+                        If (s_ControlCount <> "0") Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                     If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
@@ -1254,12 +1254,12 @@ Public Class GetDataTables
                 End If
             End If
 
-            If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
+            If s_ControlCount = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
 
                 s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
 
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
+            ElseIf s_ControlCount = 0 And _FiltersONOFF Then
                 'Handling Expense Filters here
                 _FilterList = gf_GetSettings(_Connection, "EXPENSE_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
@@ -1284,12 +1284,12 @@ Public Class GetDataTables
     End Function
     Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String = String.Empty
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
         Dim lodtb_Activities As DataTable = Nothing
 
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
 
             If Not _SkipEmployeeControl Then
@@ -1340,17 +1340,17 @@ Public Class GetDataTables
                     End If
                 End If
 
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then
                     'When ProjectControl is true and the project is not null then check if for the selected project if any Activity is assigned or not.
                     If Not _CurrentProjectID = String.Empty Then
                         If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        If s_ControlCount <> "0" Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                     If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
@@ -1391,11 +1391,11 @@ Public Class GetDataTables
                     End If
                 End If
             End If
-            If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
+            If s_ControlCount = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
 
                 s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
+            ElseIf s_ControlCount = "0" And _FiltersONOFF Then
                 'Handling Activity Filters here
                 _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
