@@ -42,7 +42,6 @@ Public Class GetDataTables
     Private _sstopTime As String
     Private _DataBaseType As BQENUMS.BQWS_DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess
     Private _ssql As String = String.Empty
-    Private _BudgetID As String = String.Empty
     Private _CurrentEmployeeID As String = String.Empty
     Private _EmpFilter As String = String.Empty
     Public _CallingPage As String = String.Empty
@@ -569,7 +568,7 @@ Public Class GetDataTables
             ElseIf _Status = BQENUMS.BQWS_Status.All Then
                 strSQLStr = strSQLStr + " WHERE ((PreventTEEL <> -1) OR (PreventEL <> -1))"
             End If
-            Return strSQLStr.ToString
+            Return strSQLStr
         Else
             strSQLStr = "SELECT " + _FieldNames + " AS ID FROM PROJECT WHERE "
             If _Status = BQENUMS.BQWS_Status.Active Then
@@ -582,7 +581,7 @@ Public Class GetDataTables
 
 
             strSQLStr = strSQLStr + " AND ( EmployeeID ='" + SqlValue(_CurrentUserLoggedIn) + "')"
-            Return strSQLStr.ToString
+            Return strSQLStr
         End If
 
     End Function
@@ -595,7 +594,7 @@ Public Class GetDataTables
             'TimeEntry projects has Permisisons project managers to edit time entry of associated employees
             'IF Project manager has permission to an employee who viewing the project then display only projects assigned to the project manager
             If _CurrentUserLoggedIn.ToUpper <> "SUPERVISOR" AndAlso ProjectManagerSecurity AndAlso ProjectManagerSecurity AndAlso Not _CurrentEmployeeID = "" AndAlso Not _CurrentEmployeeID = _CurrentUserLoggedIn Then
-                If (CType(CallingPage, BQENUMS.BQWS_CallingPage) = BQENUMS.BQWS_CallingPage.SimpleTimeCardPage) OrElse (CType(CallingPage, BQENUMS.BQWS_CallingPage) = BQENUMS.BQWS_CallingPage.SimpleExpenseLog) Then
+                If (CallingPage = BQENUMS.BQWS_CallingPage.SimpleTimeCardPage) OrElse (CallingPage = BQENUMS.BQWS_CallingPage.SimpleExpenseLog) Then
                     If _CurrentUserLoggedIn.ToUpper <> "SUPERVISOR" AndAlso ProjectManagerSecurity AndAlso Not _CurrentEmployeeID = "" AndAlso Not _CurrentEmployeeID = _CurrentUserLoggedIn Then
                         _ssql = _ssql + " AND (Project.EmployeeID='" + SqlValue(_CurrentUserLoggedIn) + "') "
                     End If
@@ -1195,16 +1194,16 @@ Public Class GetDataTables
                 If _ProjectControl Then
                     ''If _CurrentProjectID is not null Then check for controls
                     If Not _CurrentProjectID = String.Empty Then
-                        If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                        If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                             s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                             s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 3 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
                         If (s_ControlCount <> "0") Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                         _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
                                       & "+' |. ' & (IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' + (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID " _
                                                                       & "FROM Expense " _
@@ -1212,7 +1211,7 @@ Public Class GetDataTables
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ExpenseGroupDetail.XGID) & ' |. ' & 'Expenses' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ExpenseGroupDetail INNER JOIN ProjectControl ON ExpenseGroupDetail.ExpID = ProjectControl.ControlID"
                                         _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=3)) "
-                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                         _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
                                       & "+' |. ' & (IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' + (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID " _
                                                                       & "FROM Expense " _
@@ -1228,14 +1227,14 @@ Public Class GetDataTables
                                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=3 And [ProjectControl].[ProjectID]='" + SqlValue(_CurrentProjectID) + "' AND (isInActive=0 OR isInActive Is Null) "
                                 End If
                             ElseIf pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                     _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID " _
                                         & "FROM Expense " _
                                         & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) AND ExpID IN (SELECT ControlID FROM ProjectControl WHERE ControlType= 3 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ExpenseGroupDetail INNER JOIN ProjectControl ON ExpenseGroupDetail.ExpID = ProjectControl.ControlID"
                                     _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=3)) "
-                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                     _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID " _
                                         & "FROM Expense " _
                                         & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) AND ExpID IN (SELECT ControlID FROM EmployeeControl WHERE ControlType= 3 AND  EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
@@ -1344,21 +1343,21 @@ Public Class GetDataTables
                 If _ProjectControl Then
                     'When ProjectControl is true and the project is not null then check if for the selected project if any Activity is assigned or not.
                     If Not _CurrentProjectID = String.Empty Then
-                        If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                        If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                             s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                             s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
                         If s_ControlCount <> "0" Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                         _ssql = "SELECT ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                         _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
-                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                         _ssql = "SELECT ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID"
@@ -1370,12 +1369,12 @@ Public Class GetDataTables
                                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=2 And [ProjectControl].[ProjectID]='" + SqlValue(_CurrentProjectID) + "' AND (isInActive=0 OR isInActive Is Null)"
                                 End If
                             ElseIf pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                     _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
-                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID"
@@ -1429,8 +1428,6 @@ Public Class GetDataTables
                     _ssql = _ssql + (" AND  (Project.EmployeeID='" & SqlValue(CStr(HttpContext.Current.Session.Item("gs_UserID").ToUpper)) & "') ")
                 End If
             End If
-
-            Dim sSelectQuery As String = String.Empty
 
             If _SkipEmployeeControl Then
 
