@@ -907,14 +907,14 @@ Public Class BRINOMEXAjax
 
     Private Sub GetRatesFromEmpActivity(ByVal context As System.Web.HttpContext, ByVal pProjectID As String, ByVal pEmployeeID As String, ByVal pActivityID As String, ByRef pRate As Double, ByVal pIsBillRate As Boolean, ByRef pACBillable As Integer, ByRef pTax1 As Double, ByRef pTax2 As Double, ByRef pTax3 As Double)
         Dim l_sSQLStr As String = ""
-        Dim l_IDFeeSchedule As Object
+        Dim l_ACRateSwitch As Object
         Dim ldr_Rates As IDataReader = Nothing
 
         Try
             l_sSQLStr = "SELECT ACRateSwitch FROM Project WHERE ProjectID='" & SqlValue(pProjectID) & "'"
-            l_IDFeeSchedule = gf_ExecuteQueryScalar(l_sSQLStr, CType(context.Session("cnGlobal"), OleDbConnection))
-            If l_IDFeeSchedule = "" Then l_IDFeeSchedule = "0"
-            If l_IDFeeSchedule <> "0" Then
+            l_ACRateSwitch = gf_ExecuteQueryScalar(l_sSQLStr, CType(context.Session("cnGlobal"), OleDbConnection))
+            If l_ACRateSwitch = "" Then l_ACRateSwitch = "0"
+            If l_ACRateSwitch <> "0" Then
                 l_sSQLStr = "SELECT AC_CostRate, AC_BillRate FROM Activity WHERE ActivityID='" & SqlValue(pActivityID) & "'"
                 ldr_Rates = gf_ExecuteReader(l_sSQLStr, CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection))
 
@@ -1005,9 +1005,9 @@ Public Class BRINOMEXAjax
                     End If
 
                     l_sSQLStr = "SELECT PurchaseTaxRate FROM Expense WHERE ExpID='" & SqlValue(pExpenseID) & "'"
-                    Dim pPurchaseTaxRA As String = gf_ExecuteQueryScalar(l_sSQLStr, CType(context.Session("cnGlobal"), OleDbConnection))
-                    If pPurchaseTaxRA <> "" Then
-                        pPurchaseTaxRate = CDbl(pPurchaseTaxRA)
+                    Dim l_sPurchaseTaxRate As String = gf_ExecuteQueryScalar(l_sSQLStr, CType(context.Session("cnGlobal"), OleDbConnection))
+                    If l_sPurchaseTaxRate <> "" Then
+                        pPurchaseTaxRate = CDbl(l_sPurchaseTaxRate)
                     End If
 
                     Return True
@@ -1114,7 +1114,7 @@ Public Class BRINOMEXAjax
 
     Private Sub GetEmployeeVendorCurrency(ByVal context As System.Web.HttpContext, ByVal pEmpVenID As String, ByRef pCurrencyID As String, ByRef pCurrencyMultiplier As String, ByRef pCurrencySymbol As String)
         Dim l_sSQLStr As String = ""
-        Dim ldr_EmpVenID As DataRowCollection = Nothing
+        Dim ldr_Currency As DataRowCollection = Nothing
         Dim l_sEmpVenCurrencyID As String
 
         l_sSQLStr = "SELECT CurrencyID FROM Employee WHERE EmployeeID='" & SqlValue(pEmpVenID) & "';"
@@ -1129,14 +1129,14 @@ Public Class BRINOMEXAjax
             End If
 
             Try
-                ldr_EmpVenID = gf_GetDataRows(l_sSQLStr)
-                pCurrencyID = ldr_EmpVenID(0).Item("CurrencyID").ToString
-                pCurrencyMultiplier = ldr_EmpVenID(0).Item("CurrentMultiplier") & ""
+                ldr_Currency = gf_GetDataRows(l_sSQLStr)
+                pCurrencyID = ldr_Currency(0).Item("CurrencyID").ToString
+                pCurrencyMultiplier = ldr_Currency(0).Item("CurrentMultiplier") & ""
                 If pCurrencyMultiplier = "" Then
                     pCurrencyMultiplier = "1"
                 End If
-                pCurrencySymbol = ldr_EmpVenID(0).Item("CurrencySymbol") & ""
-                ldr_EmpVenID = Nothing
+                pCurrencySymbol = ldr_Currency(0).Item("CurrencySymbol") & ""
+                ldr_Currency = Nothing
             Catch ex As Exception
                 pCurrencyMultiplier = CStr(1)
             End Try
