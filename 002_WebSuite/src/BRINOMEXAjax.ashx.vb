@@ -728,7 +728,6 @@ Public Class BRINOMEXAjax
 
             'If AUTOFILL_START_TIME_FLAG = True set pStartTime value
             If context.Session("AUTOFILL_START_TIME_FLAG") = True Then
-                l_sSQLStr = ""
                 Dim l_dteLastDate As DateTime = CDate(pTEIDDate.Trim)
 
                 l_sSQLStr = "SELECT TOP 1 StopTime FROM TimeEntry WHERE EmployeeID='" + SqlValue(pEmpID.Trim) + "'"
@@ -778,7 +777,6 @@ Public Class BRINOMEXAjax
         Dim l_sGenAllowZeroRates As String
 
         Try
-            l_sSQLStr = ""
             l_sSQLStr = " SELECT Project.FSID FROM Project INNER JOIN FeeSchedule " & _
                         " ON (Project.FSID = FeeSchedule.FSID and FeeSchedule.status <> 'InActive' " & _
                         " AND Project.ProjectID='" & SqlValue(pProjectID) & "') "
@@ -968,7 +966,6 @@ Public Class BRINOMEXAjax
         Try
             Dim l_sSQLStr As String = ""
 
-            l_sSQLStr = ""
             l_sSQLStr = " SELECT Project.FSExpID FROM Project INNER JOIN FeeScheduleExp " & _
                         " ON (Project.FSExpID = FeeScheduleExp.FSExpID and FeeScheduleExp.Status <> 'InActive' " & _
                         " AND Project.ProjectID='" & SqlValue(pProjectID) & "') "
@@ -1138,10 +1135,10 @@ Public Class BRINOMEXAjax
                 pCurrencySymbol = ldr_Currency(0).Item("CurrencySymbol") & ""
                 ldr_Currency = Nothing
             Catch ex As Exception
-                pCurrencyMultiplier = CStr(1)
+                pCurrencyMultiplier = "1"
             End Try
         Else
-            pCurrencyMultiplier = CStr(1)
+            pCurrencyMultiplier = "1"
         End If
     End Sub
 
