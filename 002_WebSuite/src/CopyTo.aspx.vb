@@ -96,12 +96,12 @@ Partial Class CopyTo
             oleBuilder = New OleDbCommandBuilder(odaSecurity)
             odaSecurity.Fill(dtSecurity)
 
-            Dim Nme As String = txtCopyFrom.Text
+            Dim ls_CopyFrom As String = txtCopyFrom.Text
             '-----------------------------------------------------------------------------
             ' select the Used Employee for Cartade cloning from the table.
             '-----------------------------------------------------------------------------
             ls_Sql = "SELECT SecurityTable.* FROM SecurityTable " & _
-                     "WHERE EmployeeID='" & Nme.Replace("'", "''") & "';"
+                     "WHERE EmployeeID='" & ls_CopyFrom.Replace("'", "''") & "';"
             ldr_Reader = gf_ExecuteReader(ls_Sql, CType(Session("cnGlobal"), OleDbConnection))
 
             While ldr_Reader.Read
