@@ -13,8 +13,8 @@ Public Class OleDbTests
         Return lo_Connection
     End Function
 
-    ' CopyTo's way (CopyTo.aspx.vb:93-136): builder INSERT of new SecurityTable rows, builder UPDATE of one of them
-    ' while the other stays, and a reader left open while a scalar runs on the same connection (PM:81/116).
+    ' CopyTo's way: builder INSERT of new SecurityTable rows, builder UPDATE of one of them while the other stays,
+    ' and a reader left open while a scalar runs on the same connection (as the Purchase Order page does).
     <Fact>
     Public Sub CommandBuilderInsertsAndUpdatesAndReaderStaysOpenBesideScalar()
         Dim ls_Employee As String = Unique("OLEDB")
