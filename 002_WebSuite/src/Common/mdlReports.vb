@@ -6,7 +6,8 @@ Imports System.Web
 Public Module mdlReports
 
     ' Prepares a report for the viewer. Gives "" when the viewer can open it, or the text of the
-    ' reason it cannot.
+    ' reason it cannot. Only the mode, the report file, the formulas and the parameters are handed on;
+    ' pi_NoOfCriteria and the arguments after ps_Formula (fixed values at every call) are not used.
     Public Function gp_PrintReportNET(ByVal ps_Mode As String, ByVal ps_ReportPath As String, ByVal ps_SelFormula As String, ByVal pi_NoOfCriteria As Short, _
                                       ByVal pa_ParamNames() As String, ByVal pa_ParamValues() As String, ByVal ps_Formula As String, ByVal pb_8 As Boolean, _
                                       ByVal ps_9 As String, ByVal pb_10 As Boolean, ByVal po_11 As Object, ByVal ps_12 As String, ByVal pb_13 As Boolean, _
