@@ -675,7 +675,7 @@ Public Class GetDataTables
     End Function
     Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_ControlCount As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
@@ -852,7 +852,7 @@ Public Class GetDataTables
     End Function
     Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_ControlCount As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
 
@@ -1120,7 +1120,7 @@ Public Class GetDataTables
 
     Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_ControlCount As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
@@ -1283,7 +1283,7 @@ Public Class GetDataTables
     End Function
     Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_ControlCount As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
         Dim lodtb_Activities As DataTable = Nothing
