@@ -42,7 +42,6 @@ Public Class GetDataTables
     Private _sstopTime As String
     Private _DataBaseType As BQENUMS.BQWS_DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess
     Private _ssql As String = String.Empty
-    Private _BudgetID As String = String.Empty
     Private _CurrentEmployeeID As String = String.Empty
     Private _EmpFilter As String = String.Empty
     Public _CallingPage As String = String.Empty
@@ -569,7 +568,7 @@ Public Class GetDataTables
             ElseIf _Status = BQENUMS.BQWS_Status.All Then
                 strSQLStr = strSQLStr + " WHERE ((PreventTEEL <> -1) OR (PreventEL <> -1))"
             End If
-            Return strSQLStr.ToString
+            Return strSQLStr
         Else
             strSQLStr = "SELECT " + _FieldNames + " AS ID FROM PROJECT WHERE "
             If _Status = BQENUMS.BQWS_Status.Active Then
@@ -582,12 +581,12 @@ Public Class GetDataTables
 
 
             strSQLStr = strSQLStr + " AND ( EmployeeID ='" + SqlValue(_CurrentUserLoggedIn) + "')"
-            Return strSQLStr.ToString
+            Return strSQLStr
         End If
 
     End Function
 
-    Private Function GetProjects(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetProjects(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         _ssql = GenerateQueryForProject()
 
         'Make sure that the user does not have a control in place. 
@@ -595,7 +594,7 @@ Public Class GetDataTables
             'TimeEntry projects has Permisisons project managers to edit time entry of associated employees
             'IF Project manager has permission to an employee who viewing the project then display only projects assigned to the project manager
             If _CurrentUserLoggedIn.ToUpper <> "SUPERVISOR" AndAlso ProjectManagerSecurity AndAlso ProjectManagerSecurity AndAlso Not _CurrentEmployeeID = "" AndAlso Not _CurrentEmployeeID = _CurrentUserLoggedIn Then
-                If (CType(CallingPage, BQENUMS.BQWS_CallingPage) = BQENUMS.BQWS_CallingPage.SimpleTimeCardPage) OrElse (CType(CallingPage, BQENUMS.BQWS_CallingPage) = BQENUMS.BQWS_CallingPage.SimpleExpenseLog) Then
+                If (CallingPage = BQENUMS.BQWS_CallingPage.SimpleTimeCardPage) OrElse (CallingPage = BQENUMS.BQWS_CallingPage.SimpleExpenseLog) Then
                     If _CurrentUserLoggedIn.ToUpper <> "SUPERVISOR" AndAlso ProjectManagerSecurity AndAlso Not _CurrentEmployeeID = "" AndAlso Not _CurrentEmployeeID = _CurrentUserLoggedIn Then
                         _ssql = _ssql + " AND (Project.EmployeeID='" + SqlValue(_CurrentUserLoggedIn) + "') "
                     End If
@@ -674,14 +673,14 @@ Public Class GetDataTables
 
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
     End Function
-    Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
         s_CommandText = String.Empty
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
 
             ' Use_ECfromBudgetOnly() If ExpenseControl From Budget Only Condition is True then to List all the EXpenses associated with Budget wHich are available in ProjectControl, other wise List all the ExpenseControl Associated with Project.
@@ -698,8 +697,8 @@ Public Class GetDataTables
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=3)) "
                     Else
                         If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                            If s_CurrentProjectBudgetID_String <> "0" Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            If s_ControlCount <> "0" Then
                                 _ssql = "SELECT [Expense].[ExpID] & ' |. ' & [Expense].[ExpDescription]& ' |. ' & (IIf([EmployeeControl].[Billable]=-1,'B','NB')) & ' |. '& [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' & (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID"
                                 _ssql = _ssql & " FROM (Expense "
                                 _ssql = _ssql & " INNER JOIN EmployeeControl ON EmployeeControl.ControlID = Expense.ExpID)"
@@ -726,8 +725,8 @@ Public Class GetDataTables
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=3)) "
                     Else
                         If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                            If s_CurrentProjectBudgetID_String <> "0" Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                            If s_ControlCount <> "0" Then
                                 _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN EmployeeControl.Billable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + CAST(ExpCost as varchar) + ' |. ' + CAST(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID "
                                 _ssql = _ssql & " FROM (Expense "
                                 _ssql = _ssql & " INNER JOIN EmployeeControl ON EmployeeControl.ControlID = Expense.ExpID)"
@@ -781,13 +780,13 @@ Public Class GetDataTables
                             & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
                     End If
                 End If
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then 'this is for ProjectControl 
                     'When ProjectControl is true and the project is not null then check if for the selected project if any Expense is assigned or not.
                     If Not _CurrentProjectID = String.Empty Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
 
-                        If (s_CurrentProjectBudgetID_String <> "0") Then
+                        If (s_ControlCount <> "0") Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                     _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
@@ -820,10 +819,10 @@ Public Class GetDataTables
                 End If
             End If
 
-            If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
+            If s_ControlCount = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
                 s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
+            ElseIf s_ControlCount = 0 And _FiltersONOFF Then
                 'Handling Expense Filters here
                 _FilterList = gf_GetSettings(_Connection, "EXPENSE_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
@@ -851,13 +850,13 @@ Public Class GetDataTables
             End If
         End Try
     End Function
-    Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
 
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         If Not _SkipEmployeeControl Then
             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
@@ -867,8 +866,8 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
                     If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If s_ControlCount <> "0" Then
                             _ssql = "SELECT Activity.ActivityID & ' |. ' & Activity.ActivityDescription & ' |. ' & (IIf(EmployeeControl.Billable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID "
                             _ssql = _ssql & " FROM (Activity INNER JOIN EmployeeControl ON Activity.ActivityID = EmployeeControl.ControlID) "
                             _ssql = _ssql & " INNER JOIN ProjectControl ON Activity.ActivityID = ProjectControl.ControlID "
@@ -894,8 +893,8 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" + SqlValue(_CurrentProjectID) + "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
                     If ProjectControl = True And ProjectControlOnEmployeeControl = True Then
-                        s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If s_ControlCount <> "0" Then
                             _ssql = "SELECT Activity.ActivityID + ' |. ' + Activity.ActivityDescription + ' |. ' + (CASE WHEN EmployeeControl.Billable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' +  cast(AC_MinHours as varchar) AS ID "
                             _ssql = _ssql & " FROM (Activity INNER JOIN EmployeeControl ON Activity.ActivityID = EmployeeControl.ControlID) "
                             _ssql = _ssql & " INNER JOIN ProjectControl ON Activity.ActivityID = ProjectControl.ControlID "
@@ -937,11 +936,11 @@ Public Class GetDataTables
                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  WHERE IsInActive<>-1"
                 End If
             End If
-            s_CurrentProjectBudgetID_String = "0"
+            s_ControlCount = "0"
             If _ProjectControl Then
                 If Not _CurrentProjectID = String.Empty Then
-                    s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                    If s_CurrentProjectBudgetID_String <> "0" Then
+                    s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                    If s_ControlCount <> "0" Then
                         If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                             If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
                                 _ssql = "SELECT ActivityID, ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
@@ -969,10 +968,10 @@ Public Class GetDataTables
                 End If
             End If
         End If
-        If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
+        If s_ControlCount = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
             s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
             _ssql = _ssql + s_CommandText
-        ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
+        ElseIf s_ControlCount = "0" And _FiltersONOFF Then
             'Handling Activity Filters here
             _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn)
             If _FilterList.Length <> 0 Then
@@ -990,7 +989,7 @@ Public Class GetDataTables
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
     End Function
 
-    Private Function GetIncomeExpenseAccount(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetIncomeExpenseAccount(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
 
         If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
             _ssql = "SELECT AccountID & ' . ' & AccountName & ' . ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
@@ -1007,8 +1006,8 @@ Public Class GetDataTables
     End Function
 
     Private Function GetItems() As DataTable
-        Dim s_CurrentProjectControlID As String
-        Dim s_CurrentProjectControlIDExp As String
+        Dim s_ActivityControlCount As String
+        Dim s_ExpenseControlCount As String
         'Get Activities
         If Not _SkipEmployeeControl Then
             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
@@ -1021,9 +1020,9 @@ Public Class GetDataTables
                 _ssql = _ssql & " WHERE [EmployeeControl].[ControlType]=2 And [EmployeeControl].[EmployeeID]='" + SqlValue(_CurrentUserLoggedIn) + "' AND (isInActive=0 OR isInActive Is Null)"
             End If
         Else
-            s_CurrentProjectControlID = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+            s_ActivityControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
             'ASK IF EMPLOYEE CONTROL IS BEING USED If a project control is in place
-            If Not _CurrentProjectID = "" And _ProjectControl And Not s_CurrentProjectControlID = "0" Then
+            If Not _CurrentProjectID = "" And _ProjectControl And Not s_ActivityControlCount = "0" Then
                 'Project control is IN place
                 If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                     _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' &  '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate  &  ' |. ' & ' |. ' & 'Activity' AS ID "
@@ -1072,9 +1071,9 @@ Public Class GetDataTables
                 _ssql = _ssql & " WHERE [EmployeeControl].[ControlType]=3 And [EmployeeControl].[EmployeeID]='" + SqlValue(_CurrentUserLoggedIn) + "' AND (isInActive=0 OR isInActive Is Null) "
             End If
         Else
-            s_CurrentProjectControlIDExp = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+            s_ExpenseControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
 
-            If Not _CurrentProjectID = "" And _ProjectControl And Not s_CurrentProjectControlIDExp = "0" Then
+            If Not _CurrentProjectID = "" And _ProjectControl And Not s_ExpenseControlCount = "0" Then
                 If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                     _ssql = _ssql & "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' &  '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. ' &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' &  'Expense' AS ID "
                     _ssql = _ssql & " FROM Expense INNER JOIN ProjectControl ON [ProjectControl].[ControlID]=[Expense].[ExpID]"
@@ -1119,14 +1118,14 @@ Public Class GetDataTables
 
     End Function
 
-    Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetControlExpenses(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ECfromBudgetOnly As Boolean
         Dim s_CommandText As String
         Dim lodtb_Expenses As DataTable = Nothing
         s_CommandText = String.Empty
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
             'When Expense Control is From Budget Only True then to List all the Expenses associated with Budget else List all the expenses.
             If Not _SkipEmployeeControl Then
@@ -1191,20 +1190,20 @@ Public Class GetDataTables
                 End If
 
 
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then
                     ''If _CurrentProjectID is not null Then check for controls
                     If Not _CurrentProjectID = String.Empty Then
-                        If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 3 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 3 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 3 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
-                        If (s_CurrentProjectBudgetID_String <> "0") Then
+                        If (s_ControlCount <> "0") Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                         _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
                                       & "+' |. ' & (IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' + (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID " _
                                                                       & "FROM Expense " _
@@ -1212,7 +1211,7 @@ Public Class GetDataTables
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ExpenseGroupDetail.XGID) & ' |. ' & 'Expenses' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ExpenseGroupDetail INNER JOIN ProjectControl ON ExpenseGroupDetail.ExpID = ProjectControl.ControlID"
                                         _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=3)) "
-                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                         _ssql = "SELECT  [Expense].[ExpID]+' |. '+[Expense].[ExpDescription] " _
                                       & "+' |. ' & (IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  [ExpMarkUp] & ' |. ' + (IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID " _
                                                                       & "FROM Expense " _
@@ -1228,14 +1227,14 @@ Public Class GetDataTables
                                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=3 And [ProjectControl].[ProjectID]='" + SqlValue(_CurrentProjectID) + "' AND (isInActive=0 OR isInActive Is Null) "
                                 End If
                             ElseIf pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                     _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID " _
                                         & "FROM Expense " _
                                         & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) AND ExpID IN (SELECT ControlID FROM ProjectControl WHERE ControlType= 3 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ExpenseGroupDetail INNER JOIN ProjectControl ON ExpenseGroupDetail.ExpID = ProjectControl.ControlID"
                                     _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=3)) "
-                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                     _ssql = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID " _
                                         & "FROM Expense " _
                                         & "WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) AND ExpID IN (SELECT ControlID FROM EmployeeControl WHERE ControlType= 3 AND  EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
@@ -1254,12 +1253,12 @@ Public Class GetDataTables
                 End If
             End If
 
-            If s_CurrentProjectBudgetID_String = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
+            If s_ControlCount = 0 And Not s_CurrentProjectBudgetID.Length = 0 And b_Use_ECfromBudgetOnly Then
 
                 s_CommandText = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "'))) "
 
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = 0 And _FiltersONOFF Then
+            ElseIf s_ControlCount = 0 And _FiltersONOFF Then
                 'Handling Expense Filters here
                 _FilterList = gf_GetSettings(_Connection, "EXPENSE_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
@@ -1282,14 +1281,14 @@ Public Class GetDataTables
             End If
         End Try
     End Function
-    Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = 100) As DataTable
+    Private Function GetControlActivities(Optional ByVal pCallingPage As BQENUMS.BQWS_CallingPage = BQENUMS.BQWS_CallingPage.None) As DataTable
         Dim s_CurrentProjectBudgetID As String = String.Empty
-        Dim s_CurrentProjectBudgetID_String As String = String.Empty
+        Dim s_ControlCount As String
         Dim b_Use_ACfromBudgetOnly As Boolean = False
         Dim s_CommandText As String = String.Empty
         Dim lodtb_Activities As DataTable = Nothing
 
-        s_CurrentProjectBudgetID_String = "0"
+        s_ControlCount = "0"
         Try
 
             If Not _SkipEmployeeControl Then
@@ -1340,25 +1339,25 @@ Public Class GetDataTables
                     End If
                 End If
 
-                s_CurrentProjectBudgetID_String = "0"
+                s_ControlCount = "0"
                 If _ProjectControl Then
                     'When ProjectControl is true and the project is not null then check if for the selected project if any Activity is assigned or not.
                     If Not _CurrentProjectID = String.Empty Then
-                        If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
-                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
-                            s_CurrentProjectBudgetID_String = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM ProjectControl WHERE ControlType= 2 AND ProjectID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
+                        ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
+                            s_ControlCount = gf_ExecuteQueryScalar("SELECT Count(*) FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID ='" + SqlValue(_CurrentProjectID) + "';", _Connection)
                         End If
 
-                        If s_CurrentProjectBudgetID_String <> "0" Then
+                        If s_ControlCount <> "0" Then
                             If _DataBaseType = BQENUMS.BQWS_DataBaseType.MSAccess Then
                                 If pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                    If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                         _ssql = "SELECT ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                         _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
-                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                    ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                         _ssql = "SELECT ActivityID & ' |. ' & ActivityDescription & ' |. ' & (IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
                                         _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                                         _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID"
@@ -1370,12 +1369,12 @@ Public Class GetDataTables
                                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=2 And [ProjectControl].[ProjectID]='" + SqlValue(_CurrentProjectID) + "' AND (isInActive=0 OR isInActive Is Null)"
                                 End If
                             ElseIf pCallingPage = BQENUMS.BQWS_CallingPage.ProjectControl Then
-                                If System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0"), Object) Then
+                                If System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Project_CusLabels_0") Then
                                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                                     _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" + SqlValue(_CurrentProjectID) + "') AND ((ProjectControl.ControlType)=2))"
-                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = CType(System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0"), Object) Then
+                                ElseIf System.Web.HttpContext.Current.Session.Item("Viewby") = System.Web.HttpContext.Current.Session.Item("gs_Employee_CusLabels_0") Then
                                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) + ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" + SqlValue(_CurrentProjectID) + "')"
                                     _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                                     _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID"
@@ -1391,11 +1390,11 @@ Public Class GetDataTables
                     End If
                 End If
             End If
-            If s_CurrentProjectBudgetID_String = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
+            If s_ControlCount = "0" And Not s_CurrentProjectBudgetID Is String.Empty And b_Use_ACfromBudgetOnly Then
 
                 s_CommandText = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" + SqlValue(s_CurrentProjectBudgetID) + "')))"
                 _ssql = _ssql + s_CommandText
-            ElseIf s_CurrentProjectBudgetID_String = "0" And _FiltersONOFF Then
+            ElseIf s_ControlCount = "0" And _FiltersONOFF Then
                 'Handling Activity Filters here
                 _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn)
                 If _FilterList.Length <> 0 Then
@@ -1429,8 +1428,6 @@ Public Class GetDataTables
                     _ssql = _ssql + (" AND  (Project.EmployeeID='" & SqlValue(CStr(HttpContext.Current.Session.Item("gs_UserID").ToUpper)) & "') ")
                 End If
             End If
-
-            Dim sSelectQuery As String = String.Empty
 
             If _SkipEmployeeControl Then
 
