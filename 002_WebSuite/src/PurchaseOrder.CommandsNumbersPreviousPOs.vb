@@ -125,7 +125,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' When the link reads "Create New PO", the number comes from TxtBxAjxListPON, otherwise
         ' from TxtPONOAjx.
         Dim lstrID As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
-        Dim lStr As String = ""
         If (Me.TxtAjxVendor.Text.Trim()) <> "" Then
             Session("SubmitTowhome") = gf_ExecuteQueryScalar("SELECT SubmitTo FROM Employee WHERE EmployeeID = '" & Me.TxtAjxVendor.Text.Trim().Replace("'", "''") & "';", DirectCast(Session("cnGlobal"), OleDbConnection))
         End If
@@ -351,8 +350,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' Any exception is swallowed and the function then returns Nothing.
     ''' </summary>
     Friend Function ff_AddCurlyBrackets(ByVal pLastPONum As String, Optional ByVal lbUpdate As Boolean = True)
-        Dim lrsJVLine As DataRow
-
         Try
 
             Dim lintI As Int16
@@ -361,7 +358,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Dim lstrNewString As String
             Dim lstrLeft As String
             Dim lstrNoSpaces As String
-            Dim lstrError As String
 
             If Trim(pLastPONum) = "" Then
                 ff_AddCurlyBrackets = "{1000}"
@@ -445,11 +441,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
             pLastPONum = Trim(pLastPONum)
             ff_AddCurlyBrackets = pLastPONum
-            lstrError = String.Empty
 
         Catch ex As Exception
-        Finally
-            lrsJVLine = Nothing
         End Try
 
     End Function
@@ -535,8 +528,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' other value hides the image.
     ''' </summary>
     Private Sub fp_BindSubmitImages()
-        Dim lDataGridItem As DataGridItem = Nothing
-        Dim lstrStatusImage As String = ""
         Dim lintCtr As Integer
         Dim lImgSubmission As Image
         Dim lhshTooltip As Hashtable

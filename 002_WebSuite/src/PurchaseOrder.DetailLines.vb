@@ -118,7 +118,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         Dim dblFinalRate As Double, dblNewRate As Double
         'EFS 
         Dim dblCurrIDRate As Double, dblForiegnRate As Double, dblbill As Double, dblpay As Double
-        Dim dblExchangerate As Double, intMCFlg As Integer
+        Dim intMCFlg As Integer
 
         ' Ticked uses the SFS lookup, unticked the EFS lookup. In both cases the rate box shows
         ' dblNewRate.
@@ -342,9 +342,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         TxtPONOAjx.Enabled = False
         Dim drPODetailGrid As IDataReader = Nothing
         Dim tmpSQLstmt As String = String.Empty
-        Dim tmpCurrID As String = String.Empty
-        Dim tmpExchRate As String = String.Empty
-        Dim pblnCurrID As String = String.Empty
         Dim dblUnits As Double = 0
         Dim dblRate As Double = 0
         Try
@@ -378,9 +375,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             ' Finally closes the reader even when the query or a field conversion throws.
             gp_CloseReader(drPODetailGrid)
             tmpSQLstmt = Nothing
-            tmpCurrID = Nothing
-            tmpExchRate = Nothing
-            pblnCurrID = Nothing
         End Try
     End Sub
 #End Region

@@ -13,7 +13,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' Doubling single quotes lets a value sit inside a single-quoted SQL literal.
     ''' </summary>
     Private Function fp_SqlQuote(ByVal sValue As String) As String
-        Return Replace(CStr(sValue), "'", "''")
+        Return Replace(sValue, "'", "''")
     End Function
 
     Private Sub fp_DeletePoDetail(Optional ByVal pPOID As String = "", Optional ByVal pDeleteWholePO As Boolean = False)
@@ -130,7 +130,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' fields but leaves save and update as they are, so the caller must set those.
     ''' </summary>
     Private Sub fp_AllowApprovedEdit(ByVal Allow As Boolean)
-        Dim bEnableTaxDirectCostFields As Boolean = True
         If Allow = False Then
             TxtAjxVendor.Enabled = False
             imgListVendorID.Visible = False
@@ -170,7 +169,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             lnkUpdate.Enabled = False
             cmdSave.Enabled = False
             LnkSave.Enabled = False
-        ElseIf Allow = bEnableTaxDirectCostFields Then
+        ElseIf Allow = True Then
             TxtAjxVendor.Enabled = True
             imgListVendorID.Visible = True
             cmbDay.Enabled = True
@@ -231,7 +230,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' handle -1 apart from 0. Both branches wrap the ID in braces.
     ''' </summary>
     Private Function fp_chkIfItemsReceived(ByVal POID As String) As Integer
-        Dim sSQL, sMsg As String
+        Dim sSQL As String
         Dim iCount As Integer
         Try
             If UCase(Session("gs_DataProvider")) = "JET" Then
@@ -239,7 +238,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Else
                 sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(POID) & "}'"
             End If
-            sMsg = ""
             iCount = CInt(gf_ExecuteQueryScalar(sSQL, Session("cnGlobal")))
             If iCount > 0 Then
                 Return 1

@@ -14,7 +14,6 @@ Partial Class PurchaseOrder_PurchaseOrder
     ''' project the user may see; otherwise it lists only that client's projects.
     ''' </summary>
     Private Sub fp_FillProjectsForPoDetails(ByVal sClientID As String)
-        Dim lsTempWhere As String = String.Empty
         Dim sFilters As String
         If sClientID.Trim() = String.Empty Then
             ' SQL Server concatenates with + and needs coalesce, because a null ProjectName would

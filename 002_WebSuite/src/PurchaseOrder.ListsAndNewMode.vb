@@ -215,7 +215,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     'Purpose		  : Reading from Employee table into the Combobox .
     Private Sub fp_fillCombos()
         Dim ldtrShipTo As DataRow
-        Dim larrSplit(3) As String
         Dim ldtShipToAddress As New DataTable
         ldtShipToAddress.Columns.Add("ShipTo", Type.GetType("System.String"))
         ldtShipToAddress.Columns.Add("Val", Type.GetType("System.Int16"))

@@ -37,24 +37,17 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Call fp_ClearPurchaseOrder()
         Dim lirs_FillPurchaseOrder As IDataReader = Nothing
         Dim ls_SQL As String = ""
-        Dim iPOID As String
-        Dim iShipToDisc As String
-        Dim iPaymentSource As String
         Dim ls_Temp As String
         Dim ldt_PODate As Date
         'Re-Load Edit Status
         ls_SQL = String.Empty
-        iPOID = String.Empty
-        iShipToDisc = String.Empty
-        iPaymentSource = String.Empty
         Dim pOMemo As String = ""
         Try
             'Create a Select SQL
             If showSubmittedPO = True Then
                 ' In this mode oPOID carries a PO number, not an id. The id is looked up by number
                 ' and put in Session before the common load path runs.
-                Dim dtq As String = "SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPOID, "'", "''") & "';"
-                Dim dtq_exe As String = gf_ExecuteQueryScalar(dtq, Session("cnGlobal"))
+                Dim dtq_exe As String = gf_ExecuteQueryScalar("SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPOID, "'", "''") & "';", Session("cnGlobal"))
                 Session("POID") = dtq_exe
             End If
 
@@ -186,9 +179,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Finally
             Call gp_CloseReader(lirs_FillPurchaseOrder)
             ls_SQL = Nothing
-            iPOID = Nothing
-            iShipToDisc = Nothing
-            iPaymentSource = Nothing
         End Try
 
     End Sub
@@ -217,7 +207,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Calls    : None
     '------------------------------------------------------------------------------
     Public Sub fp_FillPONoDD()
-        Dim ll_intStep As Boolean = True
         Dim ls_strSQL As String
         Dim ldt_Chks As DataTable = New DataTable
         Dim lobj_Adp As OleDbDataAdapter
@@ -275,10 +264,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
 
     Private Function FP_SavePOWithDetails() As Boolean
 
-        Dim ls_SQL As String = String.Empty
-
         Dim ldt_Chks As DataTable = New DataTable
-        Dim ldt_ChksforPD As DataTable = New DataTable
 
 
         Try
@@ -351,8 +337,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 Dim lobj_Adp As OleDbDataAdapter = New OleDbDataAdapter(ls_Select, Session("cnGlobal"))
 
                 Dim lobj_CmdBlr As OleDbCommandBuilder = New OleDbCommandBuilder(lobj_Adp)
-                Dim lw_guid As New Guid()
-                lw_guid = Guid.NewGuid
+                Dim lw_guid As Guid = Guid.NewGuid
                 lobj_Adp.Fill(ldt_Chks)
                 'Create New Row
                 Dim ldr_Row As DataRow
@@ -575,11 +560,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             Session("PODateYear") = cmbYear.SelectedValue
         End If
 
-        Dim ldt_PODate As Date
         ' Day, month and year all come from the Session values set above. A placeholder or blank
         ' in any one combo therefore replaces all three with today's date.
-        ldt_PODate = CDate(gf_ConvertDateToString(Session("PODateDay"), Session("PODateMonth"), Session("PODateYear")))
-        ff_PODate = ldt_PODate
+        ff_PODate = CDate(gf_ConvertDateToString(Session("PODateDay"), Session("PODateMonth"), Session("PODateYear")))
 
     End Function
 

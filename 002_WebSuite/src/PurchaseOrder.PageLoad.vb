@@ -346,9 +346,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             GridPODetail.VirtualItemCount = i
             dtPoDet = gf_GetDataTable(Session("cnGlobal"), StrSQL, PageNumber, 10, Session("MaximumRecords"), False)
 
-            Dim strformula As String = "Units*Rate"
             ' Amount is computed per row as Units*Rate. For example, 3 units at 12.50 give 37.5.
-            Dim dcol As New DataColumn("Amount", Type.GetType("System.Double"), strformula)
+            Dim dcol As New DataColumn("Amount", Type.GetType("System.Double"), "Units*Rate")
             Try
                 dtPoDet.Columns.Add(dcol)
             Catch ex As Exception

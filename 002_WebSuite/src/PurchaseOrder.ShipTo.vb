@@ -36,14 +36,13 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                     ' The leading space is needed whether or not the join text came first. Any
                     ' filter that follows must begin with AND.
                     lsTemp += " WHERE Status <> 'InActive' "
-                    Dim lsFilters As String, lsClientFilter As String
+                    Dim lsFilters As String
                     ' The setting is inserted verbatim into IN(...), so it must already be a
                     ' comma-separated list of quoted IDs.
                     lsFilters = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "CLIENT_FILTERS", "", True, UCase(Session("gs_UserID")))
                     If chkFilters.Checked = True Then
                         If lsFilters <> "" Then
-                            lsClientFilter = lsFilters
-                            lsTemp &= "AND Client.ClientID IN(" & lsClientFilter & ") "
+                            lsTemp &= "AND Client.ClientID IN(" & lsFilters & ") "
                         End If
                     End If
                     lsTemp &= " ORDER BY Client.ClientID;"
@@ -57,12 +56,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                         lsTemp &= "ON Client.ClientID = EC.ClientID "
                     End If
                     lsTemp += " WHERE Status <> 'InActive' "
-                    Dim lsFilters As String, lsClientFilter As String
+                    Dim lsFilters As String
                     lsFilters = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "CLIENT_FILTERS", "", True, UCase(Session("gs_UserID")))
                     If chkFilters.Checked = True Then
                         If lsFilters <> "" Then
-                            lsClientFilter = lsFilters
-                            lsTemp &= "AND Client.ClientID IN(" & lsClientFilter & ") "
+                            lsTemp &= "AND Client.ClientID IN(" & lsFilters & ") "
                         End If
                     End If
                     lsTemp &= " ORDER BY Client.ClientID;"
@@ -87,12 +85,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                     lsTemp &= "ON Project.ProjectID = EC2.ControlID) EC "
                     lsTemp &= "ON ClientContact.ClientID = EC.ClientID "
                 End If
-                Dim lsFilters As String, lsClientFilter As String
+                Dim lsFilters As String
                 lsFilters = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "CLIENT_FILTERS", "", True, UCase(Session("gs_UserID")))
                 If chkFilters.Checked = True Then
                     If lsFilters <> "" Then
-                        lsClientFilter = lsFilters
-                        lsTemp &= " WHERE ClientContact.ClientID IN(" & lsClientFilter & ");"
+                        lsTemp &= " WHERE ClientContact.ClientID IN(" & lsFilters & ");"
                     End If
                 End If
                 dt = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), lsTemp, 1, 10, CInt(Session("MaximumRecords")), True)

@@ -13,8 +13,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     Private Sub fp_Update()
         Dim ls_SQLstring As String = String.Empty
-        Dim ls_poid As String = String.Empty
-        Dim lb_flag As Boolean = True
         Try
 
             If Session("ls_PODate") <= Session("gs_ClosingDate") Then
@@ -146,7 +144,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             gp_ExceptionHandler(ex, False)
         Finally
             ls_SQLstring = Nothing
-            ls_poid = Nothing
         End Try
 
     End Sub
@@ -237,8 +234,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         Dim lintcount As Integer
         Dim ls_sql As String = String.Empty
         Dim ls_POid As String = String.Empty
-        Dim li_ctr As Int16 = 0
-        Dim li_rowsaffected As String = Nothing
 
 
         If GridPODetail.Items.Count = 0 Or IIf(Me.LnkBtnViewPO.Text = "Create New PO", Me.TxtBxAjxListPON.Text, Me.TxtPONOAjx.Text) = "" Then
