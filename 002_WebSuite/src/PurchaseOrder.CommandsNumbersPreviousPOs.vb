@@ -142,7 +142,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     End Sub
 
     Protected Sub cmdRI_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdRI.Click
-        Dim lStr As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
+        Dim lstrID As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
         Dim lblnAllowRecAgainstUnApprovedPO As Boolean
         lblnAllowRecAgainstUnApprovedPO = gf_GetSettings(DirectCast(Session("cnGlobal"), OleDbConnection), "FRMPURCHASEORDER_ALLOWRECEIVEUNAPPROVEDPO", "0", False, "")
         ' ApprovalStatus "2" is the value fp_BindSubmitImages labels Approved. The settings check
@@ -152,14 +152,14 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Exit Sub
         End If
 
-        If lStr <> "" Then
+        If lstrID <> "" Then
             ' The scalar from IsInActive is used directly as a Boolean.
-            If Not gf_ExecuteQueryScalar("Select IsInActive from PurchaseOrder where PONumber='" + lStr.Replace("'", "''") + "'", Session("cnGlobal")) Then
-                Session("PrevPONO_AfterRecieveItems") = lStr
+            If Not gf_ExecuteQueryScalar("Select IsInActive from PurchaseOrder where PONumber='" + lstrID.Replace("'", "''") + "'", Session("cnGlobal")) Then
+                Session("PrevPONO_AfterRecieveItems") = lstrID
                 Session("FROM_PO") = True
                 ' Response.Redirect ends the current response, so nothing after it runs on this
                 ' path.
-                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + Server.UrlEncode(lStr) + "&ParamchkShowAll=True")
+                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + Server.UrlEncode(lstrID) + "&ParamchkShowAll=True")
             Else
                 cmdRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"
                 LinkBtnRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"

@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 Partial Public Class PurchaseOrder_PurchaseOrder
     Inherits BasePage
 
-    Private Function ff_RequiredFieldsExists(Optional ByVal Fld1 As String = "", Optional ByVal Fld2 As String = "", Optional ByVal Fld3 As String = "", Optional ByVal Fld4 As String = "") As Boolean
+    Private Function ff_RequiredFieldsExists(Optional ByVal pVendorID As String = "", Optional ByVal pShipToID As String = "", Optional ByVal pProjectID As String = "", Optional ByVal pItemID As String = "") As Boolean
         'Purpose  : Ensures all Required Fields entry done
 
         Dim sVendor As String = ""
@@ -12,7 +12,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
         ' A value made only of spaces counts as blank. The alert always names all four fields, and
         ' focus goes to the first blank one in vendor, ship-to, project, item order.
-        If Trim(Fld1) = "" Or Trim(Fld2) = "" Or Trim(Fld3) = "" Or Trim(Fld4) = "" Then
+        If Trim(pVendorID) = "" Or Trim(pShipToID) = "" Or Trim(pProjectID) = "" Or Trim(pItemID) = "" Then
 
             ' Appending "" turns a missing session value into an empty string, so the default
             ' label is used.
@@ -31,13 +31,13 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             ' The colon is stripped from the ship-to label so it reads as a plain field name
             ' inside the alert.
             ClientScript.RegisterStartupScript(GetType(PurchaseOrder_PurchaseOrder), "Alert Message", "<script language=Javascript> alert('" & sVendor & " , " & lblShipTo.Text.Trim().Replace(":", "") & " ," & sProject & " and ItemID are required fields and cannot be left blank.'); </script>")
-            If Trim(Fld1) = "" Then
+            If Trim(pVendorID) = "" Then
                 Me.TxtAjxVendor.Focus()
-            ElseIf Trim(Fld2) = "" Then
+            ElseIf Trim(pShipToID) = "" Then
                 Me.txtShipToAjx.Focus()
-            ElseIf Trim(Fld3) = "" Then
+            ElseIf Trim(pProjectID) = "" Then
                 Me.txtProjectIDajxForPoDet.Focus()
-            ElseIf Trim(Fld4) = "" Then
+            ElseIf Trim(pItemID) = "" Then
                 Me.txtItemIDajxForPoDet.Focus()
             End If
             Return False
@@ -60,9 +60,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         objODCBPDetails = New OleDbCommandBuilder(objODAPDetails)
         objODAPDetails.Fill(objPurchaseOrderDetail)
         NewRow = objPurchaseOrderDetail.NewRow
-        Dim strNewGUID As Guid = Guid.NewGuid()
+        Dim gPODetailID As Guid = Guid.NewGuid()
         NewRow("POID") = POID
-        NewRow("PODetailID") = strNewGUID
+        NewRow("PODetailID") = gPODetailID
         NewRow("ItemID") = txtItemIDajxForPoDet.Text
         ' 1 is stored when the checkbox is ticked, 0 otherwise. This same value picks the rate
         ' table on lookup.
@@ -115,32 +115,32 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     Private Sub fp_HandleSFS_EFSRates()
         Dim bIsItemIDExists As Boolean = False
         Dim bIsItemIDExistsInEFS As Boolean = False
-        Dim dblFinalRate As Double, dblNewRate As Double
+        Dim dblBillRate As Double, dblCostRate As Double
         'EFS 
-        Dim dblCurrIDRate As Double, dblForiegnRate As Double, dblbill As Double, dblpay As Double
-        Dim intMCFlg As Integer
+        Dim dblMarkup As Double, dblTax1 As Double, dblTax2 As Double, dblTax3 As Double
+        Dim intReimbursable As Integer
 
         ' Ticked uses the SFS lookup, unticked the EFS lookup. In both cases the rate box shows
-        ' dblNewRate.
+        ' dblCostRate.
         If chkdServiceOrExp.Checked Then
             ''---- if IsServiceOrExpense Checked then SFS ----''
 
-            bIsItemIDExists = fp_getRatesfromSFS(txtProjectIDajxForPoDet.Text, TxtAjxVendor.Text, txtItemIDajxForPoDet.Text, dblFinalRate, dblNewRate)
+            bIsItemIDExists = fp_getRatesfromSFS(txtProjectIDajxForPoDet.Text, TxtAjxVendor.Text, txtItemIDajxForPoDet.Text, dblBillRate, dblCostRate)
             If bIsItemIDExists = True Then
-                txtrate.Text = (dblNewRate)
+                txtrate.Text = (dblCostRate)
             Else
-                txtrate.Text = (dblNewRate)
+                txtrate.Text = (dblCostRate)
 
             End If
 
 
         Else        ''---- if IsServiceOrExpense unchecked then EFS ----''
-            bIsItemIDExistsInEFS = fp_getRatesfromEFS(txtProjectIDajxForPoDet.Text, TxtAjxVendor.Text, txtItemIDajxForPoDet.Text, dblFinalRate, dblNewRate, dblCurrIDRate, dblForiegnRate, dblbill, dblpay, intMCFlg)
+            bIsItemIDExistsInEFS = fp_getRatesfromEFS(txtProjectIDajxForPoDet.Text, TxtAjxVendor.Text, txtItemIDajxForPoDet.Text, dblBillRate, dblCostRate, dblMarkup, dblTax1, dblTax2, dblTax3, intReimbursable)
             If bIsItemIDExistsInEFS = True Then
-                txtrate.Text = (dblNewRate)
+                txtrate.Text = (dblCostRate)
 
             Else
-                txtrate.Text = (dblNewRate)
+                txtrate.Text = (dblCostRate)
 
             End If
         End If

@@ -229,14 +229,14 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' Returns 1 if any received rows exist, 0 if none, and -1 on any failure, so callers must
     ''' handle -1 apart from 0. Both branches wrap the ID in braces.
     ''' </summary>
-    Private Function fp_chkIfItemsReceived(ByVal POID As String) As Integer
+    Private Function fp_chkIfItemsReceived(ByVal PODetailID As String) As Integer
         Dim sSQL As String
         Dim iCount As Integer
         Try
             If UCase(Session("gs_DataProvider")) = "JET" Then
-                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(POID) & "}'"
+                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(PODetailID) & "}'"
             Else
-                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(POID) & "}'"
+                sSQL = "Select Count(*) from PurchaseOrderReceived where PODetailID='{" & fp_SqlQuote(PODetailID) & "}'"
             End If
             iCount = CInt(gf_ExecuteQueryScalar(sSQL, Session("cnGlobal")))
             If iCount > 0 Then

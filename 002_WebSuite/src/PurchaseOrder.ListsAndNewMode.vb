@@ -179,7 +179,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     'new  sub Purpose		  : FindOut the Maximum PO No.
     Private Function ff_getPONum() As String
-        Dim llProject As Object
+        Dim llCount As Object
         Dim lsSQL As String
 
         OldPNum = gf_GetSettings(Session("cnGlobal"), "LASTPONUM", " ", False, "")
@@ -199,9 +199,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
         Do
             lsSQL = "Select Count(*) from PurchaseOrder where PONumber='" & OldPNum.ToString & "'"
-            llProject = gf_ExecuteQueryScalar(lsSQL, Session("cnGlobal"))
+            llCount = gf_ExecuteQueryScalar(lsSQL, Session("cnGlobal"))
             ' An empty or zero count means the number is unused. PONumber is compared as text.
-            If llProject.ToString <> "" And llProject.ToString <> "0" Then
+            If llCount.ToString <> "" And llCount.ToString <> "0" Then
                 OldPNum = CInt(OldPNum) + 1
             Else
                 Exit Do

@@ -23,7 +23,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Purpose : This sub fill the purchase order login data 
     '          from database to lable control 
     'Parameters: 
-    ' Input    : (Optional ) POID Purchase Order Id 
+    ' Input    : (Optional ) oPONumber Purchase Order Number 
     '            (Optional ) showSubmittedPO capture if the PO need to be open from 
     '                        1)Instant Notification mail
     '                        2)latest submitted res sidemenu
@@ -31,7 +31,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Tables   : PurchaseOrder 
     'Calls    : None
     '------------------------------------------------------------------------------
-    Public Sub fp_FillPurchaseOrder(Optional ByVal oPOID As String = "", Optional ByVal showSubmittedPO As Boolean = False)
+    Public Sub fp_FillPurchaseOrder(Optional ByVal oPONumber As String = "", Optional ByVal showSubmittedPO As Boolean = False)
         ' Clearing first means no field keeps a value from an order shown earlier when this order
         ' is not found or a field is skipped.
         Call fp_ClearPurchaseOrder()
@@ -45,10 +45,10 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Try
             'Create a Select SQL
             If showSubmittedPO = True Then
-                ' In this mode oPOID carries a PO number, not an id. The id is looked up by number
-                ' and put in Session before the common load path runs.
-                Dim dtq_exe As String = gf_ExecuteQueryScalar("SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPOID, "'", "''") & "';", Session("cnGlobal"))
-                Session("POID") = dtq_exe
+                ' In this mode the id is looked up by oPONumber and put in Session before the common
+                ' load path runs.
+                Dim ls_POID As String = gf_ExecuteQueryScalar("SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPONumber, "'", "''") & "';", Session("cnGlobal"))
+                Session("POID") = ls_POID
             End If
 
             ' The order is loaded only when this call returns a non-empty string. Otherwise the

@@ -146,7 +146,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             ' "3" marks the hidden POID as already handled. Any other value is a POID chosen on
             ' the client, and it is loaded once before the field is reset to "3".
             If Not HiddenFieldPOID.Value = "3" Then
-                Dim PONUM As String = ""
+                Dim sSQL As String = ""
                 ' Braces are stripped, and an unparsable value falls back to the empty GUID. Only
                 ' a parsed GUID is placed into the query text.
                 sPOID = HiddenFieldPOID.Value.Replace("{", "").Replace("}", "").Trim()
@@ -156,11 +156,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 ' The SQL provider takes the GUID as a quoted braced string. The other provider
                 ' uses the {guid {...}} literal.
                 If UCase(Session("gs_DataProvider")) = "SQL" Then
-                    PONUM = "SELECT PONumber FROM PurchaseOrder WHERE POID = '{" + sPOID + "}';"
+                    sSQL = "SELECT PONumber FROM PurchaseOrder WHERE POID = '{" + sPOID + "}';"
                 Else
-                    PONUM = "SELECT PONumber FROM PurchaseOrder WHERE POID = {guid {" + sPOID + "}};"
+                    sSQL = "SELECT PONumber FROM PurchaseOrder WHERE POID = {guid {" + sPOID + "}};"
                 End If
-                TxtBxAjxListPON.Text = gf_ExecuteQueryScalar(PONUM, Session("cnGlobal")).ToString()
+                TxtBxAjxListPON.Text = gf_ExecuteQueryScalar(sSQL, Session("cnGlobal")).ToString()
                 Session("POID") = sPOID
                 HiddenFieldPOID.Value = "3"
                 TxtBxAjxPON_TextChanged(Nothing, Nothing)
