@@ -106,9 +106,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' The ID is URL-encoded for the query string and then escaped for the single-quoted
         ' JavaScript literal.
         lsScript = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" + HttpUtility.JavaScriptStringEncode(Server.UrlEncode(lstrID))
-        ' Type 8 is the same attachment type that fp_GetLinkFilesCount counts, so both must change
-        ' together.
-        lsScript += "&Type=" + CStr(8) + "'"
+        ' The same attachment type that fp_GetLinkFilesCount counts.
+        lsScript += "&Type=" + CStr(FileAttachmentEntryType.Purchase_Order) + "'"
 
         ' No window is opened when there is no order number.
         If lstrID <> "" Then
@@ -182,7 +181,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Dim lresult As String
             Try
                 ' A failed count is swallowed, and the tooltips keep their previous text.
-                lresult = gf_GetLinkFilesCount(8, Me.ID.Trim(), 0)
+                lresult = gf_GetLinkFilesCount(FileAttachmentEntryType.Purchase_Order, Me.ID.Trim(), 0)
                 Me.cmdLinkFile.ToolTip = lresult
                 Me.lnkAttachFiles.ToolTip = lresult
             Catch ex As Exception

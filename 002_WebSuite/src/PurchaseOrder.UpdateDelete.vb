@@ -275,7 +275,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
             Me.ViewState("PONumberDeletd") = ls_POid
 
-            Call gf_GetLinkFilesCount(8, ls_POid, lintcount)
+            Call gf_GetLinkFilesCount(FileAttachmentEntryType.Purchase_Order, ls_POid, lintcount)
             If lintcount > 0 Then
 
                 BQJavaScriptGlobalLib.Confirm("There are one or more files linked.\nThe links to the file(s) will be removed. ", "hid_f")
