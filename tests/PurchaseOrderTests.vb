@@ -151,7 +151,7 @@ Public Class PurchaseOrderTests
         If value IsNot Nothing Then Exec("INSERT INTO Settings (SettingID, UserID, SettingValue) VALUES (@p0, @p1, @p2)", key, user, value)
     End Sub
 
-    ' J1, J8: a new page offers the next free number after PO_LASTPONUM, today's date and Active; New clears an
+    ' A new page offers the next free number after PO_LASTPONUM, today's date and Active; New clears an
     ' entered form back to that.
     <Fact>
     Public Sub NewFormOffersTheNextFreeNumber()
@@ -169,7 +169,7 @@ Public Class PurchaseOrderTests
         Assert.Equal(prefix & "0043", Value(b, "TxtPONOAjx"))
     End Sub
 
-    ' J2: Save writes the header and the first line, its rate from the project's fee schedule for this vendor.
+    ' Save writes the header and the first line, its rate from the project's fee schedule for this vendor.
     <Fact>
     Public Sub SaveWritesThePOAndItsFirstLine()
         Dim d = Seed(), b = Open()
@@ -195,7 +195,7 @@ Public Class PurchaseOrderTests
         Assert.Equal(number, counter.Replace("{", "").Replace("}", ""))
     End Sub
 
-    ' J3, J13: lines added to an opened PO; without a fee-schedule row the rate is the activity's or expense's own.
+    ' Lines added to an opened PO; without a fee-schedule row the rate is the activity's or expense's own.
     <Fact>
     Public Sub AddedLinesTakeFeeScheduleElseDefaultRates()
         Dim d = Seed(), b = Open()
@@ -217,7 +217,7 @@ Public Class PurchaseOrderTests
         Assert.Contains("Total Amount: $247.00", b.Html)
     End Sub
 
-    ' J4, J5, J24: the pencil shows a line; Update writes the header and the line; back on the grid, Cancel leaves
+    ' The pencil shows a line; Update writes the header and the line; back on the grid, Cancel leaves
     ' the edit for an empty new line.
     <Fact>
     Public Sub LineIsShownUpdatedAndCancelled()
@@ -241,7 +241,7 @@ Public Class PurchaseOrderTests
         Assert.Equal("1", Value(b, "txtUnits"))
     End Sub
 
-    ' J6: the red icon asks first; Cancel keeps the line, OK deletes it with its receipts.
+    ' The red icon asks first; Cancel keeps the line, OK deletes it with its receipts.
     <Fact>
     Public Sub DeleteLineAsksThenRemovesItAndItsReceipts()
         Dim d = Seed(), b = Open()
@@ -262,7 +262,7 @@ Public Class PurchaseOrderTests
         Assert.DoesNotContain(d.OtherActivity, b.Html)
     End Sub
 
-    ' J7: Delete removes the PO with its lines and receipts, then shows another PO or a new form.
+    ' Delete removes the PO with its lines and receipts, then shows another PO or a new form.
     <Fact>
     Public Sub DeletePORemovesItsLinesAndReceipts()
         Dim d = Seed(), b = Open()
@@ -278,7 +278,7 @@ Public Class PurchaseOrderTests
         Assert.NotEqual(number, Value(b, "TxtBxAjxListPON"))
     End Sub
 
-    ' J9, J10: View Previous POs shows a stored PO; a number picked from the type-ahead, or typed, opens that PO.
+    ' View Previous POs shows a stored PO; a number picked from the type-ahead, or typed, opens that PO.
     <Fact>
     Public Sub ViewPreviousThenOpenAChosenPO()
         Dim d = Seed(), b = Open()
@@ -298,7 +298,7 @@ Public Class PurchaseOrderTests
         Assert.Equal("TYPED", Value(b, "TxtAjxVendor"))
     End Sub
 
-    ' J22: the previous-PO tab lists every PO, ten a page, sorts on a header, and a row's link opens that PO.
+    ' The previous-PO tab lists every PO, ten a page, sorts on a header, and a row's link opens that PO.
     <Fact>
     Public Sub PreviousPOTabPagesSortsAndOpens()
         Dim prefix = "ZZZ" & DateTime.UtcNow.Ticks & "-"
@@ -322,7 +322,7 @@ Public Class PurchaseOrderTests
         Assert.Contains("id=""pnlGridPreviousPOs"" style=""display:none;""", b.Html)
     End Sub
 
-    ' J23: the line grid shows ten lines a page with a pager, and a header click sorts, the next click reverses.
+    ' The line grid shows ten lines a page with a pager, and a header click sorts, the next click reverses.
     <Fact>
     Public Sub LineGridPagesAndSorts()
         Dim d = Seed(), b = Open()
@@ -345,7 +345,7 @@ Public Class PurchaseOrderTests
         Assert.Equal(first, second)
     End Sub
 
-    ' J11, J12: the line panel opens once vendor and ship-to are given; each ship-to kind fills the address from its
+    ' The line panel opens once vendor and ship-to are given; each ship-to kind fills the address from its
     ' record, a client limits the line projects to its own, and a custom address is saved as typed.
     <Fact>
     Public Sub ShipToKindsFillTheAddress()
@@ -375,7 +375,7 @@ Public Class PurchaseOrderTests
         Assert.Equal("Dock 4, Harbour Rd", po("ShipToAddress"))
     End Sub
 
-    ' J14: with Filters ticked the type-ahead lists hold only the user's saved IDs; unticked, all again.
+    ' With Filters ticked the type-ahead lists hold only the user's saved IDs; unticked, all again.
     <Fact>
     Public Sub FiltersLimitTheLists()
         Dim d = Seed(), other = Seed(), user = Unique("U")
@@ -395,7 +395,7 @@ Public Class PurchaseOrderTests
         Assert.Single(Rows(b, "ActivityExpenseTableAjx", other.Activity))
     End Sub
 
-    ' J25, J16: unticking Active and updating makes the PO inactive, which then cannot be submitted; a PO with
+    ' Unticking Active and updating makes the PO inactive, which then cannot be submitted; a PO with
     ' received items warns on the client first.
     <Fact>
     Public Sub InactivePOIsSavedAndNotSubmitted()
@@ -416,7 +416,7 @@ Public Class PurchaseOrderTests
         Assert.Equal("still active", Scalar("SELECT POMemo FROM PurchaseOrder WHERE PONumber = @p0", number))
     End Sub
 
-    ' J26: Return leaves the line view for the grid; Close then leaves the page.
+    ' Return leaves the line view for the grid; Close then leaves the page.
     <Fact>
     Public Sub ReturnThenClose()
         Dim d = Seed(), b = Open()
@@ -429,7 +429,7 @@ Public Class PurchaseOrderTests
         Assert.Contains("LogoutNavigator(false)", b.Html)
     End Sub
 
-    ' J2 checks: a required field left empty, a number already used, a date on or before the closing date.
+    ' Save checks: a required field left empty, a number already used, a date on or before the closing date.
     <Fact>
     Public Sub SaveRefusesMissingFieldsDuplicatesAndClosedDates()
         Dim d = Seed(), b = Open()
@@ -456,7 +456,7 @@ Public Class PurchaseOrderTests
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM PurchaseOrder WHERE VendorID = @p0", d.Vendor)))
     End Sub
 
-    ' J1 rights: with security on, a user without add, update and delete rights gets no Save and no Delete.
+    ' Rights: with security on, a user without add, update and delete rights gets no Save and no Delete.
     <Fact>
     Public Sub SecurityTakesAwayAddUpdateAndDelete()
         Dim d = Seed(), user = Unique("U"), number = Unique("S")
@@ -482,7 +482,7 @@ Public Class PurchaseOrderTests
         Assert.Contains("Delete disabled due to security reason", row)
     End Sub
 
-    ' J15-J21, J27: the jobs handed to other pages go to the URL the page builds, with this PO's values.
+    ' The jobs handed to other pages go to the URL the page builds, with this PO's values.
     <Fact>
     Public Sub HandOversGoToTheirPagesWithThisPO()
         Dim d = Seed(), b = Open()
