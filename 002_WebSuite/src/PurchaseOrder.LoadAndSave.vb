@@ -41,7 +41,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Dim ldt_PODate As Date
         'Re-Load Edit Status
         ls_SQL = String.Empty
-        Dim pOMemo As String = ""
+        Dim ls_POMemo As String = ""
         Try
             'Create a Select SQL
             If showSubmittedPO = True Then
@@ -82,11 +82,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                     ' ids.
                     cmbShipTo.SelectedIndex = lirs_FillPurchaseOrder("ShipToType")
                     txtShipAddress.Text = lirs_FillPurchaseOrder("ShipToAddress") & ""
-                    pOMemo = lirs_FillPurchaseOrder("POMemo") & ""
-                    If pOMemo <> "" Then
-                        pOMemo = mdlGProc.CRTF2Text(pOMemo)
+                    ls_POMemo = lirs_FillPurchaseOrder("POMemo") & ""
+                    If ls_POMemo <> "" Then
+                        ls_POMemo = mdlGProc.CRTF2Text(ls_POMemo)
                     End If
-                    TxtMemmo.Text = pOMemo
+                    TxtMemmo.Text = ls_POMemo
                     If Not IsDBNull(lirs_FillPurchaseOrder("PODate")) Then
                         ldt_PODate = lirs_FillPurchaseOrder("PODate")
                         ' This date is kept for the closing-date check on later saves while the
