@@ -106,9 +106,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' The ID is URL-encoded for the query string and then escaped for the single-quoted
         ' JavaScript literal.
         lsScript = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" + HttpUtility.JavaScriptStringEncode(Server.UrlEncode(lstrID))
-        ' Type 8 is the same attachment type that fp_GetLinkFilesCount counts, so both must change
-        ' together.
-        lsScript += "&Type=" + CStr(8) + "'"
+        ' The same attachment type that fp_GetLinkFilesCount counts.
+        lsScript += "&Type=" + CStr(FileAttachmentEntryType.Purchase_Order) + "'"
 
         ' No window is opened when there is no order number.
         If lstrID <> "" Then
@@ -125,7 +124,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ' When the link reads "Create New PO", the number comes from TxtBxAjxListPON, otherwise
         ' from TxtPONOAjx.
         Dim lstrID As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
-        Dim lStr As String = ""
         If (Me.TxtAjxVendor.Text.Trim()) <> "" Then
             Session("SubmitTowhome") = gf_ExecuteQueryScalar("SELECT SubmitTo FROM Employee WHERE EmployeeID = '" & Me.TxtAjxVendor.Text.Trim().Replace("'", "''") & "';", DirectCast(Session("cnGlobal"), OleDbConnection))
         End If
@@ -143,7 +141,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     End Sub
 
     Protected Sub cmdRI_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdRI.Click
-        Dim lStr As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
+        Dim lstrID As String = IIf(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text)
         Dim lblnAllowRecAgainstUnApprovedPO As Boolean
         lblnAllowRecAgainstUnApprovedPO = gf_GetSettings(DirectCast(Session("cnGlobal"), OleDbConnection), "FRMPURCHASEORDER_ALLOWRECEIVEUNAPPROVEDPO", "0", False, "")
         ' ApprovalStatus "2" is the value fp_BindSubmitImages labels Approved. The settings check
@@ -153,14 +151,14 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Exit Sub
         End If
 
-        If lStr <> "" Then
+        If lstrID <> "" Then
             ' The scalar from IsInActive is used directly as a Boolean.
-            If Not gf_ExecuteQueryScalar("Select IsInActive from PurchaseOrder where PONumber='" + lStr.Replace("'", "''") + "'", Session("cnGlobal")) Then
-                Session("PrevPONO_AfterRecieveItems") = lStr
+            If Not gf_ExecuteQueryScalar("Select IsInActive from PurchaseOrder where PONumber='" + lstrID.Replace("'", "''") + "'", Session("cnGlobal")) Then
+                Session("PrevPONO_AfterRecieveItems") = lstrID
                 Session("FROM_PO") = True
                 ' Response.Redirect ends the current response, so nothing after it runs on this
                 ' path.
-                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + Server.UrlEncode(lStr) + "&ParamchkShowAll=True")
+                Response.Redirect("../PurchaseOrder/RecieveItemsCreateVendorBill.aspx?ParamPONumber=" + Server.UrlEncode(lstrID) + "&ParamchkShowAll=True")
             Else
                 cmdRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"
                 LinkBtnRI.ToolTip = "Cannot receive items against inactive PurchaseOrders"
@@ -183,7 +181,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Dim lresult As String
             Try
                 ' A failed count is swallowed, and the tooltips keep their previous text.
-                lresult = gf_GetLinkFilesCount(8, Me.ID.Trim(), 0)
+                lresult = gf_GetLinkFilesCount(FileAttachmentEntryType.Purchase_Order, Me.ID.Trim(), 0)
                 Me.cmdLinkFile.ToolTip = lresult
                 Me.lnkAttachFiles.ToolTip = lresult
             Catch ex As Exception
@@ -351,8 +349,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' Any exception is swallowed and the function then returns Nothing.
     ''' </summary>
     Friend Function ff_AddCurlyBrackets(ByVal pLastPONum As String, Optional ByVal lbUpdate As Boolean = True)
-        Dim lrsJVLine As DataRow
-
         Try
 
             Dim lintI As Int16
@@ -361,7 +357,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             Dim lstrNewString As String
             Dim lstrLeft As String
             Dim lstrNoSpaces As String
-            Dim lstrError As String
 
             If Trim(pLastPONum) = "" Then
                 ff_AddCurlyBrackets = "{1000}"
@@ -445,11 +440,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
             pLastPONum = Trim(pLastPONum)
             ff_AddCurlyBrackets = pLastPONum
-            lstrError = String.Empty
 
         Catch ex As Exception
-        Finally
-            lrsJVLine = Nothing
         End Try
 
     End Function
@@ -535,8 +527,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' other value hides the image.
     ''' </summary>
     Private Sub fp_BindSubmitImages()
-        Dim lDataGridItem As DataGridItem = Nothing
-        Dim lstrStatusImage As String = ""
         Dim lintCtr As Integer
         Dim lImgSubmission As Image
         Dim lhshTooltip As Hashtable

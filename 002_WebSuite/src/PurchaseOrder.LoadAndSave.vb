@@ -23,7 +23,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Purpose : This sub fill the purchase order login data 
     '          from database to lable control 
     'Parameters: 
-    ' Input    : (Optional ) POID Purchase Order Id 
+    ' Input    : (Optional ) oPONumber Purchase Order Number 
     '            (Optional ) showSubmittedPO capture if the PO need to be open from 
     '                        1)Instant Notification mail
     '                        2)latest submitted res sidemenu
@@ -31,31 +31,24 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Tables   : PurchaseOrder 
     'Calls    : None
     '------------------------------------------------------------------------------
-    Public Sub fp_FillPurchaseOrder(Optional ByVal oPOID As String = "", Optional ByVal showSubmittedPO As Boolean = False)
+    Public Sub fp_FillPurchaseOrder(Optional ByVal oPONumber As String = "", Optional ByVal showSubmittedPO As Boolean = False)
         ' Clearing first means no field keeps a value from an order shown earlier when this order
         ' is not found or a field is skipped.
         Call fp_ClearPurchaseOrder()
         Dim lirs_FillPurchaseOrder As IDataReader = Nothing
         Dim ls_SQL As String = ""
-        Dim iPOID As String
-        Dim iShipToDisc As String
-        Dim iPaymentSource As String
         Dim ls_Temp As String
         Dim ldt_PODate As Date
         'Re-Load Edit Status
         ls_SQL = String.Empty
-        iPOID = String.Empty
-        iShipToDisc = String.Empty
-        iPaymentSource = String.Empty
-        Dim pOMemo As String = ""
+        Dim ls_POMemo As String = ""
         Try
             'Create a Select SQL
             If showSubmittedPO = True Then
-                ' In this mode oPOID carries a PO number, not an id. The id is looked up by number
-                ' and put in Session before the common load path runs.
-                Dim dtq As String = "SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPOID, "'", "''") & "';"
-                Dim dtq_exe As String = gf_ExecuteQueryScalar(dtq, Session("cnGlobal"))
-                Session("POID") = dtq_exe
+                ' In this mode the id is looked up by oPONumber and put in Session before the common
+                ' load path runs.
+                Dim ls_POID As String = gf_ExecuteQueryScalar("SELECT POID FROM PurchaseOrder WHERE PONumber = '" & Replace(oPONumber, "'", "''") & "';", Session("cnGlobal"))
+                Session("POID") = ls_POID
             End If
 
             ' The order is loaded only when this call returns a non-empty string. Otherwise the
@@ -89,11 +82,11 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                     ' ids.
                     cmbShipTo.SelectedIndex = lirs_FillPurchaseOrder("ShipToType")
                     txtShipAddress.Text = lirs_FillPurchaseOrder("ShipToAddress") & ""
-                    pOMemo = lirs_FillPurchaseOrder("POMemo") & ""
-                    If pOMemo <> "" Then
-                        pOMemo = mdlGProc.CRTF2Text(pOMemo)
+                    ls_POMemo = lirs_FillPurchaseOrder("POMemo") & ""
+                    If ls_POMemo <> "" Then
+                        ls_POMemo = mdlGProc.CRTF2Text(ls_POMemo)
                     End If
-                    TxtMemmo.Text = pOMemo
+                    TxtMemmo.Text = ls_POMemo
                     If Not IsDBNull(lirs_FillPurchaseOrder("PODate")) Then
                         ldt_PODate = lirs_FillPurchaseOrder("PODate")
                         ' This date is kept for the closing-date check on later saves while the
@@ -186,9 +179,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Finally
             Call gp_CloseReader(lirs_FillPurchaseOrder)
             ls_SQL = Nothing
-            iPOID = Nothing
-            iShipToDisc = Nothing
-            iPaymentSource = Nothing
         End Try
 
     End Sub
@@ -217,7 +207,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
     'Calls    : None
     '------------------------------------------------------------------------------
     Public Sub fp_FillPONoDD()
-        Dim ll_intStep As Boolean = True
         Dim ls_strSQL As String
         Dim ldt_Chks As DataTable = New DataTable
         Dim lobj_Adp As OleDbDataAdapter
@@ -275,10 +264,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
 
     Private Function FP_SavePOWithDetails() As Boolean
 
-        Dim ls_SQL As String = String.Empty
-
         Dim ldt_Chks As DataTable = New DataTable
-        Dim ldt_ChksforPD As DataTable = New DataTable
 
 
         Try
@@ -351,8 +337,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 Dim lobj_Adp As OleDbDataAdapter = New OleDbDataAdapter(ls_Select, Session("cnGlobal"))
 
                 Dim lobj_CmdBlr As OleDbCommandBuilder = New OleDbCommandBuilder(lobj_Adp)
-                Dim lw_guid As New Guid()
-                lw_guid = Guid.NewGuid
+                Dim lw_guid As Guid = Guid.NewGuid
                 lobj_Adp.Fill(ldt_Chks)
                 'Create New Row
                 Dim ldr_Row As DataRow
@@ -575,11 +560,9 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             Session("PODateYear") = cmbYear.SelectedValue
         End If
 
-        Dim ldt_PODate As Date
         ' Day, month and year all come from the Session values set above. A placeholder or blank
         ' in any one combo therefore replaces all three with today's date.
-        ldt_PODate = CDate(gf_ConvertDateToString(Session("PODateDay"), Session("PODateMonth"), Session("PODateYear")))
-        ff_PODate = ldt_PODate
+        ff_PODate = CDate(gf_ConvertDateToString(Session("PODateDay"), Session("PODateMonth"), Session("PODateYear")))
 
     End Function
 
