@@ -316,13 +316,13 @@ Partial Public Class Project_AllocateHrsUnits
       Exit Sub
     End If
 
-    ls_LineID = pLineID.ToString
+    ls_LineID = pLineID
 
     ' This counts other assignments for the same employee whose StartDate to EndDate range
     ' contains pStartDate. When a LineID is given, the row being edited is excluded so that it
     ' does not conflict with itself.
     ls_SQL = "SELECT COUNT(*) FROM EmployeeProjectData WHERE "
-    ls_SQL = ls_SQL & "(EmployeeID = '" & Replace(pEmployeeID.ToString, "'", "''") & "') "
+    ls_SQL = ls_SQL & "(EmployeeID = '" & Replace(pEmployeeID, "'", "''") & "') "
 
     If Session("gs_DataProvider") = "SQL" Then
       ls_SQL = ls_SQL & "AND ((StartDate <= '" & MakeUSDATE(pStartDate, False) & "') and (EndDate >= '" & MakeUSDATE(pStartDate, False) & "'))"

@@ -352,7 +352,7 @@ Namespace AllocateHrsUnits
 
             If pReportName = "AllocationCalendar" Then
                 la_Parameters(0) = "Calender_StartDate"
-                la_Values(0) = Chr(34) & txtPeriodIncluding.Text.ToString & Chr(34)
+                la_Values(0) = Chr(34) & txtPeriodIncluding.Text & Chr(34)
                 la_Parameters(1) = "MonthWeekSelector"
                 la_Values(1) = Chr(34) & ddInterval.SelectedValue.ToUpper & Chr(34)
                 If Me.DivCalendarView.Visible = True Then
@@ -380,7 +380,7 @@ Namespace AllocateHrsUnits
 
             If pReportName = "AllocationCalSummarized" Then
                 la_Parameters(0) = "Calender_StartDate"
-                la_Values(0) = Chr(34) & txtPeriodIncluding.Text.ToString & Chr(34)
+                la_Values(0) = Chr(34) & txtPeriodIncluding.Text & Chr(34)
                 la_Parameters(1) = "MonthWeekSelector"
                 la_Values(1) = Chr(34) & ddInterval.SelectedValue.ToUpper & Chr(34)
                 If Me.DivCalendarView.Visible = True Then
@@ -556,7 +556,7 @@ Namespace AllocateHrsUnits
             Else
                 If Obj_ProjCtrl2.StartDate <> "" AndAlso Obj_ProjCtrl2.StartDate <> "" Then
                     ' Conflicts are checked only after the insert, using the new record's LineID.
-                    fp_InformAboutConflicts(Obj_ProjCtrl2.StartDate, Obj_ProjCtrl2.EmployeeID, Obj_ProjCtrl2.LineID.ToString)
+                    fp_InformAboutConflicts(Obj_ProjCtrl2.StartDate, Obj_ProjCtrl2.EmployeeID, Obj_ProjCtrl2.LineID)
                 End If
 
                 Me.Page.ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")

@@ -147,9 +147,9 @@ Partial Public Class Project_AllocateHrsUnits
             fn_DelayValue = ln_DelayTxt - ln_DelayHdn
 
             If fn_DelayValue = 0 Then
-                fs_DelayChanged = False
+                fb_DelayChanged = False
             Else
-                fs_DelayChanged = True
+                fb_DelayChanged = True
             End If
         End If
         If hdnPercentComplete.Value <> txtPercentComplete.Text.Trim Then
@@ -200,11 +200,11 @@ Partial Public Class Project_AllocateHrsUnits
         Dim ls_PredecessorTaskEndDate As String
         Dim ls_NewStartDate As String
 
-        If fs_DelayChanged Then
+        If fb_DelayChanged Then
             If fn_DelayValue <> 0 Then
                 If ddPredecessorTask.SelectedValue <> "" Then
                     ls_PredecessorTaskEndDate = ff_getTaskEndDate(ddPredecessorTask.SelectedValue)
-                    If txtDelay.Text.ToString = "" Then
+                    If txtDelay.Text = "" Then
                         ln_Delay = 0
                     Else
                         ' The full delay in the text box is used here, not the difference worked
@@ -264,7 +264,7 @@ Partial Public Class Project_AllocateHrsUnits
                 End If
             End If
             ' Cleared so a second call in the same request does not shift the dates again.
-            fs_DelayChanged = False
+            fb_DelayChanged = False
         End If
     End Sub
 

@@ -25,7 +25,7 @@ Partial Class Project_AllocateHrsUnits
     ''' </summary>
     Dim fds_Allocation As New DataSet
     Dim fb_ChangePredecessorTask As Boolean = False
-    Dim fs_DelayChanged As Boolean = False
+    Dim fb_DelayChanged As Boolean = False
     Dim fn_DelayValue As Integer
     Dim fb_EndDateChanged As Boolean = False
     ''' <summary>
