@@ -37,12 +37,12 @@ Partial Public Class Project_AllocateHrsUnits
     Private Sub fp_AllocateHrsAndUnitsSecurity(ByVal UID As String)
         ' An upper bound of 10 gives eleven slots, one per permission listed in the supervisor
         ' branch.
-        Dim lia_Dim(10) As Byte
+        Dim lia_Permissions(10) As Byte
         Dim ls_Security As String
         ' Every slot starts at 1, so a permission missing from the settings string counts as
         ' allowed.
-        For Counter As Int16 = 0 To lia_Dim.Length - 1
-            lia_Dim(Counter) = "1"
+        For Counter As Int16 = 0 To lia_Permissions.Length - 1
+            lia_Permissions(Counter) = "1"
 
         Next
         ViewState.Item("AllowAddNew") = True
@@ -50,18 +50,18 @@ Partial Public Class Project_AllocateHrsUnits
         ' every permission.
         If Session.Item("gs_UserID").ToUpper = "SUPERVISOR" Then
 
-            lia_Dim(0) = 1 'Order
+            lia_Permissions(0) = 1 'Order
 
-            lia_Dim(1) = 1 'Add New
-            lia_Dim(2) = 1 'change
-            lia_Dim(3) = 1 'delete
-            lia_Dim(4) = 1 'print
-            lia_Dim(5) = 1 'view all proj
-            lia_Dim(6) = 1 'Access to Employee Ctrl
-            lia_Dim(7) = 1 'Allow Access to All Employees
-            lia_Dim(8) = 1 'Update % complete
-            lia_Dim(9) = 1 'Update Memo
-            lia_Dim(10) = 1 'Access To Notifications
+            lia_Permissions(1) = 1 'Add New
+            lia_Permissions(2) = 1 'change
+            lia_Permissions(3) = 1 'delete
+            lia_Permissions(4) = 1 'print
+            lia_Permissions(5) = 1 'view all proj
+            lia_Permissions(6) = 1 'Access to Employee Ctrl
+            lia_Permissions(7) = 1 'Allow Access to All Employees
+            lia_Permissions(8) = 1 'Update % complete
+            lia_Permissions(9) = 1 'Update Memo
+            lia_Permissions(10) = 1 'Access To Notifications
 
             Session.Item("Allocate_EmployeeControl") = True
             Session.Item("Allocate_AllowViewAllProjects") = True
@@ -91,12 +91,12 @@ Partial Public Class Project_AllocateHrsUnits
                     Try
                         ' Fields past slot 10 throw here and are swallowed, so extra fields are
                         ' ignored.
-                        lia_Dim(count) = "1"
+                        lia_Permissions(count) = "1"
                     Catch
 
                     End Try
                     Try
-                        lia_Dim(count) = ls_Security.Substring(Counter, 1)
+                        lia_Permissions(count) = ls_Security.Substring(Counter, 1)
                     Catch
 
                     End Try
@@ -112,14 +112,14 @@ Partial Public Class Project_AllocateHrsUnits
             If Session.Item("gb_SecurityOn") = True Then
                 ' Response.End stops the request, so nothing below runs for a user without view
                 ' permission.
-                If lia_Dim(0) = 0 Then
+                If lia_Permissions(0) = 0 Then
                     Response.Write(mdlGProc.gs_SecurityPermissionMessage) 'user has no permission to view this form
                     Response.End()
                 End If
 
                 ' Save is disabled along with New, and AllowAddNew records the refusal for later
                 ' postbacks.
-                If lia_Dim(1) = 0 Then '"Add new"
+                If lia_Permissions(1) = 0 Then '"Add new"
                     btnNew.Enabled = False
                     lnkNew.Enabled = False
                     btnSave.Enabled = False
@@ -127,53 +127,53 @@ Partial Public Class Project_AllocateHrsUnits
                     ViewState.Item("AllowAddNew") = False
                 End If
 
-                If lia_Dim(2) = 0 Then '"Change"    'To Enable FB_Double Click
+                If lia_Permissions(2) = 0 Then '"Change"    'To Enable FB_Double Click
                     cmdUpdate.Enabled = False
                     lnkUpdate.Enabled = False
                 End If
 
-                If lia_Dim(3) = 0 Then '"Delete"
+                If lia_Permissions(3) = 0 Then '"Delete"
                     cmddelete.Enabled = False
                     lnkDelete.Enabled = False
                 End If
 
-                If lia_Dim(4) = 0 Then '"Print"
+                If lia_Permissions(4) = 0 Then '"Print"
                     btnPrint.Enabled = False
                     lnkPrint.Enabled = False
                 End If
 
-                If lia_Dim(5) = 0 Then '"Access To View All Projects when a person has one project" 
+                If lia_Permissions(5) = 0 Then '"Access To View All Projects when a person has one project" 
                     Session.Item("Allocate_AllowViewAllProjects") = False
                 Else
                     Session.Item("Allocate_AllowViewAllProjects") = True
                 End If
 
-                If lia_Dim(6) = 0 Then '"Access To Employee Control" 
+                If lia_Permissions(6) = 0 Then '"Access To Employee Control" 
                     Session.Item("Allocate_EmployeeControl") = False
                 Else
                     Session.Item("Allocate_EmployeeControl") = True
                 End If
 
-                If lia_Dim(7) = 0 Then '""Access To Assign To All Employees"
+                If lia_Permissions(7) = 0 Then '""Access To Assign To All Employees"
                     ViewState.Item("Allocate_Allow_Access_To_ All_Emp") = False
                 Else
                     ViewState.Item("Allocate_Allow_Access_To_ All_Emp") = True
                 End If
 
-                If lia_Dim(8) = 0 Then '"Update % complete"
+                If lia_Permissions(8) = 0 Then '"Update % complete"
                     ViewState.Item("Allocate_Update_PercentComplete") = False
                 Else
                     ViewState.Item("Allocate_Update_PercentComplete") = True
                 End If
 
 
-                If lia_Dim(9) = 0 Then '"Update Memo"
+                If lia_Permissions(9) = 0 Then '"Update Memo"
                     ViewState.Item("Allocate_Update_Memo") = False
                 Else
                     ViewState.Item("Allocate_Update_Memo") = True
                 End If
 
-                If lia_Dim(10) = 0 Then '"Access To Notifications"
+                If lia_Permissions(10) = 0 Then '"Access To Notifications"
                     ViewState.Item("Allocate_Allow_Access_To_ Notifications") = False
                 Else
                     ViewState.Item("Allocate_Allow_Access_To_ Notifications") = True
@@ -193,8 +193,8 @@ Partial Public Class Project_AllocateHrsUnits
     ''' </summary>
     Private Function fp_GetEmpVenWithGroups() As DataTable
         Dim lo_dt As DataTable
-        Dim empID As String
-        empID = ""
+        Dim ls_SqlStmt As String
+        ls_SqlStmt = ""
         Dim lb_ProjectControlON As Boolean
         Dim RecCount As String = "0"
 
@@ -217,52 +217,52 @@ Partial Public Class Project_AllocateHrsUnits
             ' and conditional syntax.
             Select Case UCase(Session("gs_DataProvider"))
                 Case "JET"
-                    empID = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active' ))"
+                    ls_SqlStmt = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active' ))"
                     ' Any RecCount other than "0" limits employees to type-1 ProjectControl
                     ' entries for the project. Groups after the UNION are never limited this way.
                     If RecCount <> "0" Then
-                        empID += " AND EmployeeID IN("
-                        empID = empID & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
-                        empID += ") "
+                        ls_SqlStmt += " AND EmployeeID IN("
+                        ls_SqlStmt = ls_SqlStmt & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
+                        ls_SqlStmt += ") "
                     End If
 
                     ' UNION also drops duplicate rows.
-                    empID += "  UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup    "
+                    ls_SqlStmt += "  UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup    "
                 Case "SQL"
-                    empID = "SELECT EmployeeID + ' |. ' + ISNULL(EmpFName,'') + ' ' + ISNULL(EmpLName,'') + ' |. ' + (CASE WHEN (Employee.IsSub=-1) THEN 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active' ))"
+                    ls_SqlStmt = "SELECT EmployeeID + ' |. ' + ISNULL(EmpFName,'') + ' ' + ISNULL(EmpLName,'') + ' |. ' + (CASE WHEN (Employee.IsSub=-1) THEN 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active' ))"
                     If RecCount <> "0" Then
-                        empID += " AND EmployeeID IN("
-                        empID = empID & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
-                        empID += ") "
+                        ls_SqlStmt += " AND EmployeeID IN("
+                        ls_SqlStmt = ls_SqlStmt & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
+                        ls_SqlStmt += ") "
                     End If
 
-                    empID += "  UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup    "
+                    ls_SqlStmt += "  UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup    "
             End Select
 
         ElseIf chk_Vendor.Checked = "False" Then
             Select Case UCase(Session("gs_DataProvider"))
                 Case "JET"
-                    empID = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active' AND IsSub <> -1)) "
+                    ls_SqlStmt = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active' AND IsSub <> -1)) "
                     If RecCount <> "0" Then
-                        empID += " AND EmployeeID IN("
-                        empID = empID & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
-                        empID += ") "
+                        ls_SqlStmt += " AND EmployeeID IN("
+                        ls_SqlStmt = ls_SqlStmt & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
+                        ls_SqlStmt += ") "
                     End If
-                    empID += " UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup WHERE IsVendorGroup <> -1   "
+                    ls_SqlStmt += " UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup WHERE IsVendorGroup <> -1   "
 
                 Case "SQL"
-                    empID = "SELECT EmployeeID + ' |. ' + ISNULL(EmpFName,'') + ' ' + ISNULL(EmpLName,'')  + ' |. ' + (CASE WHEN (Employee.IsSub=-1) THEN 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active' AND IsSub <> -1)) "
+                    ls_SqlStmt = "SELECT EmployeeID + ' |. ' + ISNULL(EmpFName,'') + ' ' + ISNULL(EmpLName,'')  + ' |. ' + (CASE WHEN (Employee.IsSub=-1) THEN 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active' AND IsSub <> -1)) "
                     If RecCount <> "0" Then
-                        empID += " AND EmployeeID IN("
-                        empID = empID & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
-                        empID += ") "
+                        ls_SqlStmt += " AND EmployeeID IN("
+                        ls_SqlStmt = ls_SqlStmt & " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" & txtProject.Text.Trim.Replace("'", "''") & "'"
+                        ls_SqlStmt += ") "
                     End If
 
-                    empID += " UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup WHERE IsVendorGroup <> -1   "
+                    ls_SqlStmt += " UNION SELECT   EGID + ' |. ' + EGName  + ' |. ' + 'IsGroup' AS ID FROM EmployeeGroup WHERE IsVendorGroup <> -1   "
             End Select
         End If
 
-        lo_dt = gf_GetDataTable(Session.Item("cnGlobal"), empID, 0, 10, Session.Item("MaximumRecords"), True)
+        lo_dt = gf_GetDataTable(Session.Item("cnGlobal"), ls_SqlStmt, 0, 10, Session.Item("MaximumRecords"), True)
         Return lo_dt
     End Function
 
@@ -281,17 +281,16 @@ Partial Public Class Project_AllocateHrsUnits
     ''' arguments are only used on the NOTIFICATIONS path.
     ''' </summary>
     Private Sub fp_SendNotificationsAndEmails(ByVal pType As String, Optional ByVal pLineID As String = "", Optional ByVal StartDate As String = "", Optional ByVal EndDate As String = "", Optional ByVal IsExpense As Int16 = 0, Optional ByVal ID As String = "", Optional ByVal Units As Double = 0.0, Optional ByVal ProjectID As String = "")
-        Dim ls_SmtpServer As String
+        Dim ls_EmailFrom As String
         Dim ls_SqlStmt As String
         Dim lo_dt As DataTable
 
         Dim lo_dt2 As DataTable
         Dim li_Count As Integer
         Dim ls_ToAddress As String
-        Dim lo_From2
         Dim ls_UnitOrHrs As String
 
-        ls_SmtpServer = mdlGProc.gf_GetSettings(Session("cnGlobal"), "smtpOutGoingEmailAdd", "", False, "")
+        ls_EmailFrom = mdlGProc.gf_GetSettings(Session("cnGlobal"), "smtpOutGoingEmailAdd", "", False, "")
 
         Select Case pType
 
@@ -299,8 +298,6 @@ Partial Public Class Project_AllocateHrsUnits
                 ' This is a per-user setting keyed by the upper-cased user ID. Its default "0"
                 ' means no allocation notices are sent.
                 If mdlGProc.gf_GetSettings(Session("cnGlobal"), Session("gs_UserID").Trim.ToUpper & "_NOTIFY_ALLOCATE_VIA_EMAIL", "0", False, "") Then
-                    ls_UnitOrHrs = ""
-
                     ' "Hours" when an activity is entered, "Units" otherwise.
                     ls_UnitOrHrs = IIf(txtActivity.Text <> "", "Hours", "Units")
 
@@ -317,7 +314,7 @@ Partial Public Class Project_AllocateHrsUnits
                                 ' A member without an e-mail address gets no mail but can still
                                 ' get the in-app message below.
                                 If ls_ToAddress <> "" Then
-                                    lo_From2 = gf_SendEmail(ls_ToAddress, "", "", ls_SmtpServer, Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you", Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you")
+                                    gf_SendEmail(ls_ToAddress, "", "", ls_EmailFrom, Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you", Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you")
                                 End If
 
 
@@ -332,7 +329,7 @@ Partial Public Class Project_AllocateHrsUnits
 
                         ls_ToAddress = gf_ExecuteQueryScalar("SELECT EmpEmail FROM Employee WHERE EmployeeID = '" & txtEmployee.Text.Trim.Replace("'", "''") & "';", Session.Item("cnGlobal"))
 
-                        lo_From2 = gf_SendEmail(ls_ToAddress, "", "", ls_SmtpServer, Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you", Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you")
+                        gf_SendEmail(ls_ToAddress, "", "", ls_EmailFrom, Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you", Session.Item("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you")
 
                         If mdlGProc.gf_GetSettings(Session("cnGlobal"), Session("gs_UserID").ToString.ToUpper.Trim & "_SEND_BQMESSAGES_FOR_NOTIFICATIONS", "0", False, "") <> "1" Then
                             mdlGProc.gf_SendMessage(Session("gs_UserID") & " has allocated " & ls_UnitOrHrs & " to you", txtEmployee.Text.Trim, Session("gs_UserID"))
@@ -346,7 +343,7 @@ Partial Public Class Project_AllocateHrsUnits
                 ls_SqlStmt = "SELECT EmployeeID,IsGroup,NotificationMethod,NotifyUpon FROM NotificationMembers "
                 ' EntryType 0 with NotifyUpon 1 selects the members linked to this line who are
                 ' notified on allocation.
-                ls_SqlStmt = ls_SqlStmt & "WHERE (EntryType = " & 0 & ") "
+                ls_SqlStmt = ls_SqlStmt & "WHERE (EntryType = " & CInt(NotificationType.Allocation) & ") "
                 ls_SqlStmt = ls_SqlStmt & "AND (LinkedRecordID = '" & pLineID.Replace("'", "''") & "') "
                 ls_SqlStmt = ls_SqlStmt & " AND (NotifyUpon=1"
 
@@ -361,7 +358,7 @@ Partial Public Class Project_AllocateHrsUnits
 
                 ' fp_Send is called only when at least one member matched.
                 If lo_dt2.Rows.Count > 0 Then
-                    fp_Send(ls_SmtpServer, lo_dt2, StartDate, EndDate, IsExpense, ID, Units, ProjectID)
+                    fp_Send(ls_EmailFrom, lo_dt2, StartDate, EndDate, IsExpense, ID, Units, ProjectID)
                 End If
 
         End Select
