@@ -22,14 +22,13 @@ Partial Public Class Project_AllocateHrsUnits
 
         Dim ls_Interval As String
         Dim ls_PeriodIncluding As String = txtPeriodIncluding.Text.Trim
-        Dim ls_UserSelectDateQueryString As String
         Dim ldt_FromDate As DateTime
         Dim ldt_toDate As DateTime
         Dim ls_SqlString As String
 
         If ls_PeriodIncluding <> "" Then
             If IsDate(ls_PeriodIncluding) Then
-                ls_UserSelectDateQueryString = fp_GetDateFilter(CDate(ls_PeriodIncluding), ldt_FromDate, ldt_toDate, True)
+                fp_GetDateFilter(CDate(ls_PeriodIncluding), ldt_FromDate, ldt_toDate, True)
             End If
         End If
         ' A period text that is empty or not a date was replaced by today above, as on the first
@@ -42,32 +41,32 @@ Partial Public Class Project_AllocateHrsUnits
         Dim la_FromDateString(fi_NumberofIntervals) As String
         fp_FillDateRangeArrays(la_FromDateString, la_ToDateString, ldt_FromDate, ls_Interval, True)
 
-        Dim ls_unitDecimalPlaces As String
+        Dim ls_WeekColumns As String
 
         Dim Weekselect As String = ""
-        ls_unitDecimalPlaces = ""
+        ls_WeekColumns = ""
         ' Builds two lists over the interval columns. With 3 intervals: Weekselect = "WEEK1 +
-        ' WEEK2 + WEEK3" (total scheduled units), ls_unitDecimalPlaces = "WEEK1, WEEK2, WEEK3"
+        ' WEEK2 + WEEK3" (total scheduled units), ls_WeekColumns = "WEEK1, WEEK2, WEEK3"
         ' (one column each). At least one interval is needed, or both stay empty and the SELECT
         ' text has nothing before AS.
         For i As Integer = 1 To fi_NumberofIntervals
             If i = 1 Then
                 Weekselect = "WEEK" & i
-                ls_unitDecimalPlaces = "WEEK" & i
+                ls_WeekColumns = "WEEK" & i
             Else
                 Weekselect += " + WEEK" & i
-                ls_unitDecimalPlaces += ", WEEK" & i
+                ls_WeekColumns += ", WEEK" & i
             End If
         Next
         'Create the Select Statement to fill the Table
         '********************** PARENT QUERY **********************
-        If Session("gs_DataProvider").ToUpper.ToUpper = "SQL" Then
+        If Session("gs_DataProvider").ToUpper = "SQL" Then
             ls_SqlString = "SELECT EmpData.EmployeeID AS ID,(CASE WHEN EmpTitle IS NULL THEN EmpData.EmployeeID ELSE EmpTitle END) AS EmpTitle,  "
             ls_SqlString += "ISNULL(EmpFName+' ' +EmpLName,EmpData.EmployeeID) AS EmpName,"
             ls_SqlString += "StandardHours,[Actual Hours], "
             ls_SqlString += "IsItemGroup, IsEmployeeGroup, "
             ls_SqlString += Weekselect & " AS SchHours, "
-            ls_SqlString += ls_unitDecimalPlaces & " FROM "
+            ls_SqlString += ls_WeekColumns & " FROM "
             '********************** CHILD QUERY **********************
             ls_SqlString += "(Select EmployeeProjectData.EmployeeID,MAX(ISnull(actHrs,0)) AS [Actual Hours], "
             ls_SqlString += "MIN(EmployeeProjectData.IsItemGroup) as IsItemGroup, MIN(EmployeeProjectData.IsEmployeeGroup) as IsEmployeeGroup, "
@@ -118,7 +117,7 @@ Partial Public Class Project_AllocateHrsUnits
             ls_SqlString += "IIF(ISNULL(EmpFName),EmpData.EmployeeID,EmpFName+' ' +EmpLName) AS EmpName,StandardHours,[Actual Hours], "
             ls_SqlString += "IsItemGroup, IsEmployeeGroup, "
             ls_SqlString += Weekselect & " AS SchHours, "
-            ls_SqlString += ls_unitDecimalPlaces & " FROM "
+            ls_SqlString += ls_WeekColumns & " FROM "
             '********************** CHILD QUERY **********************
             ls_SqlString += "(Select EmployeeProjectData.EmployeeID,MAX(IIF(ISNULL(actHrs),0,actHrs)) AS [Actual Hours],"
             ls_SqlString += "MIN(EmployeeProjectData.IsItemGroup) as IsItemGroup, MIN(EmployeeProjectData.IsEmployeeGroup) as IsEmployeeGroup, "
@@ -154,11 +153,11 @@ Partial Public Class Project_AllocateHrsUnits
         End If
 
         fdt_ParentTable = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), ls_SqlString)
-        If Session("gs_DataProvider").ToUpper.ToUpper = "SQL" Then
+        If Session("gs_DataProvider").ToUpper = "SQL" Then
             ls_SqlString = "SELECT AD.* FROM (("
             ls_SqlString += "SELECT ProjectID AS Name,EmployeeID AS EID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours], "
             ls_SqlString += Weekselect & " AS SchHours, "
-            ls_SqlString += ls_unitDecimalPlaces & " FROM "
+            ls_SqlString += ls_WeekColumns & " FROM "
             '********************** CHILD QUERY **********************
             ls_SqlString += " (Select EmployeeProjectData.ProjectID,EmployeeProjectData.EmployeeID,EmployeeProjectData.ID , MAX(ISNULL(actHrs,0)) AS [Actual Hours], "
 
@@ -212,7 +211,7 @@ Partial Public Class Project_AllocateHrsUnits
             ls_SqlString = "SELECT AD.* FROM (("
             ls_SqlString += "SELECT ProjectID AS Name,EmployeeID AS EID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours], "
             ls_SqlString += Weekselect & " AS SchHours, "
-            ls_SqlString += ls_unitDecimalPlaces & " FROM "
+            ls_SqlString += ls_WeekColumns & " FROM "
 
             '********************** CHILD QUERY **********************
             ls_SqlString += " (Select EmployeeProjectData.ProjectID,EmployeeProjectData.EmployeeID,EmployeeProjectData.ID ,MAX(IIF(ISNULL(actHrs),0,actHrs)) AS [Actual Hours],"

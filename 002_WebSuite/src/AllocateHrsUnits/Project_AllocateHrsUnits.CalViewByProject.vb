@@ -9,11 +9,10 @@ Partial Public Class Project_AllocateHrsUnits
 
   Private Sub fp_fillCalViewByProject() ' picks up the date from the calendar
     Dim ls_Hours As String
-    Dim ls_Isoracle As String
     Dim ls_ActualHoursSQL As String
     Dim ls_ScheduleHrs As String
     Dim ldt_FromPeriod As DateTime
-    Dim ls_ToPeriod As String
+    Dim ls_PeriodIncluding As String
     Dim ldt_ToPeriod As DateTime
     Dim ls_Interval As String
     Dim la_DatesFrom() As String
@@ -27,9 +26,9 @@ Partial Public Class Project_AllocateHrsUnits
     'Set the filter dates based on the period entered
     ' A period that is empty or not a date becomes today, as on the first load.
     If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
-    ls_ToPeriod = txtPeriodIncluding.Text.Trim
-    If ls_ToPeriod <> "" AndAlso IsDate(ls_ToPeriod) Then
-      ls_Isoracle = fp_GetDateFilter(ls_ToPeriod, ldt_FromPeriod, ldt_ToPeriod)
+    ls_PeriodIncluding = txtPeriodIncluding.Text.Trim
+    If ls_PeriodIncluding <> "" AndAlso IsDate(ls_PeriodIncluding) Then
+      fp_GetDateFilter(ls_PeriodIncluding, ldt_FromPeriod, ldt_ToPeriod)
     End If
 
     ' The start of the period, held in US format for saving. It is derived from ldt_FromPeriod
@@ -263,7 +262,7 @@ Partial Public Class Project_AllocateHrsUnits
   End Sub
   Private Sub fp_NextSevenWeeks()
     Dim ldt_PeriodIncluding As DateTime
-    Dim ls_NewStartDate As DateTime
+    Dim ldt_NewStartDate As DateTime
     Dim ls_StartDate As String
 
     ' A period that is empty or not a date becomes today, as on the first load.
@@ -272,8 +271,8 @@ Partial Public Class Project_AllocateHrsUnits
     ls_StartDate = gf_ConvertDateToString(CStr(ldt_PeriodIncluding.Day), CStr(ldt_PeriodIncluding.Month), CStr(ldt_PeriodIncluding.Year))
     ' 49 days is seven weeks, and the shift is the same in Month mode. The date goes through
     ' gf_ConvertDateToString and DateValue, so any time part is dropped.
-    ls_NewStartDate = DateAdd(DateInterval.Day, 49, DateValue(ls_StartDate))
-    txtPeriodIncluding.Text = ls_NewStartDate
+    ldt_NewStartDate = DateAdd(DateInterval.Day, 49, DateValue(ls_StartDate))
+    txtPeriodIncluding.Text = ldt_NewStartDate
     ' The settings are saved before refilling so that the new period persists for the user.
     fp_SaveCalViewUserSettings()
     fp_fillCalView()
@@ -283,14 +282,14 @@ Partial Public Class Project_AllocateHrsUnits
   ''' </summary>
   Private Sub fp_PreviousSevenWeeks()
     Dim ldt_PeriodIncluding As DateTime
-    Dim ls_NewStartDate As DateTime
+    Dim ldt_NewStartDate As DateTime
     Dim ls_StartDate As String
 
     If Not IsDate(txtPeriodIncluding.Text.Trim) Then txtPeriodIncluding.Text = Now.Date
     ldt_PeriodIncluding = txtPeriodIncluding.Text
     ls_StartDate = gf_ConvertDateToString(CStr(ldt_PeriodIncluding.Day), CStr(ldt_PeriodIncluding.Month), CStr(ldt_PeriodIncluding.Year))
-    ls_NewStartDate = DateAdd(DateInterval.Day, -49, DateValue(ls_StartDate))
-    txtPeriodIncluding.Text = ls_NewStartDate
+    ldt_NewStartDate = DateAdd(DateInterval.Day, -49, DateValue(ls_StartDate))
+    txtPeriodIncluding.Text = ldt_NewStartDate
     fp_SaveCalViewUserSettings()
     fp_fillCalView()
 
@@ -398,7 +397,7 @@ Partial Public Class Project_AllocateHrsUnits
           Optional ByVal pMakeUSDATE As Boolean = True) As String
     Dim lsFirstDay As String
     Dim lsLastDay As String
-    Dim lsDaysToSubtract As Short
+    Dim liDaysToSubtract As Short
 
     lsFirstDay = "01/01/1900"
     lsLastDay = "01/01/2099"
@@ -422,12 +421,12 @@ Partial Public Class Project_AllocateHrsUnits
       ' Weekday with vbSunday counts 1 for Sunday up to 7 for Saturday, the same numbering
       ' fs_FirstDay uses. Example: a Wednesday (4) with a Monday start (2) goes back 2 days.
       If Weekday(CDate(lsFirstDay), vbSunday) <> CInt(fs_FirstDay) Then
-        lsDaysToSubtract = -1 * (Weekday(CDate(lsFirstDay), vbSunday) - CInt(fs_FirstDay))
+        liDaysToSubtract = -1 * (Weekday(CDate(lsFirstDay), vbSunday) - CInt(fs_FirstDay))
         ' If the week start falls later in the week than pDate, adding the difference moves
         ' forward, so a further 7 days are taken off. Example: with Monday as start (2) and a
         ' Sunday date (1), it moves +1 day and then -7, which gives the Monday 6 days earlier.
-        lsFirstDay = DateAdd(DateInterval.Day, lsDaysToSubtract, CDate(lsFirstDay))
-        If lsDaysToSubtract > 0 Then
+        lsFirstDay = DateAdd(DateInterval.Day, liDaysToSubtract, CDate(lsFirstDay))
+        If liDaysToSubtract > 0 Then
           lsFirstDay = DateAdd(DateInterval.Day, -7, CDate(lsFirstDay))
         End If
       End If
