@@ -25,7 +25,7 @@ Namespace AllocateHrsUnits
         Private Sub fp_ChangePredecessorTask()
             Dim dt As DataTable
             Dim ls_ID As String
-            Dim ls_EstConnectionID As String
+            Dim ls_DependentList As String
             Dim ls_SQLStmt As String
             Dim ls_EndDate As String
             Dim la_IDs() As String
@@ -56,8 +56,8 @@ Namespace AllocateHrsUnits
                 ' The list comes back level by level: direct dependents first, then their
                 ' dependents. Updating in that order means the predecessor end date read below has
                 ' already been moved when a later level is handled.
-                fp_GetTaskIDsRecursively(ls_ID, ls_EstConnectionID)
-                la_IDs = ls_EstConnectionID.Split(",")
+                fp_GetTaskIDsRecursively(ls_ID, ls_DependentList)
+                la_IDs = ls_DependentList.Split(",")
 
                 For li_Cnt = 0 To la_IDs.Length - 1
                     ls_SQLStmt = "SELECT p.EndDate FROM EmployeeProjectData c INNER JOIN EmployeeProjectData p "
@@ -415,7 +415,6 @@ Namespace AllocateHrsUnits
                 ls_Report = Session("ReportsPath") & "\" & ls_Report
                 Dim ls_rptName As String = System.IO.Path.GetFileNameWithoutExtension(ls_Report)
                 Dim ls_RptWinName As String
-                ls_RptWinName = ""
                 ls_RptWinName = ls_rptName
                 'replace special characters in report name with nothing
                 ls_RptWinName = Replace(ls_RptWinName, " ", "")

@@ -257,9 +257,9 @@ Partial Public Class Project_AllocateHrsUnits
 
         ' Identify the selected row and get values
         Dim Ldate As Date
-        Dim ltempDate As Date
+        Dim lEndDate As Date
         Dim NumNotifications As Integer
-        Dim newDate As String
+        Dim lLineID As String
         ' for Allocate Units,hours security
         Dim chkExpense As CheckBox
 
@@ -283,17 +283,17 @@ Partial Public Class Project_AllocateHrsUnits
         End If
         If Not IsDBNull(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text) AndAlso _
            gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text.Trim <> "&nbsp;" Then
-            ltempDate = CDate(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text)
-            txtEndDate.Text = ltempDate
+            lEndDate = CDate(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("End Date")).Text)
+            txtEndDate.Text = lEndDate
         Else
             txtEndDate.Text = ""
         End If
-        ' When the End Date cell is blank, ltempDate keeps Date's default value and that is what
+        ' When the End Date cell is blank, lEndDate keeps Date's default value and that is what
         ' is stored here.
-        hdnEndDate.Value = ltempDate
-        If Ldate <> Nothing And ltempDate <> Nothing Then
+        hdnEndDate.Value = lEndDate
+        If Ldate <> Nothing And lEndDate <> Nothing Then
             ' Duration counts both end days. Example: 1 Mar to 3 Mar gives 3.
-            Me.ViewState("Duration") = DateDiff(DateInterval.Day, Ldate, ltempDate) + 1
+            Me.ViewState("Duration") = DateDiff(DateInterval.Day, Ldate, lEndDate) + 1
         Else
             Me.ViewState("Duration") = Nothing
         End If
@@ -339,10 +339,10 @@ Partial Public Class Project_AllocateHrsUnits
         If Not IsDBNull(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Predecessor Task")).Text) AndAlso _
            gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Predecessor Task")).Text.Trim <> "&nbsp;" Then
             If Not ddPredecessorTask.DataSource Is Nothing Then
-                Dim tempcombo As ListItem = ddPredecessorTask.Items.FindByValue(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Predecessor Task")).Text)
+                Dim lPredecessorItem As ListItem = ddPredecessorTask.Items.FindByValue(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Predecessor Task")).Text)
                 ' A stored predecessor that is no longer in the list falls back to the first item
                 ' instead of throwing.
-                If tempcombo Is Nothing Then
+                If lPredecessorItem Is Nothing Then
                     ddPredecessorTask.SelectedIndex = 0
                 Else
                     ddPredecessorTask.SelectedValue = gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Predecessor Task")).Text
@@ -390,15 +390,15 @@ Partial Public Class Project_AllocateHrsUnits
         fp_AllocateHrsAndUnitsSecurity(Session("gs_UserID"))
 
         'No of Notifications
-        newDate = lineid.Value
+        lLineID = lineid.Value
         ' The line ID is wrapped as a GUID literal in the form the data provider expects before
         ' counting notifications.
         If Session("gs_DataProvider").ToString.Trim.ToUpper = "JET" Then
-            newDate = "{guid {" & newDate & "}}"
+            lLineID = "{guid {" & lLineID & "}}"
         Else
-            newDate = "{" & newDate & "}"
+            lLineID = "{" & lLineID & "}"
         End If
-        NumNotifications = gf_GetNotificationsCount(newDate, NotificationType.Allocation, "")
+        NumNotifications = gf_GetNotificationsCount(lLineID, NotificationType.Allocation, "")
         If NumNotifications > 0 Then
             ImgNotifications.ToolTip = "This Allocation has " & NumNotifications & " Notification(s)"
         Else
