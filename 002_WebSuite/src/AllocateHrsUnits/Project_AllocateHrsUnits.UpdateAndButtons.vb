@@ -193,42 +193,40 @@ Partial Public Class Project_AllocateHrsUnits
 
 
 
-        ' Builds two recipient lists. ls_To2 holds rows with NotifyUpon 1 and gets the "updated"
-        ' text in OutBody. ls_To holds rows with NotifyUpon 2 and gets the "completed" text in
-        ' OutHead. Any other NotifyUpon value gets nothing.
-        Dim ls_SQL, OutHead, OutBody, ls_SQL2, ls_From As String
-        Dim ls_To, ls_To2, ls_EmailSub, ls_EmailBody As String
-        Dim enumerator As IEnumerator
+        ' Builds two recipient lists. ls_ToUpdated holds rows with NotifyUpon 1 and gets the
+        ' "updated" text in OutUpdated. ls_ToCompleted holds rows with NotifyUpon 2 and gets the
+        ' "completed" text in OutCompleted. Any other NotifyUpon value gets nothing.
+        Dim OutCompleted, OutUpdated, ls_From As String
+        Dim ls_ToCompleted, ls_ToUpdated, ls_EmailBody As String
         Dim index As Integer
-        Dim dsEmail, dsTemp As DataTable
+        Dim dsTemp As DataTable
         Dim drTemp As DataRow
         Dim ls_Mail As String = ""
         ' The sender is the logged-in user's Employee address, with pls_EmailFrom as the fallback.
         ' Single quotes are doubled so the ID stays inside the SQL literal.
         ls_From = gf_ExecuteQueryScalar("SELECT EmpEmail FROM Employee WHERE EmployeeID = '" & Replace(CStr(System.Web.HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", System.Web.HttpContext.Current.Session("cnGlobal"))
         If ls_From = "" AndAlso ls_From = "" Then
-            Dim ls_Temp As String = String.Empty
             ls_From = pls_EmailFrom
         End If
 
-        OutBody &= "Below Task has been updated" & ControlChars.CrLf
-        OutBody &= " Start Date: " & pStartDate & ControlChars.CrLf
-        OutBody &= " End Date: " & pEndDate & ControlChars.CrLf
-        OutBody &= " Hours: " & pUnits & ControlChars.CrLf
-        OutBody += " " & Session("gs_Project_CusLabels_0") & ": " & pProjectID & ControlChars.CrLf
-        OutBody += " " & If(pIsExpense = "0", Session("Activity_CustomLabel"), Session("EC_CustomLabel")) & ": " & pID & ControlChars.CrLf
-        OutBody &= "*******************************************************" & ControlChars.CrLf & ControlChars.CrLf
+        OutUpdated &= "Below Task has been updated" & ControlChars.CrLf
+        OutUpdated &= " Start Date: " & pStartDate & ControlChars.CrLf
+        OutUpdated &= " End Date: " & pEndDate & ControlChars.CrLf
+        OutUpdated &= " Hours: " & pUnits & ControlChars.CrLf
+        OutUpdated += " " & Session("gs_Project_CusLabels_0") & ": " & pProjectID & ControlChars.CrLf
+        OutUpdated += " " & If(pIsExpense = "0", Session("Activity_CustomLabel"), Session("EC_CustomLabel")) & ": " & pID & ControlChars.CrLf
+        OutUpdated &= "*******************************************************" & ControlChars.CrLf & ControlChars.CrLf
 
-        OutHead &= "Below Task has been completed" & ControlChars.CrLf
-        OutHead &= " Start Date: " & pStartDate & ControlChars.CrLf
-        OutHead &= " End Date: " & pEndDate & ControlChars.CrLf
-        OutHead &= " Hours: " & pUnits & ControlChars.CrLf
-        OutHead += " " & Session("gs_Project_CusLabels_0") & ": " & pProjectID & ControlChars.CrLf
-        OutHead += " " & If(pIsExpense = "0", Session("Activity_CustomLabel"), Session("EC_CustomLabel")) & ": " & pID & ControlChars.CrLf
-        OutHead &= "*******************************************************" & ControlChars.CrLf & ControlChars.CrLf
+        OutCompleted &= "Below Task has been completed" & ControlChars.CrLf
+        OutCompleted &= " Start Date: " & pStartDate & ControlChars.CrLf
+        OutCompleted &= " End Date: " & pEndDate & ControlChars.CrLf
+        OutCompleted &= " Hours: " & pUnits & ControlChars.CrLf
+        OutCompleted += " " & Session("gs_Project_CusLabels_0") & ": " & pProjectID & ControlChars.CrLf
+        OutCompleted += " " & If(pIsExpense = "0", Session("Activity_CustomLabel"), Session("EC_CustomLabel")) & ": " & pID & ControlChars.CrLf
+        OutCompleted &= "*******************************************************" & ControlChars.CrLf & ControlChars.CrLf
 
-        ls_To = ""
-        ls_To2 = ""
+        ls_ToCompleted = ""
+        ls_ToUpdated = ""
 
 
         For index = 0 To pdtEmployee.Rows.Count - 1
@@ -238,30 +236,30 @@ Partial Public Class Project_AllocateHrsUnits
                 ls_Mail = "SELECT EmpEmail FROM Employee WHERE EmployeeID = " & "'" & Replace(pdtEmployee.Rows(index).Item("EmployeeID").ToString, "'", "''") & "';"
                 ' NotificationMethod "0" means no e-mail and "1" means no internal message. Any
                 ' other value gets both. For example, method 2 with NotifyUpon 1 adds the address
-                ' to ls_To2 and sends OutBody as a message.
+                ' to ls_ToUpdated and sends OutUpdated as a message.
                 If pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "0" Then
                     If pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 1 Then
-                        ls_To2 &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
+                        ls_ToUpdated &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
                         ' A comma is added only after a non-empty list that does not already end
                         ' in one. A person with a blank e-mail therefore adds neither an address
                         ' nor an extra comma, e.g. "a@x," stays "a@x,".
-                        If ls_To2 <> "" And Not ls_To2.EndsWith(",") Then
-                            ls_To2 &= ","
+                        If ls_ToUpdated <> "" And Not ls_ToUpdated.EndsWith(",") Then
+                            ls_ToUpdated &= ","
                         End If
                     ElseIf pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 2 Then
-                        ls_To &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
-                        If ls_To <> "" And Not ls_To.EndsWith(",") Then
-                            ls_To &= ","
+                        ls_ToCompleted &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
+                        If ls_ToCompleted <> "" And Not ls_ToCompleted.EndsWith(",") Then
+                            ls_ToCompleted &= ","
                         End If
                     End If
                 End If
 
                 If pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "1" And _
                     pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 1 Then
-                    gf_SendMessage(OutBody, pdtEmployee.Rows(index).Item("EmployeeID").ToString, System.Web.HttpContext.Current.Session("gs_UserID"))
+                    gf_SendMessage(OutUpdated, pdtEmployee.Rows(index).Item("EmployeeID").ToString, System.Web.HttpContext.Current.Session("gs_UserID"))
                 ElseIf pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "1" And _
                         pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 2 Then
-                    gf_SendMessage(OutHead, pdtEmployee.Rows(index).Item("EmployeeID").ToString, System.Web.HttpContext.Current.Session("gs_UserID"))
+                    gf_SendMessage(OutCompleted, pdtEmployee.Rows(index).Item("EmployeeID").ToString, System.Web.HttpContext.Current.Session("gs_UserID"))
                 End If
             Else ' if group need to loop through each employee in the group
                 ' Each group member is looked up through EmployeeGroupDetail and handled with the
@@ -272,22 +270,22 @@ Partial Public Class Project_AllocateHrsUnits
                     ls_Mail = "SELECT EmpEmail FROM Employee WHERE EmployeeID = " & "'" & Replace(drTemp("EmployeeID").ToString, "'", "''") & "';"
                     If pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "0" Then
                         If pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 1 Then
-                            ls_To2 &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
-                            If ls_To2 <> "" And Not ls_To2.EndsWith(",") Then
-                                ls_To2 &= ","
+                            ls_ToUpdated &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
+                            If ls_ToUpdated <> "" And Not ls_ToUpdated.EndsWith(",") Then
+                                ls_ToUpdated &= ","
                             End If
                         ElseIf pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 2 Then
-                            ls_To &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
-                            If ls_To <> "" And Not ls_To.EndsWith(",") Then
-                                ls_To &= ","
+                            ls_ToCompleted &= gf_ExecuteQueryScalar(ls_Mail, System.Web.HttpContext.Current.Session("cnGlobal"))
+                            If ls_ToCompleted <> "" And Not ls_ToCompleted.EndsWith(",") Then
+                                ls_ToCompleted &= ","
                             End If
                         End If
                     End If
 
                     If pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "1" And pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 1 Then
-                        gf_SendMessage(OutBody, drTemp("EmployeeID"), System.Web.HttpContext.Current.Session("gs_UserID"))
+                        gf_SendMessage(OutUpdated, drTemp("EmployeeID"), System.Web.HttpContext.Current.Session("gs_UserID"))
                     ElseIf pdtEmployee.Rows(index).Item("NotificationMethod").ToString <> "1" And pdtEmployee.Rows(index).Item("NotifyUpon").ToString = 2 Then
-                        gf_SendMessage(OutHead, drTemp("EmployeeID"), System.Web.HttpContext.Current.Session("gs_UserID"))
+                        gf_SendMessage(OutCompleted, drTemp("EmployeeID"), System.Web.HttpContext.Current.Session("gs_UserID"))
                     End If
                 Next 'next employee in the group
             End If
@@ -295,12 +293,12 @@ Partial Public Class Project_AllocateHrsUnits
         Next 'next resource
 
         ' Drops the final separator so the list is plain comma-separated addresses.
-        If ls_To2.EndsWith(",") Then ls_To2 = ls_To2.Substring(0, ls_To2.Length - 1)
-        If ls_To.EndsWith(",") Then ls_To = ls_To.Substring(0, ls_To.Length - 1)
+        If ls_ToUpdated.EndsWith(",") Then ls_ToUpdated = ls_ToUpdated.Substring(0, ls_ToUpdated.Length - 1)
+        If ls_ToCompleted.EndsWith(",") Then ls_ToCompleted = ls_ToCompleted.Substring(0, ls_ToCompleted.Length - 1)
         ' With no sender address, SUPERVISOR gets a mail-settings alert, other users an alert
         ' about their own address, and the method stops.
         If ls_From = "" And _
-            (ls_To2 <> "" Or ls_To <> "") Then
+            (ls_ToUpdated <> "" Or ls_ToCompleted <> "") Then
             If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
                 ClientScript.RegisterClientScriptBlock(GetType(SubmitForm), "Warning!", "<script language=Javascript> alert('Your email address is blank in the Employee screen and therefore cannot send email.'); </script>")
                 Exit Sub
@@ -310,18 +308,18 @@ Partial Public Class Project_AllocateHrsUnits
             End If
         End If
 
-        If ls_To2 <> "" Then
+        If ls_ToUpdated <> "" Then
             ls_EmailBody = "The following task(s) were Updated."
             ls_EmailBody &= "Here are the details of the task(s):" & ControlChars.CrLf & ControlChars.CrLf
-            ls_EmailBody &= OutBody
-            gf_SendEmail(ls_To2, "", "", ls_From, "Web Suite Tasks", ls_EmailBody)
+            ls_EmailBody &= OutUpdated
+            gf_SendEmail(ls_ToUpdated, "", "", ls_From, "Web Suite Tasks", ls_EmailBody)
         End If
 
-        If ls_To <> "" Then
+        If ls_ToCompleted <> "" Then
             ls_EmailBody = "The following task(s)were completed. "
             ls_EmailBody &= "Here are the details of the task(s):" & ControlChars.CrLf & ControlChars.CrLf
-            ls_EmailBody &= OutHead
-            gf_SendEmail(ls_To, "", "", ls_From, "Web Suite Tasks", ls_EmailBody)
+            ls_EmailBody &= OutCompleted
+            gf_SendEmail(ls_ToCompleted, "", "", ls_From, "Web Suite Tasks", ls_EmailBody)
         End If
     End Sub
 
