@@ -25,7 +25,7 @@ Namespace AllocateHrsUnits
         Private Sub fp_ChangePredecessorTask()
             Dim dt As DataTable
             Dim ls_ID As String
-            Dim ls_EstConnectionID As String
+            Dim ls_DependentList As String
             Dim ls_SQLStmt As String
             Dim ls_EndDate As String
             Dim la_IDs() As String
@@ -56,8 +56,8 @@ Namespace AllocateHrsUnits
                 ' The list comes back level by level: direct dependents first, then their
                 ' dependents. Updating in that order means the predecessor end date read below has
                 ' already been moved when a later level is handled.
-                fp_GetTaskIDsRecursively(ls_ID, ls_EstConnectionID)
-                la_IDs = ls_EstConnectionID.Split(",")
+                fp_GetTaskIDsRecursively(ls_ID, ls_DependentList)
+                la_IDs = ls_DependentList.Split(",")
 
                 For li_Cnt = 0 To la_IDs.Length - 1
                     ls_SQLStmt = "SELECT p.EndDate FROM EmployeeProjectData c INNER JOIN EmployeeProjectData p "
@@ -352,7 +352,7 @@ Namespace AllocateHrsUnits
 
             If pReportName = "AllocationCalendar" Then
                 la_Parameters(0) = "Calender_StartDate"
-                la_Values(0) = Chr(34) & txtPeriodIncluding.Text.ToString & Chr(34)
+                la_Values(0) = Chr(34) & txtPeriodIncluding.Text & Chr(34)
                 la_Parameters(1) = "MonthWeekSelector"
                 la_Values(1) = Chr(34) & ddInterval.SelectedValue.ToUpper & Chr(34)
                 If Me.DivCalendarView.Visible = True Then
@@ -380,7 +380,7 @@ Namespace AllocateHrsUnits
 
             If pReportName = "AllocationCalSummarized" Then
                 la_Parameters(0) = "Calender_StartDate"
-                la_Values(0) = Chr(34) & txtPeriodIncluding.Text.ToString & Chr(34)
+                la_Values(0) = Chr(34) & txtPeriodIncluding.Text & Chr(34)
                 la_Parameters(1) = "MonthWeekSelector"
                 la_Values(1) = Chr(34) & ddInterval.SelectedValue.ToUpper & Chr(34)
                 If Me.DivCalendarView.Visible = True Then
@@ -415,7 +415,6 @@ Namespace AllocateHrsUnits
                 ls_Report = Session("ReportsPath") & "\" & ls_Report
                 Dim ls_rptName As String = System.IO.Path.GetFileNameWithoutExtension(ls_Report)
                 Dim ls_RptWinName As String
-                ls_RptWinName = ""
                 ls_RptWinName = ls_rptName
                 'replace special characters in report name with nothing
                 ls_RptWinName = Replace(ls_RptWinName, " ", "")
@@ -556,7 +555,7 @@ Namespace AllocateHrsUnits
             Else
                 If Obj_ProjCtrl2.StartDate <> "" AndAlso Obj_ProjCtrl2.StartDate <> "" Then
                     ' Conflicts are checked only after the insert, using the new record's LineID.
-                    fp_InformAboutConflicts(Obj_ProjCtrl2.StartDate, Obj_ProjCtrl2.EmployeeID, Obj_ProjCtrl2.LineID.ToString)
+                    fp_InformAboutConflicts(Obj_ProjCtrl2.StartDate, Obj_ProjCtrl2.EmployeeID, Obj_ProjCtrl2.LineID)
                 End If
 
                 Me.Page.ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
